@@ -1,0 +1,59 @@
+Imports ESCore3_x64
+
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Public Class frmPub_EchoMsg
+    Inherits BaseDialogForm
+
+    Public Sub New()
+        InitializeComponent()
+    End Sub
+
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    Private components As System.ComponentModel.IContainer
+
+    Private WithEvents txtDesc As System.Windows.Forms.RichTextBox
+
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Me.txtDesc = New System.Windows.Forms.RichTextBox()
+        Me.SuspendLayout()
+        '
+        'txtDesc
+        '
+        Me.txtDesc.Anchor = CType((((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Bottom) _
+            Or System.Windows.Forms.AnchorStyles.Left) _
+            Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
+        Me.txtDesc.Location = New System.Drawing.Point(4, 33)
+        Me.txtDesc.Name = "txtDesc"
+        Me.txtDesc.ReadOnly = True
+        Me.txtDesc.Size = New System.Drawing.Size(384, 168)
+        Me.txtDesc.TabIndex = 0
+        Me.txtDesc.Text = ""
+        '
+        'frmPub_EchoMsg
+        '
+        Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 12.0!)
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+        Me.ClientSize = New System.Drawing.Size(392, 204)
+        Me.Controls.Add(Me.txtDesc)
+        Me.HelpButton = False
+        Me.MaximizeBox = True
+        Me.Name = "frmPub_EchoMsg"
+        Me.Padding = New System.Windows.Forms.Padding(1, 30, 1, 20)
+        Me.Resizable = False
+        Me.Tag = "R14"
+        Me.Text = "提示"
+        Me.ResumeLayout(False)
+
+    End Sub
+End Class
