@@ -37,9 +37,9 @@ Friend Class CustomUIState
         End Sub
     End Structure
 
-    Private Shared m_hMenu As Dictionary(Of String, XmlElement)
+    Private Shared m_hMenu As New Dictionary(Of String, XmlElement)
 
-    Private Shared m_oXml As XmlDocument
+    Private Shared m_oXml As New XmlDocument
     Private Shared m_oRoot As XmlElement
 
     Friend Shared Function readFile(fileName As String) As String
