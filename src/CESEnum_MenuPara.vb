@@ -100,4 +100,8 @@ Public Enum CESEnum_MenuPara
     ''' unchanged.
     ''' </summary>
     ShowAi = 74
+    RuleShow = 75
+    ClearAllData = 76
+    BkGrpAdd_t = 77
+    FillRtDDic = 78
 End Enum

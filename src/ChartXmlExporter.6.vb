@@ -146,7 +146,7 @@ ContinueFor:
         Next i
     End Function
 
-    Private Sub WriteSeries(ByVal srdx As Microsoft.Office.Interop.Excel.Series, ByRef xmlParent As XmlElement, ByVal arsPath As String, ByRef sRet As String)
+    Private Sub WriteSeriesElement(ByVal srdx As Microsoft.Office.Interop.Excel.Series, ByRef xmlParent As XmlElement, ByVal arsPath As String, ByRef sRet As String)
         On Error GoTo ERR_EXIT
         Dim sForm() As String
         Dim i As Integer, k As Integer

@@ -37,7 +37,7 @@ Public Class MyMessageBox
     ''' <summary>
     ''' Button2 is the default, so Enter picks the second button, such as No in YesNo.
     ''' </summary>
-    Public Shared Function EchoMsg(ByVal  msg As String, ByVal  buttons As System.Windows.Forms.MessageBoxButtons, Optional ByVal  defaultButton As MessageBoxDefaultButton = Windows.Forms.MessageBoxDefaultButton.Button2) As System.Windows.Forms.DialogResult
+    Public Shared Function EchoMsg(ByVal  msg As String, ByVal  buttons As System.Windows.Forms.MessageBoxButtons, Optional ByVal  defaultButton As MessageBoxDefaultButton = System.Windows.Forms.MessageBoxDefaultButton.Button2) As System.Windows.Forms.DialogResult
         Return ShowMessage(msg, ResourceExternal.LoadResString("R14"), buttons, MessageBoxIcon.Question, defaultButton)
     End Function
 

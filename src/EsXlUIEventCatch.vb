@@ -14,21 +14,21 @@ Public Class EsXlUIEventCatch
         Me.m_oESxlUIEvent = New EsXlUI.ESXlUIEvent
     End Sub
 
-    Private Shared Sub cESM_ReLogin() Handles m_oESxlUIEvent.ReLogin
+    Private Sub cESM_ReLogin() Handles m_oESxlUIEvent.ReLogin
         Call ESXlMain.ReLogin()
     End Sub
 
-    Private Shared Sub cESM_OpenCellSelector(ByRef i_Value As String) Handles m_oESxlUIEvent.OpenCellSelector
+    Private Sub cESM_OpenCellSelector(ByRef i_Value As String) Handles m_oESxlUIEvent.OpenCellSelector
         Call SharedState.XlMain.OpenCellSelector(i_Value)
     End Sub
 
     ''' <summary>
     ''' paperNo is cast to XlPaperSize without any range check.
     ''' </summary>
-    Public Shared Sub OnIsSupportPaperSize(ByVal paperNo As Integer, ByRef ans As Boolean) Handles m_oESxlUIEvent.IsSupportPaperSize
+    Public Sub OnIsSupportPaperSize(ByVal paperNo As Integer, ByRef ans As Boolean) Handles m_oESxlUIEvent.IsSupportPaperSize
         ans = SharedState.Operator.IsSupportPaperSize(CType(paperNo, Microsoft.Office.Interop.Excel.XlPaperSize))
     End Sub
-    Public Shared Sub OnEnableExcel(ByVal enable As Boolean, ByRef ans As Boolean) Handles m_oESxlUIEvent.EnableExcel
+    Public Sub OnEnableExcel(ByVal enable As Boolean, ByRef ans As Boolean) Handles m_oESxlUIEvent.EnableExcel
         ans = SharedState.Operator.EnableExcel(enable)
     End Sub
 End Class

@@ -156,7 +156,7 @@ Module PrinterFormHelpers
     ''' Order matters: GetPropValue indexes this list by PageSetupProp, so each name must sit at the
     ''' position of its enum value.
     ''' </summary>
-    Public Const PropNameList As String = "PageHeader|PageFooter|Margin|Orientation|Zoom|WebPageHeader|WebPageFooter|IgnoreColor|IgnoreLine|PrintArea|MarginL|MarginT|MarginR|MarginB|PaperSize|PaperWidth|PaperHeight|PaperSizeUnit|Overprint|PrintFlds|NotPrint_rngType|FldsNotPrint|ComputerName|PaperName|FooterFixed|RptFooterFixed|RefreshHeight|FitToPagesWide|FitToPagesTall"
+    Public Const PropNameList As String = "PageHeader|PageFooter|Margin|Orientation|Zoom|WebPageHeader|WebPageFooter|IgnoreColor|IgnoreLine|PrintArea|MarginL|MarginT|MarginR|MarginB|PaperSize|PaperWidth|PaperHeight|PaperSizeUnit|Overprint|PrintFlds|NotPrint_rngType|FldsNotPrint|ComputerName|PaperName|FooterFixed|RptFooterFixed|RefreshHeight|FitToPagesWide|FitToPagesTall|KeepRowColSize"
     Public PropNames() As String = Split(PropNameList, "|")
 
     Public Declare Function OpenPrinter Lib "winspool.drv" _
@@ -236,6 +236,7 @@ ByVal lpString2 As IntPtr) As Int32
         eRefreshHeight = 26
         eFitToPagesWide = 27
         eFitToPagesTall = 28
+        KeepRowColSize = 29
     End Enum
     Public Enum MarginSide
         MarginL = 0
@@ -679,7 +680,7 @@ Friend MustInherit Class SheetExporterBase
         End If
     End Sub
 
-    Public Function YieldPtError(ByVal sh As Integer, ByVal tblId As Integer, ByVal rowId As Integer, ByVal colId As Integer, ByVal cItem As Integer, ByRef ErrNumber As Integer, ByRef ErrDescription As String, Optional ByRef FktNvl As CESEnum_BaseType = CESEnum_BaseType.ptNull, Optional ByRef fktTypes As CESEnum_TabStyle = CESEnum_TabStyle.esTable) As Boolean Implements IExcelAddinBridge.__ncd4bd1d17ef5fdb6f9b1acfa
+    Public Function YieldPtError(ByVal sh As Integer, ByVal tblId As Integer, ByVal rowId As Integer, ByVal colId As Integer, ByVal cItem As Integer, ByRef ErrNumber As Integer, ByRef ErrDescription As String, Optional ByRef FktNvl As CESEnum_BaseType = CESEnum_BaseType.String, Optional ByRef fktTypes As CESEnum_TabStyle = CType(0, CESEnum_TabStyle)) As Boolean Implements IExcelAddinBridge.DisplayControlList
     End Function
 
     ''' <summary>
@@ -688,7 +689,7 @@ Friend MustInherit Class SheetExporterBase
     ''' <param name="dbaName">数据访问器名称</param>
     ''' <param name="opter">EXCEL操作器</param>
     ''' <remarks></remarks>
-    Public Overridable Sub BindCcVvCell(ByVal dbaName As String, ByVal opter As xlOperator) Implements IExcelAddinBridge.__naba984f2bf2c9ddfe69d44d4
+    Public Overridable Sub BindCcVvCell(ByVal dbaName As String, ByVal opter As xlOperator) Implements IExcelAddinBridge.SetPopupProperty
         ' ConnectionString must be set before Dba is created from it.
         ConnectionString = dbaName
         [Operator] = opter

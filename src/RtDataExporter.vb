@@ -193,7 +193,7 @@ Public Class RtDataExporter
         ' For example, table id 12 of umr style with HeadMark 3 maps to "T12_3", and field id 5
         ' maps to "F5".
         sHxbName = "T" & oSrcTab.Id
-        If oSrcTab.Style = CESEnum_TabStyle.umr Then
+        If oSrcTab.Style = CESEnum_TabStyle.cross Then
             sHxbName = sHxbName & "_" & oSrcFld.HeadMark
         End If
         If Not oDestTabs.Exists(sHxbName) Then Return Nothing
