@@ -1,0 +1,40 @@
+Imports Xunit
+Imports ESClient10
+
+''' <summary>
+''' The rules behind Connect's worksheet functions and the add-in's list and address helpers.
+''' </summary>
+Public Class TextRulesTests
+
+    <Fact>
+    Public Sub ListHelpersWorkOnWholeItems()
+        Assert.True(PubFunc.ItemExists("MENU_22", "Menu_22,Menu_23"))
+        Assert.False(PubFunc.ItemExists("ab", "xab,c"))
+        Dim list As String = "a,b"
+        PubFunc.AppItemToList("b", list)
+        PubFunc.AppItemToList("c", list)
+        Assert.Equal("a,b,c", list)
+        Assert.Equal("a,c", PubFunc.SetMinus("a,b,c", "b"))
+        Assert.Equal("a", PubFunc.RemoveItemFromList("c", list.Replace(",b", "")))
+    End Sub
+
+    <Fact>
+    Public Sub CellAddressesParseToRowAndColumn()
+        Dim r, c As Integer
+        Assert.True(CellAddress.TryParseCell("$AB$12", r, c))
+        Assert.Equal(12, r)
+        Assert.Equal(28, c)
+        Assert.Equal(16384, CellAddress.ColumnLettersToNumber("xfd"))
+    End Sub
+
+    <Fact>
+    Public Sub BadCellAddressesSayWhy()
+        Dim r, c As Integer, msg As String = ""
+        Assert.False(CellAddress.TryParseCell("A0", r, c, msg))
+        Assert.Contains("[1~1048576]", msg)
+        msg = ""
+        Assert.False(CellAddress.TryParseCell("A1.5", r, c, msg))
+        Assert.Equal("行号错误", msg)
+    End Sub
+
+End Class
