@@ -1,6 +1,7 @@
 ' Stands in for the maker's database access libraries CLDBCommon and CoDBCommonLib_x64: an accessor that runs
 ' the callers' SQL against a SQLite file (Mono.Data.Sqlite), its recordset and its parameter lists.
 Imports System.Data.Common
+Imports System.Text.RegularExpressions
 Imports Mono.Data.Sqlite
 
 Namespace CLDBCommon
@@ -183,7 +184,8 @@ Namespace CLDBCommon
 
         Private Function Command(ByVal sql As String, ByVal record As IEnumerable(Of KeyValuePair(Of Integer, KeyValuePair(Of String, Object)))) As SqliteCommand
             Command = m_conn.CreateCommand()
-            Command.CommandText = sql
+            ' The server's isnull(value, default) is ifnull in SQLite.
+            Command.CommandText = Regex.Replace(sql, "\bisnull\s*\(", "ifnull(", RegexOptions.IgnoreCase)
             If record Is Nothing Then Exit Function
             For Each p In record
                 Command.Parameters.Add(New SqliteParameter With {.Value = If(p.Value.Value, DBNull.Value)})
@@ -280,6 +282,7 @@ Namespace CLDBCommon
             InsertTable(LocalName, p)
         End Sub
     End Class
+
 End Namespace
 
 Namespace CoDBCommonLib_x64

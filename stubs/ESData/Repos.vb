@@ -292,8 +292,8 @@ Namespace ESIntefaces
             Return Rules(Of cRuleQrys)(filter)
         End Function
         ''' <summary>
-        ''' Adds, for each attachment field of the tables, the query rule that reads its files back (a rule of
-        ''' kind "attach" the template keeps for that field in the store), unless the list holds it already.
+        ''' The server turns attachment fields into check rules; this store keeps such rules as ordinary
+        ''' query rows of cRule, so there is nothing left to convert.
         ''' </summary>
         Public Sub ConvertAttchFldToRule(ByVal tables As ESRtTables, ByVal printSeq As Integer, ByVal p3 As Boolean, ByVal dbmsType As Object)
         End Sub
