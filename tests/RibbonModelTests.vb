@@ -33,4 +33,26 @@ Public Class RibbonModelTests
         Assert.False(CustomUIState.ShtVisible)
     End Sub
 
+    <Fact>
+    Public Sub RibbonHoldsEveryControlOfTheModel()
+        ExcelHost.ata = True
+        Dim ribbon As New Xml.XmlDocument
+        ribbon.LoadXml(CustomUIBuilder.BuildCustomUIXml())
+        Dim ids As New List(Of String)
+        For Each xml As String In {ribbon.OuterXml, CustomUIBuilder.GetDesignMenuXml(), CustomUIBuilder.GetReportsMenuXml()}
+            Dim doc As New Xml.XmlDocument
+            doc.LoadXml(xml)
+            For Each a As Xml.XmlAttribute In doc.SelectNodes("//@id")
+                ids.Add(a.Value)
+            Next
+        Next
+        Dim model As New Xml.XmlDocument
+        model.LoadXml(CustomUIState.readFile("CustomUIState"))
+        For Each a As Xml.XmlAttribute In model.SelectNodes("//*[@id != 'Tool']/@id")
+            Assert.Contains(a.Value, ids)
+        Next
+        Dim shapeButton As Xml.XmlElement = ribbon.SelectSingleNode("//*[@id='Menu_Shape_70']")
+        Assert.Equal(ResourceExternal.LoadResString("R28878"), shapeButton.GetAttribute("label"))
+    End Sub
+
 End Class

@@ -7,6 +7,26 @@ Imports ESClient10
 Public Class TextRulesTests
 
     <Fact>
+    Public Sub AmountsInChineseCapitalsAndEnglishWords()
+        Assert.Equal("壹仟零伍元叁角整", TextConversionHelper.ToChineseCapitalAmount(1005.3D))
+        Assert.Equal("负伍分", TextConversionHelper.ToChineseCapitalAmount(-0.05D))
+        Assert.Equal("ONE THOUSAND TWO HUNDRED AND THIRTY FOUR AND CENTS FIFTY SIX ONLY", TextConversionHelper.ToEnglishCurrencyWords(1234.56D))
+    End Sub
+
+    <Fact>
+    Public Sub PinyinInitialsKeepOtherCharacters()
+        Assert.Equal("ZGLa", TextConversionHelper.ToPinyinInitials("中国绿a"))
+    End Sub
+
+    <Fact>
+    Public Sub ExcelSerialsStepOverTheMissingLeapDay()
+        Assert.Equal("2023-03-15 18:0:0", ExcelFileUtils.FormatExcelTime(45000.75))
+        Assert.Equal(45000.75, ExcelFileUtils.ToExcelSerial("2023-03-15 18:00:00"))
+        Assert.Equal(59.0, ExcelFileUtils.ToExcelSerial("1900-02-28"))
+        Assert.Equal(61.0, ExcelFileUtils.ToExcelSerial("1900-03-01"))
+    End Sub
+
+    <Fact>
     Public Sub ListHelpersWorkOnWholeItems()
         Assert.True(PubFunc.ItemExists("MENU_22", "Menu_22,Menu_23"))
         Assert.False(PubFunc.ItemExists("ab", "xab,c"))
