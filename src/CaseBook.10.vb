@@ -357,7 +357,7 @@ Partial Class CaseBook : Inherits SheetExporterBase
                     '68_1008 只有表ID的是整表删除
                     fieldParts = Split(fieldItem, "|")
 
-                    tabKey = fieldParts(0) : fieldName = fieldParts(1)
+                    tabKey = fieldParts(0) : fieldName = "F" & fieldParts(1)
                     tableName = "T" & tabKey
 
                     table = _tables.Item(tableName)

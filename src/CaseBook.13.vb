@@ -45,7 +45,7 @@ Partial Friend Class CaseBook
             ' into the session folder under workDir, and that copy is bound instead. Any other
             ' limit failure, or a failed compression, is raised into hErr.
             If CType(SharedState.Home, ESBaseObj).ErrNumber = 55604 AndAlso compressCase Then
-                newPath = SharedState.ConnectionState.loginInfo.workDir & "\" & SharedState.ConnectionState.loginInfo.sesId & "\" & Path.GetFileName(srcFile)
+                newPath = SharedState.ConnectionState.loginInfo.workDir & "\" & SharedState.ConnectionState.loginInfo.sesId & "\" & System.IO.Path.GetFileName(srcFile)
                 If Not PubFunc.CompressImage(srcFile, newPath, fldname, 1080) Then
                     Err.Raise(CType(SharedState.Home, ESBaseObj).ErrNumber, , CType(SharedState.Home, ESBaseObj).ErrDescription)
                 End If
@@ -495,7 +495,7 @@ hErr:
 
             ' The watcher covers that one file name in its folder and reacts only to Changed, not
             ' to rename or delete.
-            FSWatch = New FileSystemWatcher(Path.GetDirectoryName(pathName), Path.GetFileName(pathName))
+            FSWatch = New FileSystemWatcher(System.IO.Path.GetDirectoryName(pathName), System.IO.Path.GetFileName(pathName))
             AddHandler FSWatch.Changed, AddressOf handler.OnFileChanged
             FSWatch.EnableRaisingEvents = True
         End If

@@ -523,30 +523,30 @@ ErrorHandler:
             tbl = _tables.Item("T" & tabId)
 
             Select Case shNode.GetAttribute("s")
-                Case CESEnum_TabStyle.simple_Row
+                Case CESEnum_TabStyle.byRow
                     Dim shRws As Integer
-                    shRws = CType(tbl.CurrentRange.r2 - shNode.GetAttribute("r2"), Integer)
+                    shRws = CType(tbl.CurrentRange.Row2 - shNode.GetAttribute("r2"), Integer)
                     If shRws <> 0 Then
                         ShiftSheetRange(fmt, shNode, pps, shRws, "r", 0)
                     End If
-                Case CESEnum_TabStyle.simple_Col
+                Case CESEnum_TabStyle.byCol
                     Dim shCols As Integer
-                    shCols = CType(tbl.CurrentRange.c2 - shNode.GetAttribute("c2"), Integer)
+                    shCols = CType(tbl.CurrentRange.Column2 - shNode.GetAttribute("c2"), Integer)
                     If shCols <> 0 Then
                         ShiftSheetRange(fmt, shNode, pps, shCols, "c", 0)
                     End If
-                Case CESEnum_TabStyle.simple_RowCol
+                Case CESEnum_TabStyle.cross
 
                     ' Row-and-column tables read their range from the "_0" entry, not from the
                     ' plain table key.
                     tbl = _tables.Item("T" & shNode.GetAttribute("i") & "_0")
                     Dim shRws As Integer
-                    shRws = CType(tbl.CurrentRange.r2 - shNode.GetAttribute("r2"), Integer)
+                    shRws = CType(tbl.CurrentRange.Row2 - shNode.GetAttribute("r2"), Integer)
                     If shRws <> 0 Then
                         ShiftSheetRange(fmt, shNode, pps, shRws, "r", 0)
                     End If
 
-                    shRws = CType(tbl.CurrentRange.c2 - shNode.GetAttribute("c2"), Integer)
+                    shRws = CType(tbl.CurrentRange.Column2 - shNode.GetAttribute("c2"), Integer)
                     If shRws <> 0 Then
                         ShiftSheetRange(fmt, shNode, pps, shRws, "c", 0)
                     End If
@@ -580,7 +580,7 @@ ExitHere:
         For Each shNode In shNodes
             Dim valueText As String = ""
             Dim valueExtra As String = ""
-            tmpSize = PrinterFormHelpers.GetPropValue(shNode, PrinterFormHelpers.PageSetupProp.PaperSize, valueText, valueExtra, "")
+            tmpSize = PrinterFormHelpers.GetPropValue(shNode, PrinterFormHelpers.PageSetupProp.ePaperNo, valueText, valueExtra, "")
             If String.IsNullOrEmpty(tmpSize) Then
                 Continue For
             End If
@@ -593,19 +593,19 @@ ExitHere:
 
             valueText = ""
             valueExtra = ""
-            tmpName = PrinterFormHelpers.GetPropValue(shNode, PrinterFormHelpers.PageSetupProp.PaperName, valueText, valueExtra, "")
+            tmpName = PrinterFormHelpers.GetPropValue(shNode, PrinterFormHelpers.PageSetupProp.ePaperName, valueText, valueExtra, "")
             If tmpName = "" Then
                 Continue For
             End If
 
             valueText = ""
             valueExtra = ""
-            tmpWidth = PrinterFormHelpers.GetPropValue(shNode, PrinterFormHelpers.PageSetupProp.PaperWidth, valueText, valueExtra, "")
+            tmpWidth = PrinterFormHelpers.GetPropValue(shNode, PrinterFormHelpers.PageSetupProp.ePaperWidth, valueText, valueExtra, "")
             valueText = ""
             valueExtra = ""
-            tmpHeight = PrinterFormHelpers.GetPropValue(shNode, PrinterFormHelpers.PageSetupProp.PaperHeight, valueText, valueExtra, "")
+            tmpHeight = PrinterFormHelpers.GetPropValue(shNode, PrinterFormHelpers.PageSetupProp.ePaperHeight, valueText, valueExtra, "")
 
-            tmpCapInfoExists = PrinterFormHelpers.PaperNames.Contains(tmpName)
+            tmpCapInfoExists = PrinterFormHelpers.PaperNames.Values.Cast(Of Object).Contains(tmpName)
 
             ' An unknown paper name is registered as a custom form. A known name must match the
             ' stored width and height exactly.
@@ -613,12 +613,12 @@ ExitHere:
                 PrinterFormHelpers.AddCustomForm(tmpName, CType(tmpWidth, Integer), CType(tmpHeight, Integer))
             Else
                 ' PaperNames holds a 1-based position, so PaperSizes is read at one less.
-                capInfoIdx = CType(PrinterFormHelpers.PaperNames(tmpName), Integer)
-                If PrinterFormHelpers.PaperSizes(capInfoIdx - 1).PaperWidth <> CType(tmpWidth, Double) OrElse PrinterFormHelpers.PaperSizes(capInfoIdx - 1).PaperHeight <> CType(tmpHeight, Double) Then
+                capInfoIdx = PrinterFormHelpers.PaperNames.Values.Cast(Of Object).ToList.IndexOf(tmpName) + 1
+                If PrinterFormHelpers.PaperSizes(capInfoIdx - 1).Width <> CType(tmpWidth, Double) OrElse PrinterFormHelpers.PaperSizes(capInfoIdx - 1).Height <> CType(tmpHeight, Double) Then
                     errMsg = Localizer.GetMessage(28623)
                     ' Sizes are in hundredths of a centimetre, so 2100 shows as "21.00cm". The
                     ' first mismatch warns and returns False without checking further sheets.
-                    EchoMessage(ErrorControl.GetErrMsg(errMsg, tmpName, (CType(tmpWidth, Double) / 100).ToString("######0.00") & "cm x " & (CType(tmpHeight, Double) / 100).ToString("######0.00") & "cm", (PrinterFormHelpers.PaperSizes(capInfoIdx - 1).PaperWidth / 100).ToString("######0.00") & "cm x " & (PrinterFormHelpers.PaperSizes(capInfoIdx - 1).PaperHeight / 100).ToString("######0.00") & "cm"), MessageBoxIcon.Warning)
+                    EchoMessage(ErrorControl.GetErrMsg(errMsg, tmpName, (CType(tmpWidth, Double) / 100).ToString("######0.00") & "cm x " & (CType(tmpHeight, Double) / 100).ToString("######0.00") & "cm", (PrinterFormHelpers.PaperSizes(capInfoIdx - 1).Width / 100).ToString("######0.00") & "cm x " & (PrinterFormHelpers.PaperSizes(capInfoIdx - 1).Height / 100).ToString("######0.00") & "cm"), MessageBoxIcon.Warning)
                     GoTo ExitHere
                     '不再查看更多
                 End If

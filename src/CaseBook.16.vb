@@ -178,7 +178,7 @@ Partial Friend Class CaseBook
                 AdjustNodeRange(xcs, sRorC, nBaseRC, nCount, "up")
             End If
             ' Starts inside the block and ends after it.
-            xcs = xParent.SelectNodes("c[@" & sRorC & "1>=" & nBaseRC & "and @" & sRorC & "1<" & nBaseRC + nCount & " and @" & sRorC & "2>=" & nBaseRC + nCount & "]")
+            xcs = xParent.SelectNodes("c[@" & sRorC & "1>=" & nBaseRC & " and @" & sRorC & "1<" & nBaseRC + nCount & " and @" & sRorC & "2>=" & nBaseRC + nCount & "]")
             If xcs.Count > 0 Then
                 AdjustNodeRange(xcs, sRorC, nBaseRC, nCount, "middle")
             End If
@@ -212,12 +212,13 @@ Partial Friend Class CaseBook
             nCount = Math.Abs(nCount)
             xcs = xSheet.SelectNodes("Prop[@" & sRorC & "1>=" & nBaseRC & " and @" & sRorC & "1<" & nBaseRC + nCount & " and (not(@" & sRorC & "2)" & " or @" & sRorC & "2>=" & nBaseRC & " and @" & sRorC & "2<" & nBaseRC + nCount & " ) ]")
             If xcs.Count > 0 Then
+                For Each xc In xcs : xSheet.RemoveChild(xc) : Next
             End If
             xcs = xSheet.SelectNodes("Prop[@" & sRorC & "1<" & nBaseRC & " and " & "@" & sRorC & "2>=" & nBaseRC & "]")
             If xcs.Count > 0 Then
                 AdjustNodeRange(xcs, sRorC, nBaseRC, nCount, "up")
             End If
-            xcs = xSheet.SelectNodes("c[@" & sRorC & "1>=" & nBaseRC & "and @" & sRorC & "1<" & nBaseRC + nCount & " and @" & sRorC & "2>=" & nBaseRC + nCount & "]")
+            xcs = xSheet.SelectNodes("Prop[@" & sRorC & "1>=" & nBaseRC & " and @" & sRorC & "1<" & nBaseRC + nCount & " and @" & sRorC & "2>=" & nBaseRC + nCount & "]")
             If xcs.Count > 0 Then
                 AdjustNodeRange(xcs, sRorC, nBaseRC, nCount, "middle")
             End If

@@ -319,7 +319,7 @@ err:
                             index = 0
                             maxCount = CInt(ReportHelpers.MaxOf(maxCount, col.ChildNodes.Count))
                             For Each field In col
-                                vals(index) = field.GetAttribute("name")
+                                vals(index) = field.GetAttribute("value")
                                 index = index + 1
                             Next
                             ht.Add(col.GetAttribute("name"), vals)
@@ -407,7 +407,7 @@ err:
                                 sql = Replace(sql, "@f", p1)
                                 sql = Replace(sql, "@kk", _caseKey)
                                 sql = Replace(sql, "@val", CStr(rows(i)))
-                                sql = Replace(sql, "@rn", CStr(CInt((i - 1) / rowCount) + 1))
+                                sql = Replace(sql, "@rn", CStr(i \ colCount + 1))
                                 sql = Replace(sql, "@cn", CStr((i Mod colCount) + 1))
                                 Dba.ExecSql(sql, Nothing, Nothing, False, Nothing)
                             Next

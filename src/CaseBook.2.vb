@@ -304,7 +304,7 @@ Partial Friend Class CaseBook
             '执行默认值规则
             ApplyTableValidations()
             ' 初始化条件单元格
-            Me.AppendQueryRules(CStr(Switch(IsDirty, Enum_esRuleOp.est_Locate, IsReadOnlyMode, Enum_esRuleOp.est_SetValByDft, True, Enum_esRuleOp.est_SetValByRef & IIf(AppendPicFlag, "," & CStr(Enum_esRuleOp.est_SmartRepeat), ""))))
+            Me.AppendQueryRules(CStr(Interaction.Switch(IsDirty, Enum_esRuleOp.est_Locate, IsReadOnlyMode, Enum_esRuleOp.est_SetValByDft, True, Enum_esRuleOp.est_SetValByRef & IIf(AppendPicFlag, "," & CStr(Enum_esRuleOp.est_SmartRepeat), ""))))
             If Len(externalRules) > 0 Then '外部传入行篡改规则
                 CollectRuleTriggers(externalRules, pendingValues, pendingNames, cachedValueMap, cachedNameList)
                 If IsDirty And Not bForceRefresh Then
@@ -447,7 +447,7 @@ Partial Friend Class CaseBook
             Next
             If Len(pendingRules) > 0 Then
                 '执行的自动延迟的A后续B 自动延迟的A也会被查询出来，但查询出来但所对应的结束条件单元格不命中结束条件
-                bwv(pendingRules, True, False, False, Nothing, Nothing, "", Nothing, "", True)
+                ApplyTriggerRules(pendingRules, True, False, False, Nothing, Nothing, "", Nothing, "", True)
                 '已执行的全部清除
                 Dim ll As Integer
                 ' Entries are removed only after the For Each, because changing the list inside it

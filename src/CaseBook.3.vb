@@ -12,20 +12,20 @@ Partial Friend Class CaseBook
             ' The field's range must cover the whole block, not just touch it. Example: tOffset 5
             ' and tNum 3 give rows 5 to 7; a field on rows 4 to 9 passes, one on rows 6 to 9 is
             ' skipped.
-            bFld = fld.CurrentRange.r1 <= r1 And (fld.CurrentRange.r2 >= r1) And (fld.CurrentRange.r1 <= r2 And fld.CurrentRange.r2 >= r2)
+            bFld = fld.CurrentRange.Row1 <= r1 And (fld.CurrentRange.Row2 >= r1) And (fld.CurrentRange.Row1 <= r2 And fld.CurrentRange.Row2 >= r2)
             If bFld = False Then Exit Sub
 
-            c1 = fld.CurrentRange.c1                 '松散表头放在第b列、内容放在第c列，或内容放在第b列、表头放在第c列
-            c2 = fld.CurrentRange.c2
+            c1 = fld.CurrentRange.Column1                 '松散表头放在第b列、内容放在第c列，或内容放在第b列、表头放在第c列
+            c2 = fld.CurrentRange.Column2
         ElseIf tabStyle = CESEnum_TabStyle.byCol OrElse (tabStyle = CESEnum_TabStyle.cross AndAlso fld.headMark = 2) Then
             c1 = tOffset : c2 = tOffset + tNum - 1
-            bFld = fld.CurrentRange.c1 <= c1 And (fld.CurrentRange.c2 >= c1) And (fld.CurrentRange.c1 <= c2 And fld.CurrentRange.c2 >= c2)
+            bFld = fld.CurrentRange.Column1 <= c1 And (fld.CurrentRange.Column2 >= c1) And (fld.CurrentRange.Column1 <= c2 And fld.CurrentRange.Column2 >= c2)
             If bFld = False Then Exit Sub
-            r1 = fld.CurrentRange.r1
-            r2 = fld.CurrentRange.r2
+            r1 = fld.CurrentRange.Row1
+            r2 = fld.CurrentRange.Row2
         ElseIf tabStyle = CESEnum_TabStyle.simple Then
-            r1 = fld.CurrentRange.r1 : r2 = fld.CurrentRange.r2 '添加单元格的样式
-            c1 = fld.CurrentRange.c1 : c2 = fld.CurrentRange.c2
+            r1 = fld.CurrentRange.Row1 : r2 = fld.CurrentRange.Row2 '添加单元格的样式
+            c1 = fld.CurrentRange.Column1 : c2 = fld.CurrentRange.Column2
         End If
 
         ' If tabStyle matches no branch, all four bounds stay 0 and the callee falls back to the
@@ -38,12 +38,12 @@ Partial Friend Class CaseBook
         , Optional c1 As Integer = 0, Optional r2 As Integer = 0, Optional c2 As Integer = 0)
 
         ' Zero means "not given", which works because sheet rows and columns start at 1.
-        If r1 = 0 Then r1 = fld.CurrentRange.r1
-        If r2 = 0 Then r2 = fld.CurrentRange.r2
-        If c1 = 0 Then c1 = fld.CurrentRange.c1
-        If c2 = 0 Then c2 = fld.CurrentRange.c2
+        If r1 = 0 Then r1 = fld.CurrentRange.Row1
+        If r2 = 0 Then r2 = fld.CurrentRange.Row2
+        If c1 = 0 Then c1 = fld.CurrentRange.Column1
+        If c2 = 0 Then c2 = fld.CurrentRange.Column2
 
-        RangeCache.CacheStyleOfFillPromptCellOnFld(fld.fillPrompt, fld.sheetId, r1, c1)
+        [Operator].CacheStyleOfFillPromptCellOnFld(fld.fillPrompt, fld.sheetId, r1, c1)
     End Sub
 
     Private Sub ApplyTableValidations()
@@ -63,19 +63,19 @@ Partial Friend Class CaseBook
                 End If
                 Select Case fld.BaseType
                     Case CESEnum_BaseType.datetimeTyp
-                        RangeCache.SetRngFormat(fld.sheetId, fld.CurrentRange.r1, fld.CurrentRange.r2, fld.CurrentRange.c1, fld.CurrentRange.c2, fld.TimeFmt)
+                        [Operator].SetRngFormat(fld.sheetId, fld.CurrentRange.Row1, fld.CurrentRange.Row2, fld.CurrentRange.Column1, fld.CurrentRange.Column2, fld.TimeFmt)
                     Case CESEnum_BaseType.textTyp
-                        RangeCache.SetRngPattern(fld.sheetId, fld.CurrentRange.r1, fld.CurrentRange.c1, fld.CurrentRange.r2, fld.CurrentRange.c2)
+                        [Operator].SetRngPattern(fld.sheetId, fld.CurrentRange.Row1, fld.CurrentRange.Column1, fld.CurrentRange.Row2, fld.CurrentRange.Column2)
                 End Select
                 ' Read-only mode keeps the formats but adds no input validation; bHasValid is only
                 ' ever passed through this call.
-                If IsReadOnlyMode = False Then RangeCache.SetRngValid(fld.sheetId, fld.CurrentRange.r1, fld.CurrentRange.r2, fld.CurrentRange.c1, fld.CurrentRange.c2, fld.BaseType, fld.FillLevel, bHasValid)
+                If IsReadOnlyMode = False Then [Operator].SetRngValid(fld.sheetId, fld.CurrentRange.Row1, fld.CurrentRange.Row2, fld.CurrentRange.Column1, fld.CurrentRange.Column2, fld.BaseType, fld.FillLevel, bHasValid)
             Next
         Next
 lExit:
 
         If bHasValid = True Then
-            RangeCache.ResetReferenceStyle()
+            [Operator].ResetReferenceStyle()
         End If
         Exit Sub
 lErr:

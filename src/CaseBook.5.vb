@@ -467,19 +467,19 @@ Partial Friend Class CaseBook
             result = data(1, 1)
         Else
             ' When a single-column range returns more rows than asked, the first n items are
-            ' copied into a 0-based n×1 array. The other branches return the array as read.
+            ' copied into a 1-based n×1 array. The other branches return the array as read.
             If rng.Column1 = rng.Column2 AndAlso rng.Row2 - rng.Row1 + 1 < UBound(data, 1) Then
-                column = New Object(rng.Row2 - rng.Row1, 0) {}
+                column = CType(Array.CreateInstance(GetType(Object), {rng.Row2 - rng.Row1 + 1, 1}, {1, 1}), Object(,))
                 Array.Copy(data, column, rng.Row2 - rng.Row1 + 1)
                 result = column
             ElseIf rng.Column1 = rng.Column2 AndAlso rng.Row2 - rng.Row1 + 1 = UBound(data, 1) AndAlso data.length <> rng.Row2 - rng.Row1 + 1 Then
                 If Not String.IsNullOrEmpty(address) Then
                     Try
                         CellAddress.TryParseRange(address, addrRow1, addrCol1, addrRow2, addrCol2, "")
-                        picked = New Object(rng.Row2 - rng.Row1, 0) {}
+                        picked = CType(Array.CreateInstance(GetType(Object), {rng.Row2 - rng.Row1 + 1, 1}, {1, 1}), Object(,))
                         colOffset = rng.Column1 - addrCol1 + 1
                         For i = 1 To rng.Row2 - rng.Row1 + 1
-                            picked(i - 1, 0) = data(i, colOffset)
+                            picked(i, 1) = data(i, colOffset)
                         Next
                         result = picked
                     Catch ex As Exception

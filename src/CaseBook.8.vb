@@ -82,7 +82,7 @@ Partial Friend Class CaseBook
                 ' Example: rows 5 to 8 with count 2 become 5 to 10 at position 5, and 7 to 10 at
                 ' position 4.
                 If field.CurrentRange.Row2 >= position Then field.CurrentRange.Row2 = field.CurrentRange.Row2 + count
-                If updateDb AndAlso (field.BaseType() = CESEnum_BaseType.BT_LINK OrElse field.BaseType() = CESEnum_BaseType.BT_PIC) Then
+                If updateDb AndAlso (field.BaseType = CESEnum_BaseType.BT_LINK OrElse field.BaseType = CESEnum_BaseType.BT_PIC) Then
                     setClause = "r = r + " & count
                     whereClause = "rtfId = " & field.fldId
                     whereClause = whereClause & " and r >" & IIf(atEnd, " ", "= ") & position
@@ -90,18 +90,18 @@ Partial Friend Class CaseBook
             ElseIf style = CESEnum_TabStyle.byCol Then
                 If field.CurrentRange.Column1 > position Then field.CurrentRange.Column1 = field.CurrentRange.Column1 + count
                 If field.CurrentRange.Column2 >= position Then field.CurrentRange.Column2 = field.CurrentRange.Column2 + count
-                If field.BaseType() = CESEnum_BaseType.BT_LINK Or field.BaseType() = CESEnum_BaseType.BT_PIC Then
+                If field.BaseType = CESEnum_BaseType.BT_LINK Or field.BaseType = CESEnum_BaseType.BT_PIC Then
                     setClause = "c = c + " & count
                     whereClause = "rtfId = " & field.fldId
                     whereClause = whereClause & " and c >" & IIf(atEnd, " ", "= ") & position
                 End If
             End If
             If updateDb Then
-                If field.BaseType() = CESEnum_BaseType.BT_LINK OrElse field.BaseType() = CESEnum_BaseType.BT_PIC Then
+                If field.BaseType = CESEnum_BaseType.BT_LINK OrElse field.BaseType = CESEnum_BaseType.BT_PIC Then
                     sql = ""
-                    If field.BaseType() = CESEnum_BaseType.BT_PIC Then
+                    If field.BaseType = CESEnum_BaseType.BT_PIC Then
                         sql = "update case_pic"
-                    ElseIf field.BaseType() = CESEnum_BaseType.BT_LINK Then
+                    ElseIf field.BaseType = CESEnum_BaseType.BT_LINK Then
                         sql = "update case_link"
                     End If
                     ' Quotes in the case key are doubled so it stays one SQL string literal.
@@ -239,9 +239,9 @@ Partial Friend Class CaseBook
         End Try
         ' The working directory is removed whether or not the database delete succeeded, and
         ' errors while removing it are ignored.
-        If AddInInfo.FileUtilities.FileSystem.DirectoryExists(DBHelper.GetKKWkDir(SharedState.ConnectionState, _caseKey)) Then
+        If My.Computer.FileSystem.DirectoryExists(DBHelper.GetKKWkDir(SharedState.ConnectionState, _caseKey)) Then
             Try
-                AddInInfo.FileUtilities.FileSystem.DeleteDirectory(DBHelper.GetKKWkDir(SharedState.ConnectionState, _caseKey), Microsoft.VisualBasic.FileIO.DeleteDirectoryOption.DeleteAllContents)
+                My.Computer.FileSystem.DeleteDirectory(DBHelper.GetKKWkDir(SharedState.ConnectionState, _caseKey), Microsoft.VisualBasic.FileIO.DeleteDirectoryOption.DeleteAllContents)
             Catch ex As Exception
             End Try
 
@@ -288,7 +288,7 @@ Partial Friend Class CaseBook
                 If locked Then
                     ' Unlocking does not restore the earlier control type, so a field made
                     ' read-only stays read-only.
-                    If field.CtlType() <> CESxlEnum_ctlType.eXlHidden Then field.CtlType() = CESxlEnum_ctlType.eXlReadOnly
+                    If field.CtlType <> CESxlEnum_ctlType.eXlHidden Then field.CtlType = CESxlEnum_ctlType.eXlReadOnly
                 End If
                 field = Nothing
             Next
@@ -330,9 +330,9 @@ Partial Friend Class CaseBook
 
                 Dim field As XlField
                 field = table.Item(fieldKey)
-                field.isHidden() = True
+                field.isHidden = True
                 [Operator].SetRngHidden(field.sheetId, field.CurrentRange.Row1, field.CurrentRange.Row2, field.CurrentRange.Column1, field.CurrentRange.Column2, table.Style = CESEnum_TabStyle.simple, False)
-                field.CtlType() = CESxlEnum_ctlType.eXlHidden
+                field.CtlType = CESxlEnum_ctlType.eXlHidden
                 If field.BaseType = CESEnum_BaseType.BT_PIC Then
                     PubFunc.AppItemToList(fieldIds(j), HiddenFields, ",", False)
                 End If

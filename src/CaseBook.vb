@@ -217,7 +217,7 @@ Partial Friend Class CaseBook
                                 ApplyLinkUpdate(item)
                             ElseIf item.Val.GetLength(0) > 1 Then
                                 [Operator].SetTableValsCache(item.Val)
-                                [Operator].SetRngVal_n_(item.Range.sheetIdx, item.Range.Row1, item.Range.Column1, item.Range.Row2, item.Range.Column2, 1, item.TabStyle, item.BaseType, False, 0, False, False, item.Lock, 1, 1, True, False, Not item.Lock, False)
+                                [Operator].SetRngVal_n_(item.Range.sheetIdx, item.Range.Row1, item.Range.Column1, item.Range.Row2, item.Range.Column2, item.Val.GetLength(0) - 1, item.TabStyle, item.BaseType, item.TabStyle = CESEnum_TabStyle.cross, 0, False, False, item.Lock, If(item.TabStyle = CESEnum_TabStyle.cross, item.Val(0, 0), 1), If(item.TabStyle = CESEnum_TabStyle.cross, item.Val(1, 0), 1), True, False, Not item.Lock, False)
                             Else
                                 [Operator].SetRangeValue(item.Val(0, 0), item.Range.sheetIdx, item.Range.Row1, item.Range.Column1, item.BaseType, False, False, item.Lock, False, Not item.Lock)
                             End If
@@ -276,7 +276,7 @@ Partial Friend Class CaseBook
         casePic.Connect(SharedState.ConnectionState, "", "")
         ' This pulls the picture record for the current case key into local storage, then reloads
         ' every picture in the book.
-        casePic.Db2Local_(CESEnum_PicOrLink.Pic, _caseKey, UserName, "", picNo, True, False, True, False)
+        casePic.Db2Local_(CESEnum_PicOrLink.EPic, _caseKey, UserName, "", picNo, True, False, True, False)
         ReloadPictures(False, False, False, False, False)
         ' Only the top-left cell of the range gets the lock flag.
         SharedState.[Operator].SetRngLocked(item.Range.sheetIdx, item.Range.Row1, item.Range.Row1, item.Range.Column1, item.Range.Column1, item.Lock, True, CESEnum_SetPromptStyleType.ByLockChange)
@@ -293,7 +293,7 @@ Partial Friend Class CaseBook
         End If
         casePic = New ESCasePic()
         casePic.Connect(SharedState.ConnectionState, "", "")
-        casePic.Db2Local_(CESEnum_PicOrLink.Link, _caseKey, UserName, "", linkNo, True, False, True, False)
+        casePic.Db2Local_(CESEnum_PicOrLink.ELink, _caseKey, UserName, "", linkNo, True, False, True, False)
         ApplyLinks(False, False)
         SharedState.[Operator].SetRngLocked(item.Range.sheetIdx, item.Range.Row1, item.Range.Row1, item.Range.Column1, item.Range.Column1, item.Lock, True, CESEnum_SetPromptStyleType.ByLockChange)
     End Sub
@@ -352,13 +352,13 @@ Partial Friend Class CaseBook
         End Get
     End Property
 
-    Friend ReadOnly Property IsNewCase() As Boolean
+    Friend ReadOnly Property CanSaveLocal() As Boolean
         Get
             Return _canSaveLocal
         End Get
     End Property
 
-    Friend ReadOnly Property HasChanges() As Boolean
+    Friend ReadOnly Property CanCreate() As Boolean
         Get
             Return _canCreate
         End Get
@@ -382,25 +382,25 @@ Partial Friend Class CaseBook
         End Set
     End Property
 
-    Friend ReadOnly Property IsCaseOpened() As Boolean
+    Friend ReadOnly Property CanPrint() As Boolean
         Get
             Return _canPrint
         End Get
     End Property
 
-    Friend ReadOnly Property IsMultiSheet() As Boolean
+    Friend ReadOnly Property IsQueryOnly() As Boolean
         Get
             Return QueryOnly
         End Get
     End Property
 
-    Friend ReadOnly Property IsImportMode() As Boolean
+    Friend ReadOnly Property CanExport() As Boolean
         Get
             Return _canExport
         End Get
     End Property
 
-    Friend ReadOnly Property IsExportMode() As Boolean
+    Friend ReadOnly Property CanDeleteDetail() As Boolean
         Get
             Return _canDeleteDetail
         End Get
@@ -500,7 +500,7 @@ Partial Friend Class CaseBook
         End Get
     End Property
 
-    Friend ReadOnly Property IsRuleReady() As Boolean
+    Friend ReadOnly Property HasNoClearField() As Boolean
         Get
             Return _hasNoClearField
         End Get
@@ -664,7 +664,7 @@ Partial Friend Class CaseBook
 
     Public Sub New(ByVal bookName As String, ByVal xlOper As xlOperator, ByVal filePath As String, ByVal rtTableSet As ESRtTables)
         MyBase.New(CESEnum_BookType.BkCase)
-        MyBase.__naba984f2bf2c9ddfe69d44d4(bookName, xlOper)
+        MyBase.BindCcVvCell(bookName, xlOper)
         RtTables = rtTableSet
         Path = filePath
         _isDefaultSaved = True

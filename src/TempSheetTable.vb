@@ -123,9 +123,9 @@ Friend Class TempSheetTable
             m_isActive = Value
         End Set
     End Property
-    Public Overrides Sub __naba984f2bf2c9ddfe69d44d4(ByVal rtIdlist As String, ByVal op As xlOperator)
+    Public Overrides Sub BindCcVvCell(ByVal rtIdlist As String, ByVal op As xlOperator)
         ' RtTables is reloaded only after the base call finishes.
-        MyBase.__naba984f2bf2c9ddfe69d44d4(rtIdlist, op)
+        MyBase.BindCcVvCell(rtIdlist, op)
         LoadRtTables()
     End Sub
     Private Sub LoadRtTables()
@@ -211,6 +211,7 @@ Friend Class TempSheetTable
             [Operator].RemoveDtNames()
             rtCount = RtTables.Count
             objDtRepo = New ESRtTableRepo
+            objDtRepo.Connect(SharedState.ConnectionState, "", "")
             For i = 0 To rtCount - 1
                 objTemp = RtTables.Item(i)
                 If Not objDtRepo.ValidFldsRng(objTemp) Then
@@ -358,7 +359,7 @@ Friend Class TempSheetTable
                         ifExists = True
                     ElseIf Not PropExpExists(objPrpAnc, prps.Sh, PrinterFormHelpers.PropNames(23)) Then
                         ifExists = True
-                    ElseIf CType(prps.PropValue1, Integer) > 41 Then 'custom paper type
+                    ElseIf CType(bps, Integer) > 41 Then 'custom paper type
                         If PrinterFormHelpers.PaperNames.Count < CType(bps, Integer) Then
                             ifExists = False
                         Else
@@ -391,12 +392,12 @@ Friend Class TempSheetTable
 
                         prps.Reset()
                         prps.PropName = PrinterFormHelpers.PropNames(15)
-                        prps.PropValue1 = PrinterFormHelpers.PaperSizes(CType(bps, Integer) - 1).bja
+                        prps.PropValue1 = PrinterFormHelpers.PaperSizes(CType(bps, Integer) - 1).Width
                         Call ReportHelpers.SaveSheetProp(objPrpAnc, prps)
 
                         prps.Reset()
                         prps.PropName = PrinterFormHelpers.PropNames(16)
-                        prps.PropValue1 = PrinterFormHelpers.PaperSizes(CType(bps, Integer) - 1).bjb
+                        prps.PropValue1 = PrinterFormHelpers.PaperSizes(CType(bps, Integer) - 1).Height
                         Call ReportHelpers.SaveSheetProp(objPrpAnc, prps)
                     End If
                 End If

@@ -185,12 +185,12 @@ Public Class XlTable
     ' index: 索引，用来获取字段（行标）
     ' 这个用字段代号获取,
     '
-    Default Public ReadOnly Property Fld(ByVal index) As XlField
+    Default Public ReadOnly Property Item(ByVal index) As XlField
         Get
             ' A missing key or out-of-range position returns Nothing instead of raising. A string
             ' index looks up the field's LocalName, a number the 1-based position.
             On Error Resume Next
-            Fld = m_oCFlds.Item(index)
+            Item = m_oCFlds.Item(index)
         End Get
     End Property
     ' 是不是跨域表格

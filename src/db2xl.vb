@@ -45,7 +45,7 @@ Partial Friend Class CaseBook
                 ' Comma-separated ids of tables that now have a bulk table; the second loop writes
                 ' only these.
                 ESClient10.PubFunc.AppItemToList(CStr(oTable.Id), strTableIdOfBigData, ",", False)
-            ElseIf oTable.Style = CESEnum_TabStyle.detail OrElse oTable.Style = CESEnum_TabStyle.detailSum Then
+            ElseIf oTable.Style = CESEnum_TabStyle.byRow OrElse oTable.Style = CESEnum_TabStyle.byCol Then
                 ' The table is looked up in _tables by id; a missing entry counts as skip.
                 If ShouldSkipTable(Tables.ItemById(oTable.Id)) Then Continue For
 
@@ -251,7 +251,7 @@ Partial Friend Class CaseBook
             If oTable.Style = CESEnum_TabStyle.cross Then
                 rtRepo.RemoveBigCrossTable(oTable)
 
-            ElseIf oTable.Style = CESEnum_TabStyle.detail OrElse oTable.Style = CESEnum_TabStyle.detailSum Then
+            ElseIf oTable.Style = CESEnum_TabStyle.byRow OrElse oTable.Style = CESEnum_TabStyle.byCol Then
                 rtRepo.RemoveBigDetailTable(oTable)
             End If
         Next i
@@ -263,7 +263,7 @@ Partial Friend Class CaseBook
         Dim RowNum As Integer
         Dim filePath As String = ""
         If [Operator].PastePicFromClipboard(filePath, RowNum, ColNum, PicIndex) Then
-            Me.AddPic(filePath, RowNum, ColNum, PicIndex, ActiveField.FileSizeLimit, ActiveField.AutoCompress)
+            Me.AddPic(filePath, PicIndex, RowNum, ColNum, ActiveField.FileSizeLimit, ActiveField.AutoCompress)
         End If
     End Sub
 

@@ -213,6 +213,7 @@ Namespace ESIntefaces
     Public Class cRuleAgent
         Inherits ESRepo
         Private m_rules As New cRules
+        Private m_pending As New List(Of cRuleBase)
         Private m_kk As String = ""
 
         Public Overloads Sub Connect(ByVal cs As CESTypeConnState, ByVal p2 As String, ByVal ConnectionString As String)
@@ -228,25 +229,82 @@ Namespace ESIntefaces
             Dim repo As New cRuleBaseRepo
             repo.Connect(ConnState)
             Dim found = repo.GetAll(New CESType_FilterRule With {.Ids = ids})
-            If found Is Nothing Then SetError(repo) Else m_rules.AddRange(found.ToArray())
+            If found Is Nothing Then SetError(repo) : Exit Sub
+            For Each r In found.ToArray()
+                AppendRuleObj(If(m_rules.ContainsKey(CStr(r.RuleId)), m_rules.Item(CStr(r.RuleId)), r))
+            Next
         End Sub
+        ''' <summary>Adds the rule and puts it once in the queue of rules waiting to run.</summary>
         Public Sub AppendRuleObj(ByVal rule As cRuleBase, Optional ByVal p2 As Boolean = True)
             If Not m_rules.ContainsKey(CStr(rule.RuleId)) Then m_rules.Add(rule.RuleId, rule)
+            If Not m_pending.Exists(Function(r) r.RuleId = rule.RuleId) Then m_pending.Add(rule)
         End Sub
+        ''' <summary>Takes the waiting rule that applies first (AppOrder), or Nothing when none waits.</summary>
+        Public Function NextRule() As cRuleBase
+            If m_pending.Count = 0 Then Return Nothing
+            NextRule = m_pending.OrderBy(Function(r) r.AppOrder).First()
+            m_pending.Remove(NextRule)
+        End Function
+        ''' <summary>
+        ''' Runs a query rule: its Spec, a select over the case's local database (@kk: the case key), gives the rows
+        ''' of its destination table: a simple table (style 1) takes the first row's fields, the others get the rows as
+        ''' the case's records 1..n. Returns the number of rows written, or -1 (ErrDescription).
+        ''' </summary>
+        Public Function ApplyRule(ByVal rule As cRuleQry) As Integer
+            Try
+                Dim n As Integer = 0, cols As New List(Of String), isRec As Boolean
+                Using rs = Dba.ExecQuery("select count(*) from ESRtTable where 'T'||Id=? and Style=1", SqliteAccessor.Params(rule.DestTabLocalName))
+                    isRec = CInt(rs.fields(0)) = 0
+                End Using
+                Using rs = ApplySimple(rule.Spec, 0, 0, "", "", rule.RtId, m_kk, Nothing)
+                    For i = 0 To rs.fieldCount - 1
+                        If Not String.Equals(rs.fieldName(i), "rn", StringComparison.OrdinalIgnoreCase) Then cols.Add(rs.fieldName(i))
+                    Next
+                    If isRec Then Dba.ExecSql("delete from " & rule.DestTabLocalName & " where kk=?", SqliteAccessor.Params(m_kk))
+                    While Not rs.eof AndAlso (isRec OrElse n = 0)
+                        n += 1
+                        Dim vals As New List(Of Object)(cols.Select(Function(c) rs.fields(c)))
+                        If isRec Then
+                            vals.InsertRange(0, {m_kk, n})
+                            Dba.ExecSql("insert into " & rule.DestTabLocalName & "(kk,rn," & String.Join(",", cols) & ") values(" &
+                                String.Join(",", vals.Select(Function(v) "?")) & ")", SqliteAccessor.Params(vals.ToArray()))
+                        Else
+                            vals.Add(m_kk)
+                            Dba.ExecSql("update " & rule.DestTabLocalName & " set " & String.Join(",", cols.Select(Function(c) c & "=?")) &
+                                " where kk=?", SqliteAccessor.Params(vals.ToArray()))
+                        End If
+                        rs.MoveNext()
+                    End While
+                End Using
+                Return n
+            Catch ex As Exception
+                SetError(ex)
+                Return -1
+            End Try
+        End Function
         Public ReadOnly Property IsEmpty As Boolean
             Get
                 Return m_rules.Count = 0
             End Get
         End Property
-        ''' <summary>The tables and fields a spec reads (T(id).F(id)), as the rtts list the case saves before asking.</summary>
+        ''' <summary>
+        ''' The tables and fields a spec reads (T(id).F(id)), as the rtts list the case saves before asking: a simple
+        ''' table lists them in fid ("table|field,..."), other tables as f children.
+        ''' </summary>
         Public Function getRepVar(ByVal spec As Object) As String
             Dim tabs As New Dictionary(Of String, List(Of String))
             For Each m As Match In Regex.Matches(CStr(If(spec, "")), "\bT(\d+)\.F(\d+)\b")
                 If Not tabs.ContainsKey(m.Groups(1).Value) Then tabs(m.Groups(1).Value) = New List(Of String)
                 If Not tabs(m.Groups(1).Value).Contains(m.Groups(2).Value) Then tabs(m.Groups(1).Value).Add(m.Groups(2).Value)
             Next
-            Return "<rtts>" & String.Join("", tabs.Select(Function(t) "<t id=""" & t.Key & """ name=""T" & t.Key & """>" &
-                String.Join("", t.Value.Select(Function(f) "<f id=""" & f & """ name=""F" & f & """/>")) & "</t>")) & "</rtts>"
+            Return "<rtts>" & String.Join("", tabs.Select(Function(t) If(IsSimple(t.Key),
+                "<t id=""" & t.Key & """ name=""T" & t.Key & """ fid=""" & String.Join(",", t.Value.Select(Function(f) t.Key & "|" & f)) & """/>",
+                "<t id=""" & t.Key & """ name=""T" & t.Key & """>" & String.Join("", t.Value.Select(Function(f) "<f id=""" & f & """ name=""F" & f & """/>")) & "</t>"))) & "</rtts>"
+        End Function
+        Private Function IsSimple(ByVal tableId As String) As Boolean
+            Using rs = Dba.ExecQuery("select count(*) from ESRtTable where Id=? and Style=1", SqliteAccessor.Params(tableId))
+                Return CInt(rs.fields(0)) > 0
+            End Using
         End Function
         ''' <summary>Runs the spec on the case's local database (@kk: the case key).</summary>
         Public Function ApplySimple(ByVal spec As String, ByVal p2 As Integer, ByVal p3 As Integer, ByVal p4 As String, ByVal p5 As String, ByVal rtId As String, ByVal kk As String, ByVal p8 As Object, Optional ByVal distinct As Boolean = False) As IESRecordset
