@@ -214,9 +214,9 @@ Namespace Microsoft.Office.Interop.Excel
         End Sub
         Private ReadOnly _own As New Dictionary(Of String, Object)
         Protected Overrides Function G(<CallerMemberName> Optional k As String = "") As Object
-            If Rng Is Nothing Then Return If(_own.ContainsKey(k), _own(k), Worksheet.DefaultFmt(k))
+            If Rng Is Nothing Then Return If(_own.ContainsKey(k), _own(k), Worksheet.DefaultOf(k))
             Dim t = Targets().FirstOrDefault()
-            Return If(t.Item1 Is Nothing, Worksheet.DefaultFmt(k), t.Item1.GetFmt("B" & t.Item2 & "." & k))
+            Return If(t.Item1 Is Nothing, Worksheet.DefaultOf(k), t.Item1.GetFmt("B" & t.Item2 & "." & k))
         End Function
         Protected Overrides Sub S(v As Object, <CallerMemberName> Optional k As String = "")
             If Rng Is Nothing Then _own(k) = v : Return

@@ -44,7 +44,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Property
         Public ReadOnly Property ActiveSheet As Object
             Get
-                Return If(Sheets.List.Count = 0, Nothing, Sheets.List(Math.Min(ActiveSheetIndex, Sheets.List.Count) - 1))
+                Return If(ActiveSheetIndex < 1 OrElse ActiveSheetIndex > Sheets.List.Count, Nothing, Sheets.List(ActiveSheetIndex - 1))
             End Get
         End Property
         Public ReadOnly Property Names As Names
@@ -390,13 +390,14 @@ Namespace Microsoft.Office.Interop.Excel
             Next
             ActiveSheetIndex = wb.ActiveSheetIndex + 1
             Shapes.ReadPictures(wb, Me)
+            CalcDirty = HasFormulas
             Saved = True
         End Sub
 
         Private Shared Sub ReadStyle(wb As IWorkbook, s As Worksheet, r As Integer, c As Integer, st As ICellStyle)
             If st Is Nothing Then Return
             Dim put = Sub(k As String, v As Object)
-                          If Not Equals(Worksheet.DefaultFmt(k), v) Then s.SetCellFmt(r, c, k, v)
+                          If Not Equals(Worksheet.DefaultOf(k), v) Then s.SetCellFmt(r, c, k, v)
                       End Sub
             put("NumberFormat", st.GetDataFormatString())
             put("Locked", st.IsLocked) : put("FormulaHidden", st.IsHidden) : put("WrapText", st.WrapText)
@@ -441,7 +442,7 @@ Namespace Microsoft.Office.Interop.Excel
             List.Insert(at, sh)
             _book.Saved = False
             If _book.App.Active Is _book Then
-                _book.ActiveSheetIndex = -1
+                _book.ActiveSheetIndex = 0
                 sh.Activate()
             Else
                 _book.ActiveSheetIndex = sh.Index

@@ -397,6 +397,10 @@ Namespace Microsoft.Office.Interop.Excel
             If RowFmt.TryGetValue(r, d) AndAlso d.TryGetValue(k, v) Then Return v
             If ColFmt.TryGetValue(c, d) AndAlso d.TryGetValue(k, v) Then Return v
             If SheetFmt.TryGetValue(k, v) Then Return v
+            Return DefaultOf(k)
+        End Function
+        Friend Shared Function DefaultOf(k As String) As Object
+            Dim v As Object = Nothing
             If DefaultFmt.TryGetValue(k, v) Then Return v
             Return DefaultFmt(k.Substring(k.LastIndexOf("."c) + 1))
         End Function
