@@ -577,6 +577,23 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
+        ' ---- comments ----
+        Public Function AddComment(Optional Text As Object = Nothing) As Comment
+            If Comment IsNot Nothing Then Throw Application.Err1004("AddComment method of Range class failed")
+            Sheet.Cell(R.R1, R.C1, True).Note = CStr(If(Worksheet.Opt(Text, ""), ""))
+            Return Comment
+        End Function
+        Public ReadOnly Property Comment As Comment
+            Get
+                Return If(Sheet.Cell(R.R1, R.C1)?.Note Is Nothing, Nothing, New Comment With {.Cell = Sub1(R.R1, R.C1, R.R1, R.C1)})
+            End Get
+        End Property
+        Public Sub ClearComments()
+            For Each rc In Rects
+                For Each k In Sheet.CellsIn(rc) : Sheet.Store(k).Note = Nothing : Next
+            Next
+        End Sub
+
         ' ---- rows, columns and sizes ----
         Private ReadOnly Property WholeRows As Boolean
             Get

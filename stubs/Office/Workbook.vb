@@ -257,6 +257,7 @@ Namespace Microsoft.Office.Interop.Excel
             Dim made As New Dictionary(Of String, ICellStyle)
             For Each s In Sheets.List
                 Dim ns = wb.CreateSheet(s.Name)
+                Dim dp = If(styles AndAlso (s.Shapes.Count > 0 OrElse s.Store.Values.Any(Function(x) x.Note IsNot Nothing)), ns.CreateDrawingPatriarch(), Nothing)
                 If s.Visible <> XlSheetVisibility.xlSheetVisible Then wb.SetSheetHidden(wb.GetSheetIndex(ns), If(s.Visible = XlSheetVisibility.xlSheetHidden, SheetState.Hidden, SheetState.VeryHidden))
                 For Each p In s.Store.OrderBy(Function(x) x.Key)
                     Dim r = Worksheet.RowOf(p.Key) - 1, x = p.Value
@@ -281,6 +282,12 @@ Namespace Microsoft.Office.Interop.Excel
                         End If
                     End If
                     If styles AndAlso x.Fmt IsNot Nothing AndAlso x.Fmt.Count > 0 Then c.CellStyle = StyleFor(wb, s, Worksheet.RowOf(p.Key), Worksheet.ColOf(p.Key), x.Fmt, made)
+                    If styles AndAlso x.Note IsNot Nothing Then
+                        Dim a = wb.GetCreationHelper().CreateClientAnchor()
+                        a.Col1 = c.ColumnIndex + 1 : a.Row1 = r : a.Col2 = c.ColumnIndex + 3 : a.Row2 = r + 3
+                        c.CellComment = dp.CreateCellComment(a)
+                        c.CellComment.String = wb.GetCreationHelper().CreateRichTextString(x.Note)
+                    End If
                     Dim h = s.Hyperlinks.List.FirstOrDefault(Function(l) l.Shape Is Nothing AndAlso Worksheet.Key(l.Row, l.Col) = p.Key)
                     If styles AndAlso h IsNot Nothing Then
                         Dim link = wb.GetCreationHelper().CreateHyperlink(If(h.Address = "", HyperlinkType.Document, If(h.Address Like "*://*" OrElse h.Address Like "mailto:*", HyperlinkType.Url, HyperlinkType.File)))
@@ -297,6 +304,12 @@ Namespace Microsoft.Office.Interop.Excel
                 Next
                 For Each cw In s.ColWidths : ns.SetColumnWidth(cw.Key - 1, CInt(Math.Min(cw.Value, 255) * 256)) : Next
                 For Each hc In s.HiddenCols : ns.SetColumnHidden(hc - 1, True) : Next
+                For Each p In s.Shapes.List.Where(Function(x) x.PictureData IsNot Nothing)
+                    Dim kind = If(p.PictureData(0) = &H89, PictureType.PNG, If(p.PictureData(0) = &HFF, PictureType.JPEG, If(p.PictureData(0) = AscW("B"c), PictureType.BMP, PictureType.PNG)))
+                    Dim a = wb.GetCreationHelper().CreateClientAnchor(), tl = p.TopLeftCell, br = p.BottomRightCell
+                    a.Col1 = tl.Column - 1 : a.Row1 = tl.Row - 1 : a.Col2 = br.Column : a.Row2 = br.Row
+                    dp.CreatePicture(a, wb.AddPicture(p.PictureData, kind))
+                Next
                 If s.ProtectContents Then ns.ProtectSheet(If(s.Password, ""))
             Next
             For Each n In AllNames
@@ -367,6 +380,7 @@ Namespace Microsoft.Office.Interop.Excel
                             Case CellType.Error : x.Value = -2146828288 + 2000 + CInt(c.ErrorCellValue)
                         End Select
                         If c.CellType = CellType.Formula Then x.Formula = "=" & c.CellFormula
+                        x.Note = c.CellComment?.String?.String
                         Dim r = row.RowNum + 1, col = c.ColumnIndex + 1
                         s.Store(Worksheet.Key(r, col)) = x
                         ReadStyle(wb, s, r, col, c.CellStyle)

@@ -15,6 +15,7 @@ Namespace Microsoft.Office.Interop.Excel
         Public Value As Object
         Public Formula As String
         Public Prefix As String = ""
+        Public Note As String
         Public Fmt As Dictionary(Of String, Object)
     End Class
 
@@ -81,6 +82,12 @@ Namespace Microsoft.Office.Interop.Excel
         ''' <summary>The picture file set as the sheet's background.</summary>
         Public Property BackgroundPicture As String
         Friend ReadOnly Charts As ChartObjects
+        ''' <summary>The cell comments of the sheet, in row order.</summary>
+        Public ReadOnly Property Comments As IEnumerable(Of Comment)
+            Get
+                Return Store.Where(Function(p) p.Value.Note IsNot Nothing).OrderBy(Function(p) p.Key).Select(Function(p) New Comment With {.Cell = Cells(RowOf(p.Key), ColOf(p.Key))}).ToList()
+            End Get
+        End Property
 
         Friend Sub New(book As Workbook, name As String)
             Me.Book = book : _name = name : CodeName = name
@@ -333,7 +340,7 @@ Namespace Microsoft.Office.Interop.Excel
                 Dim x0 = Cell(r, c)
                 If x0 IsNot Nothing Then
                     x0.Value = Nothing : x0.Formula = Nothing : x0.Prefix = ""
-                    If x0.Fmt Is Nothing Then Store.Remove(Key(r, c))
+                    If x0.Fmt Is Nothing AndAlso x0.Note Is Nothing Then Store.Remove(Key(r, c))
                 End If
                 Return
             End If
@@ -370,7 +377,7 @@ Namespace Microsoft.Office.Interop.Excel
                 Case Else
                     x.Value = v.ToString()
             End Select
-            If Book.HasFormulas Then Book.CalcDirty = True
+            Book.CalcDirty = True
         End Sub
 
         ' ---- formats: a cell's own, else its row's, its column's, the sheet's, else Excel's default ----
@@ -567,5 +574,23 @@ Namespace Microsoft.Office.Interop.Excel
 
     Public Class AutoFilter
         Public Property Range As Range
+    End Class
+
+    ''' <summary>A cell's comment (note).</summary>
+    Public Class Comment
+        Friend Cell As Range
+        Public ReadOnly Property Parent As Range
+            Get
+                Return Cell
+            End Get
+        End Property
+        Public Function Text(Optional NewText As Object = Nothing, Optional Start As Object = Nothing, Optional Overwrite As Object = Nothing) As String
+            Dim x = Cell.Sheet.Cell(Cell.Row, Cell.Column, True)
+            If NewText IsNot Nothing AndAlso Not TypeOf NewText Is System.Reflection.Missing Then x.Note = CStr(NewText)
+            Return x.Note
+        End Function
+        Public Sub Delete()
+            Cell.Sheet.Cell(Cell.Row, Cell.Column).Note = Nothing
+        End Sub
     End Class
 End Namespace
