@@ -157,21 +157,31 @@ Namespace CLDBCommon
     ''' <summary>
     ''' Runs SQL on one SQLite file. A local case database opens with the server store attached, so the
     ''' template's metadata in the store is visible to the case's SQL by its plain table and view names.
+    ''' An accessor opened on a file while another one holds a transaction there works on that one's
+    ''' connection, inside its transaction, as the library's accessors of one process share a database.
     ''' </summary>
     Public Class SqliteAccessor
         Implements IDBAccessor, CoDBCommonLib_x64.IDBAccessor, IDisposable
+        Private Shared ReadOnly InTransaction As New Dictionary(Of String, SqliteConnection)
         Private ReadOnly m_conn As SqliteConnection
+        Private ReadOnly m_file As String
+        Private ReadOnly m_shared As Boolean
         Private m_inTrans As Boolean
         Private m_affected As Integer
 
         Public Sub New(ByVal file As String, Optional ByVal attachStore As Boolean = False)
+            m_file = IO.Path.GetFullPath(file)
+            SyncLock InTransaction
+                m_shared = InTransaction.TryGetValue(m_file, m_conn)
+            End SyncLock
+            If m_shared Then Exit Sub
             m_conn = New SqliteConnection("Data Source=" & file)
             m_conn.Open()
             If attachStore Then ExecSql("attach database ? as es", Params(ESIntefaces.DBHelper.StorePath))
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            m_conn.Dispose()
+            If Not m_shared Then m_conn.Dispose()
         End Sub
 
         ''' <summary>One parameter record of the values given, in order.</summary>
@@ -218,16 +228,26 @@ Namespace CLDBCommon
             End Get
         End Property
         Public Sub BeginTrans() Implements IDBAccessor.BeginTrans
-            If Not m_inTrans Then Command("begin", Nothing).ExecuteNonQuery()
+            If m_inTrans OrElse m_shared Then Exit Sub
+            Command("begin", Nothing).ExecuteNonQuery()
             m_inTrans = True
+            SyncLock InTransaction
+                InTransaction(m_file) = m_conn
+            End SyncLock
         End Sub
         Public Sub CommitTrans() Implements IDBAccessor.CommitTrans, CoDBCommonLib_x64.IDBAccessor.CommitTrans
-            If m_inTrans Then Command("commit", Nothing).ExecuteNonQuery()
-            m_inTrans = False
+            EndTrans("commit")
         End Sub
         Public Sub RollbackTrans() Implements IDBAccessor.RollbackTrans
-            If m_inTrans Then Command("rollback", Nothing).ExecuteNonQuery()
+            EndTrans("rollback")
+        End Sub
+        Private Sub EndTrans(ByVal sql As String)
+            If Not m_inTrans Then Exit Sub
+            Command(sql, Nothing).ExecuteNonQuery()
             m_inTrans = False
+            SyncLock InTransaction
+                InTransaction.Remove(m_file)
+            End SyncLock
         End Sub
 
         Public Function ExecQuery(ByVal sql As String, ByVal params As cESParams, Optional ByVal p3 As Object = Nothing) As IESRecordset Implements IDBAccessor.ExecQuery

@@ -232,7 +232,8 @@ Namespace ESIntefaces
         Public Property Names As String = ""
         Public Property Op As String = ""
         Public Property rtIds As String = ""
-        Public Property RuleType As Integer = -1
+        ''' <summary>Rule types wanted, a comma list ("" for any).</summary>
+        Public Property RuleType As String = ""
         Public Property SuperRuleType As Integer = -1
         Public Property wftId As Integer
         Public Property ContainDisabled As Boolean

@@ -265,7 +265,7 @@ Namespace ESIntefaces
         End Property
         Protected Function Rules(Of L As {IESList, New})(ByVal filter As CESType_FilterRule) As L
             Dim w = InList("RuleId", filter.Ids) & " and " & InList("RtId", filter.rtIds) & " and " & InList("RuleName", filter.Names) &
-                " and (?='' or RuleKind=?) and (?<0 or RuleType=?) and (?<0 or SuperRuleType=?) and Op like ? and (?=1 or Disabled=0)" &
+                " and (?='' or RuleKind=?) and (?='' or ','||?||',' like '%,'||RuleType||',%') and (?<0 or SuperRuleType=?) and Op like ? and (?=1 or Disabled=0)" &
                 " and (?=0 or RuleId in (select ruleId from ES_WftRules where tid=?))"
             Return Fill(Of L)("cRule", w, "AppOrder, RuleId", {Kind, Kind, filter.RuleType, filter.RuleType, filter.SuperRuleType, filter.SuperRuleType,
                 "%" & filter.Op & "%", If(filter.ContainDisabled, 1, 0), filter.wftId, filter.wftId})
