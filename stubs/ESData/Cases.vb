@@ -1,21 +1,21 @@
 ' Stands in for the maker's case services (ESIntefaces): the local case database, the server's file store
 ' (ESCasePic, PictureSource: SharedState.ServerManager) and rule evaluation (cRuleAgent).
-' A case's local database is the SQLite file case.db in the case's work folder, DBHelper.GetKKWkDir(cs, kk).
+' The cases of a session share one local database, the SQLite file case.db in the session's work folder
+' (DBHelper.GetKKWkDir(cs, "")); a case's rows there are keyed by its kk. The store registers each case
+' (es_case) and keeps template and case workbooks in its files (es_file kind "tmp" by RtId, "case" by kk).
 Imports System.IO
 Imports System.Text.RegularExpressions
 
 Namespace ESIntefaces
     Public Module CaseStore
         ''' <summary>
-        ''' Makes the local database of case kk of template rtId in the case's work folder and returns its path
-        ''' (the ConnectionString of the case): the case tables (case_pic, case_link, case_dd ...), one data table
+        ''' Readies case kk of template rtId in the session's local database and returns its path (the
+        ''' ConnectionString of the case): the case tables (case_pic, case_link, case_dd ...), one data table
         ''' per template table (T(id), or T(id)_0.._2 for a cross table: kk, rn, cn, mark, F(field id)...), and
         ''' the case's saved rows copied from the store.
         ''' </summary>
         Public Function OpenCaseDb(ByVal cs As CESTypeConnState, ByVal kk As String, ByVal rtId As String) As String
-            Dim dir = DBHelper.GetKKWkDir(cs, kk)
-            Directory.CreateDirectory(dir)
-            Dim file = Path.Combine(dir, "case.db")
+            Dim file = LocalDbPath(cs)
             Dim repo As New ESRtTableRepo
             repo.Connect(cs)
             Dim tables = repo.GetAll(rtId)
@@ -38,7 +38,7 @@ Namespace ESIntefaces
             repo.Connect(cs)
             Dim tables = repo.GetAll(rtId)
             If tables Is Nothing Then Throw New Exception(repo.ErrDescription)
-            Using dba = DBHelper.CreateDba2Local(Path.Combine(DBHelper.GetKKWkDir(cs, kk), "case.db"))
+            Using dba = DBHelper.CreateDba2Local(LocalDbPath(cs))
                 dba.BeginTrans()
                 For Each ddl In CaseTables(tables)
                     Dim name = ddl.Substring(0, ddl.IndexOf("("c))
@@ -47,6 +47,50 @@ Namespace ESIntefaces
                     dba.ExecSql("insert into es." & name & " select * from main." & name & " where kk=?", SqliteAccessor.Params(kk))
                 Next
                 dba.CommitTrans()
+            End Using
+        End Sub
+
+        ''' <summary>The session's local database (made with its folder when missing).</summary>
+        Public Function LocalDbPath(ByVal cs As CESTypeConnState) As String
+            Dim dir = DBHelper.GetKKWkDir(cs, "")
+            Directory.CreateDirectory(dir)
+            Return Path.Combine(dir, "case.db")
+        End Function
+
+        ''' <summary>Registers a new case of template rtId for the signed-in user; returns its key kk.</summary>
+        Public Function NewCaseKey(ByVal cs As CESTypeConnState, ByVal rtId As String) As String
+            Dim kk = "RC" & DBHelper.GetSysId(cs, CESEnum_SysId.CaseKey, 1, "")
+            Using dba = DBHelper.CreateDba(cs)
+                dba.ExecSql("insert into es_case(kk, rtId, userId) values(?, ?, ?)", SqliteAccessor.Params(kk, rtId, cs.loginInfo.userId))
+            End Using
+            Return kk
+        End Function
+        ''' <summary>The template of case kk; an error when the store has no such case.</summary>
+        Public Function GetCaseRtId(ByVal cs As CESTypeConnState, ByVal kk As String) As String
+            Using dba = DBHelper.CreateDba(cs)
+                Using rs = dba.ExecQuery("select rtId from es_case where kk=?", SqliteAccessor.Params(kk))
+                    If rs.eof Then Throw New ESCustomedException("case " & kk & " is not in the store", -1)
+                    Return CStr(rs(0))
+                End Using
+            End Using
+        End Function
+        ''' <summary>Copies the stored workbook of a template ("tmp", key RtId) or a case ("case", key kk) into dir; "" when there is none.</summary>
+        Public Function BookToLocal(ByVal cs As CESTypeConnState, ByVal kind As String, ByVal key As String, ByVal dir As String) As String
+            Using dba = DBHelper.CreateDba(cs)
+                Using rs = dba.ExecQuery("select no from es_file where kind=? and kk=?", SqliteAccessor.Params(kind, key))
+                    If rs.eof Then Return ""
+                    Return ESCasePic.FileToLocal(dba, CStr(rs(0)), dir)
+                End Using
+            End Using
+        End Function
+        ''' <summary>Keeps file in the store's files as the workbook of a template ("tmp", key RtId) or a case ("case", key kk), replacing the last one.</summary>
+        Public Sub SaveBook(ByVal cs As CESTypeConnState, ByVal kind As String, ByVal key As String, ByVal file As String)
+            Dim no = kind & "_" & key
+            Dim rel = Path.Combine(kind, key & Path.GetExtension(file))
+            Directory.CreateDirectory(Path.Combine(DBHelper.FileStore, kind))
+            System.IO.File.Copy(file, Path.Combine(DBHelper.FileStore, rel), True)
+            Using dba = DBHelper.CreateDba(cs)
+                dba.ExecSql("insert or replace into es_file(no, kk, kind, name, path) values(?, ?, ?, ?, ?)", SqliteAccessor.Params(no, key, kind, Path.GetFileName(file), rel))
             End Using
         End Sub
 
@@ -114,7 +158,7 @@ Namespace ESIntefaces
         Public Sub Db2Local_(ByVal kind As Integer, ByVal kk As String, ByVal userName As String, ByVal p4 As String, ByVal no As String, Optional ByVal p6 As Boolean = True, Optional ByVal p7 As Boolean = False, Optional ByVal p8 As Boolean = True, Optional ByVal p9 As Boolean = False)
             Dim table = If(kind = 1, "case_pic", "case_link")
             Dim dir = DBHelper.GetKKWkDir(ConnState, kk)
-            Using local = DBHelper.CreateDba2Local(Path.Combine(dir, "case.db"))
+            Using local = DBHelper.CreateDba2Local(CaseStore.LocalDbPath(ConnState))
                 local.ExecSql("delete from main." & table & " where kk=? and no=?", SqliteAccessor.Params(kk, no))
                 local.ExecSql("insert into main." & table & " select * from es." & table & " where kk=? and no=?", SqliteAccessor.Params(kk, no))
                 local.ExecSql("update main." & table & " set path=? where kk=? and no=?", SqliteAccessor.Params(FileToLocal(local, no, dir), kk, no))
@@ -154,7 +198,7 @@ Namespace ESIntefaces
             Try
                 Reset()
                 result = ""
-                Using local = DBHelper.CreateDba2Local(Path.Combine(DBHelper.GetKKWkDir(ConnState, kk), "case.db"))
+                Using local = DBHelper.CreateDba2Local(CaseStore.LocalDbPath(ConnState))
                     For Each m As Match In Regex.Matches(sExpr, "T(\d+)(?:_\d+)?\.F(\d+)")
                         Dim fld = m.Groups(2).Value
                         local.ExecSql("insert or ignore into es.es_autoid(rtId, fldId, lastId) values(?, ?, 0)", SqliteAccessor.Params(rtId, fld))

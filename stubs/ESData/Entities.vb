@@ -287,7 +287,15 @@ Namespace ESIntefaces
         Public Property MaxTryTimes As Integer
         Public Property LockMinutes As Integer
     End Class
+    ''' <summary>A user's options: ribbon tab and security mode, Enter direction (0 right, 1 down), status bar
+    ''' text, formula bar, and the templates of the shortcut bar (comma list of RtId).</summary>
     Public Class CESType_UserOption
         Public Property UserId As Integer
+        Public Property TabVisible As Boolean = True
+        Public Property Security As Boolean
+        Public Property MoveDirect As Integer = 1
+        Public Property StatusBar As String = ""
+        Public Property HideEditBox As Boolean
+        Public Property ShortCuts As String = ""
     End Class
 End Namespace

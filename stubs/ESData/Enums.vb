@@ -157,6 +157,8 @@ Namespace ESIntefaces
     End Enum
     Public Enum CESEnum_SysId
         UpdStack = 1
+        CaseKey = 2
+        TmpKey = 3
     End Enum
     Public Enum CESEnum_ExportFileType
         xls = 0

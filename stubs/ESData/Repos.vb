@@ -46,6 +46,12 @@ Namespace ESIntefaces
         Public Function GetOne(ByVal userId As Object, Optional ByVal p2 As Object = Nothing, Optional ByVal p3 As Boolean = False, Optional ByVal p4 As Boolean = False, Optional ByVal p5 As Boolean = False, Optional ByVal p6 As Boolean = False, Optional ByVal p7 As Object = Nothing) As ESUser
             Return One(Of ESUser)("ESUser", "Id=?", userId)
         End Function
+        ''' <summary>The user's options (store table CESType_UserOption); the defaults when the user has none.</summary>
+        Public Function GetOption(ByVal userId As Integer) As CESType_UserOption
+            Dim found = Fill(Of ESList(Of CESType_UserOption))("CESType_UserOption", "UserId=?", "", {userId})
+            If found IsNot Nothing AndAlso found.Count > 0 Then Return found(0)
+            Return New CESType_UserOption With {.UserId = userId}
+        End Function
         ''' <summary>The designers of the user's organisation.</summary>
         Public Function GetAllDesigner(ByVal userId As Object, ByVal deptId As Integer, ByVal orgId As Integer) As ESUsers
             Return Fill(Of ESUsers)("ESUser", "IsDesigner=1 and OrgId=?", "Id", {orgId})

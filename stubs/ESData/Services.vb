@@ -48,6 +48,19 @@ Namespace ESIntefaces
         Public Function GetAllForDesigner(ByVal designerId As Integer, ParamArray flags() As Boolean) As cTmps
             Return Fill(Of cTmps)("cTmp", "DesignerId=0 or DesignerId=?", "Name", {designerId})
         End Function
+        ''' <summary>Registers a template (with a new RtId when it has none) and its default properties.</summary>
+        Public Function Add(ByVal t As cTmp) As Boolean
+            Try
+                Reset()
+                If t.RtId = "" Then t.RtId = "RT" & DBHelper.GetSysId(ConnState, CESEnum_SysId.TmpKey, 1, "")
+                Dba.ExecSql("insert into cTmp(RtId, Name, RtName, ClassId, DesignerId) values(?, ?, ?, ?, ?)", SqliteAccessor.Params(t.RtId, t.Name, t.RtName, t.ClassId, t.DesignerId))
+                Dba.ExecSql("insert or ignore into cTmpProp(RtId) values(?)", SqliteAccessor.Params(t.RtId))
+                Return True
+            Catch ex As Exception
+                SetError(ex)
+                Return False
+            End Try
+        End Function
         ''' <summary>The template's print layout (web XML), "" when it has none.</summary>
         Public Function GetCss(ByVal rtId As String, Optional ByVal p2 As Boolean = False) As String
             Try

@@ -52,6 +52,8 @@ create table if not exists es_file(no primary key,kk,kind,name,path);
 create table if not exists es_wftactor(fldId primary key,nextFldIds);
 create table if not exists es_formversion(formKey primary key,version);
 create table if not exists es_proc(name primary key,sql);
+create table if not exists CESType_UserOption(UserId primary key,TabVisible default 1,Security default 0,MoveDirect default 1,StatusBar default '',HideEditBox default 0,ShortCuts default '');
+create table if not exists es_case(kk primary key,rtId,userId default 0,wiId default '');
 create view if not exists ES_v_RTFS as select t.RtId as rtId,f.RttId as rttId,f.Id as rtfId,f.StdType as stdType,
   ifnull((select s.UseTypeOf2dBarcode from ESRtFldStd s where s.RtfId=f.Id),0) as useTypeOf2dBarcode,f.AutoIdGen as autoIdGen,
   t.Style as style,f.HeadMark as headmark,f.StdValRefresh as StdValRefresh,f.SheetId as sheetId,f.Rf as RF,f.Rt as RT,f.Cf as CF,f.Ct as CT,

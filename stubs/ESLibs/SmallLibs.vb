@@ -77,9 +77,12 @@ End Namespace
 
 Namespace ClESEng
     ''' <summary>
-    ''' An action bound to a template.
+    ''' An action bound to a template: its name (the shape that runs it) and the rules it runs (a comma list
+    ''' of rule names).
     ''' </summary>
     Public Class TmpAction
+        Public Property Name As String = ""
+        Public Property Ops As String = ""
     End Class
 End Namespace
 
