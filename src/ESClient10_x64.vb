@@ -133,7 +133,7 @@ Public Class ESClient10Operator
     End Sub
 
     Public Function InEditMode() As Boolean Implements IESClient10Operator.InEditMode
-        [Operator].InEditMode()
+        Return [Operator].InEditMode()
     End Function
 
     ''' <summary>

@@ -9,7 +9,7 @@ Partial Public Class xlOperator
     Inherits System.Runtime.InteropServices.StandardOleMarshalObject
     Implements IOperator
 
-    Public Sub BeforeMergePics(sh As Excel.Worksheet, rng As Excel.Range) Implements IOperator.BeforeMergePics
+    Public Sub BeforeMergePics(sh As Excel.Worksheet, rng As Excel.Range)
         If sh.Shapes.Count = 0 Then Return
         Dim r As Integer, c As Integer
         r = rng.Row : c = rng.Column
@@ -34,7 +34,7 @@ Partial Public Class xlOperator
             End If
         Next
     End Sub
-    Public Sub AfterMergePics(sh As Excel.Worksheet, rng As Excel.Range) Implements IOperator.AfterMergePics
+    Public Sub AfterMergePics(sh As Excel.Worksheet, rng As Excel.Range)
         If sh.Shapes.Count = 0 Then Return
         Dim r As Integer, c As Integer
         r = rng.Row : c = rng.Column
@@ -59,7 +59,7 @@ Partial Public Class xlOperator
             End If
         Next
     End Sub
-    Public Sub BeforeUnMergePics(sh As Excel.Worksheet, rng As Excel.Range) Implements IOperator.BeforeUnMergePics
+    Public Sub BeforeUnMergePics(sh As Excel.Worksheet, rng As Excel.Range)
         If sh.Shapes.Count = 0 Then Return
 
         Dim r As Integer, c As Integer
@@ -106,7 +106,7 @@ Partial Public Class xlOperator
             Next
         End If
     End Sub
-    Public Sub AfterUnMergePics(sh As Excel.Worksheet, rng As Excel.Range) Implements IOperator.AfterUnMergePics
+    Public Sub AfterUnMergePics(sh As Excel.Worksheet, rng As Excel.Range)
         If sh.Shapes.Count = 0 Then Return
         Dim r As Integer, c As Integer
         r = rng.Row : c = rng.Column
@@ -172,14 +172,14 @@ Partial Public Class xlOperator
         If Not onlySet Then ApplyCellFormat(_formatBackup, rng)
     End Sub
 
-    Public Sub GetStyleOfLinkCellOnFld(sheetId As Integer, r As Integer, c As Integer) Implements IOperator.GetStyleOfLinkCellOnFld
+    Public Sub GetStyleOfLinkCellOnFld(sheetId As Integer, r As Integer, c As Integer)
         Dim sh As Excel.Worksheet = ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets(sheetId)
         Dim rng As Excel.Range = sh.Cells(r, c)
         ' The style is kept in the single _formatBackup, and SetStyleOfLinkCellOnFld applies
         ' whatever was saved last, so each Get must come before its Set.
         SaveCellFormat(_formatBackup, rng)
     End Sub
-    Public Sub SetStyleOfLinkCellOnFld(sheetId As Integer, r1 As Integer, c1 As Integer, r2 As Integer, c2 As Integer) Implements IOperator.SetStyleOfLinkCellOnFld
+    Public Sub SetStyleOfLinkCellOnFld(sheetId As Integer, r1 As Integer, c1 As Integer, r2 As Integer, c2 As Integer)
         Dim sh As Excel.Worksheet = ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets(sheetId)
         Dim rng As Excel.Range = sh.Range(sh.Cells(r1, c1), sh.Cells(r2, c2))
         RestoreCellFormat(_formatBackup, rng)
@@ -332,7 +332,7 @@ Partial Public Class xlOperator
             _controlRegistry.Remove(s)
         Next
     End Sub
-    Public Sub CacheStyleOfFillPromptCellOnFld(fillPrompt As String, sheetId As Integer, r As Integer, c As Integer) Implements IOperator.CacheStyleOfFillPromptCellOnFld
+    Public Sub CacheStyleOfFillPromptCellOnFld(fillPrompt As String, sheetId As Integer, r As Integer, c As Integer)
         ' sheetId indexes the sheets of the active workbook, so the cell is read from whichever
         ' workbook is active at the time of the call.
         Dim sh As Excel.Worksheet = ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets(sheetId)

@@ -32,7 +32,7 @@ Partial Public Class xlOperator
 
 #Region "取消合并"
     Public Sub UnMerge(ByVal flag As Integer, ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer, _
-                       ByVal r2 As Integer, ByVal c2 As Integer, Optional ByVal isPicFld As Boolean = False)
+                       ByVal r2 As Integer, ByVal c2 As Integer, Optional ByVal isPicFld As Boolean = False) Implements IOperator.UnMerge
         Dim wks As Worksheet = Nothing
         Dim rng As Range = Nothing
         If sheetId <> 0 Then

@@ -51,7 +51,7 @@ Partial Public Class xlOperator
                                 If rcFlag = CESEnum_TabStyle.byRow Then
                                     shp.IncrementTop(CInt((DirectCast(c.Rows(fr & ":" & toR + step1), Range).Height)) * step1)
                                 Else
-                                    shp.IncrementLeft(CInt((DirectCast(c.Rows(fr & ":" & toR + step1), Range).Width)) * step1)
+                                    shp.IncrementLeft(CInt((DirectCast(c.Columns(fr & ":" & toR + step1), Range).Width)) * step1)
                                 End If
                                 If rng.MergeCells Then
                                     rng.MergeArea.ClearContents()
@@ -73,7 +73,7 @@ Partial Public Class xlOperator
     Public Function DeleteRC(ByVal rcFlag As CESEnum_TabStyle, ByVal shIdx As Integer, _
                              ByVal baseRc As Integer, ByRef num As Integer, ByVal topRC As Integer, ByVal bottomRC As Integer, ByVal StartRC As Integer, _
                              Optional ByRef bclearFstRow As Boolean = False, Optional ByRef bclearLstRow As Boolean = False, _
-                             Optional ByRef RCForCopytoFstRow As Integer = 0, Optional ByRef RCForCopytoLstRow As Integer = 0) As Boolean
+                             Optional ByRef RCForCopytoFstRow As Integer = 0, Optional ByRef RCForCopytoLstRow As Integer = 0) As Boolean Implements IOperator.DeleteRC
         Dim bBorder = False
 
         Dim newBottomRC As Integer
@@ -211,7 +211,7 @@ Partial Public Class xlOperator
     ''' <param name="arrFormat">字体信息</param>
     ''' <param name="num">符合条件的信息个数</param>
     Public Sub getFont(ByVal rcFlag As CESEnum_TabStyle, ByVal sheetId As Integer, _
-                       ByVal r1 As Integer, ByVal r2 As Integer, ByVal c1 As Integer, ByVal c2 As Integer, ByRef arrFormat(,) As Object, ByRef num As Integer)
+                       ByVal r1 As Integer, ByVal r2 As Integer, ByVal c1 As Integer, ByVal c2 As Integer, ByRef arrFormat(,) As Object, ByRef num As Integer) Implements IOperator.getFont
         Dim c As Worksheet
         Dim b As Boolean
         Dim len As Integer
@@ -296,14 +296,14 @@ Partial Public Class xlOperator
         OwnXmlDoc = Nothing
     End Sub
 
-    Public Function GetShapeXml(ByVal IsAll As Boolean) As String
+    Public Function GetShapeXml(ByVal IsAll As Boolean) As String Implements IOperator.GetShapeXml
         ' The cache is emptied before rebuilding, so ids from an earlier export no longer resolve.
         _cellCache.Clear()
         Dim shapeXml As String = OfficeAddInHelper.BuildShapeXml(IsAll, _cellCache)
         Return shapeXml
     End Function
 
-    Public Function GetShapeObject(ByVal id As String) As Object
+    Public Function GetShapeObject(ByVal id As String) As Object Implements IOperator.GetShapeObject
         If _cellCache.Count = 0 Then
             Return Nothing
         End If

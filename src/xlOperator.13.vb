@@ -221,10 +221,10 @@ Partial Public Class xlOperator
             Return b
         End If
     End Function
-    Public Sub SetTableValsCache(ByVal val As Object(,)) Implements IOperator.SetTableValsCache
+    Public Sub SetTableValsCache(ByVal val As Object(,))
         _cellValues = val
     End Sub
-    Public Sub ClearTableValsCache() Implements IOperator.ClearTableValsCache
+    Public Sub ClearTableValsCache()
         If _cellValues Is Nothing Then Exit Sub
         _cellValues = Nothing
     End Sub
@@ -436,19 +436,19 @@ Partial Public Class xlOperator
         '数字0的设置不作缓存，避免用户在同一页面修改为Null，但是0与Null不等效的情况
         If dt = 1 AndAlso CStr(v) = "0" Then Exit Sub
         Dim ByM As ExcelHost.CacheEntry
-        ByM.pt = SheetId
-        ByM.pr1 = r
-        ByM.pc1 = c
+        ByM.CellSheeId = SheetId
+        ByM.CellRow = r
+        ByM.CellCol = c
         ' Cached dates are stored as OLE date numbers; pvt holds the value already formatted for
         ' writing.
         If dt = ESFpCore_x64.CESEnum_EsApp.CES_Date AndAlso Microsoft.VisualBasic.Len(v) > 0 AndAlso ExcelFileUtils.IsDateValue(v) Then
             'v有可能会是日期非近似样式的，而不是OLEDate值
-            ByM.pv = CDate(v).ToOADate
+            ByM.CellOldFormula = CDate(v).ToOADate
         Else
-            ByM.pv = v
+            ByM.CellOldFormula = v
         End If
 
-        ByM.pvt = FormatCellValue(v, dt)
+        ByM.CellNewFormula = FormatCellValue(v, dt)
         _cellEntries.Add(ByM)
     End Sub
 

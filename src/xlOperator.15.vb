@@ -20,7 +20,7 @@ Partial Public Class xlOperator
     ''' <param name="t">数据XML描述</param>
     ''' <param name="d">[out]</param>
     ''' <returns></returns>
-    Public Function getData_rc(ByVal t As String, ByRef d As String) As Boolean
+    Public Function getData_rc(ByVal t As String, ByRef d As String) As Boolean Implements IOperator.getData_rc
         Dim w(,) As Object
         Dim bv() As String
 
@@ -223,7 +223,7 @@ Partial Public Class xlOperator
         getData_rc = True
     End Function
 
-    Public Function getData_x(ByVal t As String, ByRef d As String) As Boolean
+    Public Function getData_x(ByVal t As String, ByRef d As String) As Boolean Implements IOperator.getData_x
         Dim ivasTitleCol(4, 10) As Object
         Dim vBsTitleRow(4, 10) As Object
 
@@ -345,7 +345,7 @@ Partial Public Class xlOperator
             rwDrCount = ivRwDrE - ivRwDr + 1
             rwDrTitleColCount = ivCIxDrE - ivCIxDr + 1
 
-            xmlErColIx.SetAttribute("rn", rowCount)
+            xmlErColIx.SetAttribute("rn", rwDrCount * rwDrTitleColCount)
 
             xmlErColIx.SetAttribute("rn1", rwDrCount)
             xmlErColIx.SetAttribute("rn2", rwDrTitleColCount)
@@ -473,7 +473,7 @@ Partial Public Class xlOperator
 
     End Function
 
-    Public Sub GetCellSize(sheetId As Integer, r1 As Integer, c1 As Integer, ByRef width As Integer, ByRef height As Integer) Implements prjshared.Io.IOperator.GetCellSize
+    Public Sub GetCellSize(sheetId As Integer, r1 As Integer, c1 As Integer, ByRef width As Integer, ByRef height As Integer) Implements prjshared.Io.IOperator.GetCellSize, IOperator.GetCellSize
         Dim xlRg As Excel.Range
         Dim xlWs As Excel.Worksheet
 
@@ -499,7 +499,7 @@ Partial Public Class xlOperator
         binvoke.BeginInvoke(fileName, Nothing, Nothing)
     End Sub
 
-    Public Function setActivateWorkBook(ByVal fileName As String) As Boolean
+    Public Function setActivateWorkBook(ByVal fileName As String) As Boolean Implements IOperator.setActivateWorkBook
         Dim xlWb As Excel.Workbook
         ' With no workbook open ActiveWorkbook is Nothing, so this check must come before the name
         ' comparison.
@@ -551,7 +551,7 @@ Partial Public Class xlOperator
         If _isDisposed = False Then Return
         _isDisposed = False
     End Sub
-    Public Function GetPageBreaks(sheetId As Integer) As String Implements prjshared.Io.IOperator.GetPageBreaks
+    Public Function GetPageBreaks(sheetId As Integer) As String Implements prjshared.Io.IOperator.GetPageBreaks, IOperator.GetPageBreaks
         Dim hBreak As Excel.HPageBreak
         Dim sheet As Excel.Worksheet, str As String = ""
         ' OrElse keeps ActiveWorkbook from being read when no workbook is open.
@@ -596,7 +596,7 @@ Partial Public Class xlOperator
                 ' FormControlEvent. The name parameter changes only the Sub and module names.
                 strBuilder.Append("Sub " & name & "(ByVal sheetId As Integer, ByVal shapeName As String)" & vbCrLf)
                 strBuilder.Append("    Dim oAdd As Object" & vbCrLf)
-                strBuilder.Append("    Set oAdd = Application.COMAddIns(""ESClient10.Connect"").Object" & vbCrLf)
+                strBuilder.Append("    Set oAdd = Application.COMAddIns(""ESClient10.EsExcelAddIn"").Object" & vbCrLf)
                 strBuilder.Append("    oAdd.FormControlEvent sheetId, shapeName" & vbCrLf)
                 strBuilder.Append("    Set oAdd = Nothing" & vbCrLf)
                 strBuilder.Append("end Sub" & vbCrLf)

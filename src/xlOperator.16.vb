@@ -21,7 +21,7 @@ Partial Public Class xlOperator
     Public Sub MakeFormControl(sheetId As Integer, r1 As Integer, c1 As Integer, r2 As Integer, c2 As Integer, controlType As CESEnum_StdFormControlType, tabStyle As CESEnum_TabStyle, _
         data As String, _
         maxOfRow As Integer, _
-        enable As Boolean)
+        enable As Boolean) Implements IOperator.MakeFormControl
 
         Dim autoeventTemp As Boolean
         Try
@@ -93,7 +93,7 @@ Partial Public Class xlOperator
                 rowCount = 1
                 maxOfColumn = xcount
             Else
-                rowCount = CInt((xcount - 1) / maxOfRow + 1)
+                rowCount = (xcount - 1) \ maxOfRow + 1
 
                 maxOfColumn = maxOfRow
             End If

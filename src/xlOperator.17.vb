@@ -8,7 +8,7 @@ Partial Public Class xlOperator
 
 #End Region
 
-    Sub SetRangeFocus(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer) Implements IOperator.SetRangeFocus
+    Sub SetRangeFocus(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer)
         Try
             Dim sheet As Excel.Worksheet = ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets(sheetId)
             Dim rng As Excel.Range = sheet.Cells(r1, c1)
@@ -29,7 +29,7 @@ Partial Public Class xlOperator
         Dim sbMakerScript As New Text.StringBuilder
         sbMakerScript.Append("Sub ES_ShapeAction(ByVal sheetId As Integer, ByVal shapeName As String)" & vbCrLf)
         sbMakerScript.Append("    Dim oAdd As Object" & vbCrLf)
-        sbMakerScript.Append("    Set oAdd = Application.COMAddIns(""ESClient10.Connect"").Object" & vbCrLf)
+        sbMakerScript.Append("    Set oAdd = Application.COMAddIns(""ESClient10.EsExcelAddIn"").Object" & vbCrLf)
         sbMakerScript.Append("    oAdd.ShapeAction sheetId, shapeName" & vbCrLf)
         sbMakerScript.Append("    Set oAdd = Nothing" & vbCrLf)
         sbMakerScript.Append("end Sub" & vbCrLf)
@@ -104,7 +104,7 @@ Partial Public Class xlOperator
             Dim t As Integer = win.PointsToScreenPixelsY(((rng.Top * win.Zoom) / 100) / LocalizedText.che * 72)
             Dim r As Integer = win.PointsToScreenPixelsX((((rng.Left + rng.Width) * win.Zoom) / 100) / LocalizedText.chd * 72)
             Dim b As Integer = win.PointsToScreenPixelsY((((rng.Top + rng.Height) * win.Zoom) / 100) / LocalizedText.che * 72)
-            rect = New ExcelHost.CellRect With {.atr = t, .atq = l, .att = b, .ats = r}
+            rect = New ExcelHost.CellRect With {.Top = t, .Left = l, .Bottom = b, .Right = r}
         Catch ex As Exception
 
         End Try
@@ -187,7 +187,7 @@ Partial Public Class xlOperator
 #End Region
 
 
-    Public ReadOnly Property HasCacheFormulas() As String Implements IOperator.HasCacheFormulas
+    Public ReadOnly Property HasCacheFormulas() As Boolean
         Get
             Return Me._formulaCache IsNot Nothing
         End Get
@@ -198,7 +198,7 @@ Partial Public Class xlOperator
     ''' SpecialCells throws when the sheet has no formula cells; that is caught and logged, leaving
     ''' an empty cache.
     ''' </summary>
-    Sub CacheFormulas(ByVal shIdx As Integer) Implements IOperator.CacheFormulas
+    Sub CacheFormulas(ByVal shIdx As Integer)
         Me._formulaCache = New Dictionary(Of String, Object)()
         Try
             Dim sheet As Excel.Worksheet = ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets(shIdx)
@@ -282,7 +282,7 @@ Partial Public Class xlOperator
     End Sub
 
 
-    Sub RecoverFormulas(ByVal shIdx As Integer, ByVal r1 As Integer, ByVal c1 As Integer, ByVal r2 As Integer, ByVal c2 As Integer, Optional ByVal cacheFormulas As Dictionary(Of String, Object) = Nothing) Implements IOperator.RecoverFormulas
+    Sub RecoverFormulas(ByVal shIdx As Integer, ByVal r1 As Integer, ByVal c1 As Integer, ByVal r2 As Integer, ByVal c2 As Integer, Optional ByVal cacheFormulas As Dictionary(Of String, Object) = Nothing)
         Dim formulas As Dictionary(Of String, Object) = Me._formulaCache
         If cacheFormulas IsNot Nothing Then
             formulas = cacheFormulas
@@ -325,7 +325,7 @@ Partial Public Class xlOperator
     ''' <summary>
     ''' 按当前propagation常用粘贴
     ''' </summary>
-    Public Sub Paste() Implements IOperator.Paste
+    Public Sub Paste()
         Dim selRng As Excel.Range = ExcelHost.ExcelApplication.Selection
         Dim sheet As Excel.Worksheet = ExcelHost.ExcelApplication.ActiveSheet
         Dim pasted As Boolean = False

@@ -7,7 +7,7 @@ Partial Public Class xlOperator
     Inherits StandardOleMarshalObject
     Implements IOperator
 
-    Public Sub AutoCalStart() Implements IOperator.AutoCalStart
+    Public Sub AutoCalStart()
         Try
             ' -1 means no calculation mode was saved, so there is nothing to restore.
             If _savedCalcMode = -1 Then Exit Sub
@@ -22,7 +22,7 @@ Partial Public Class xlOperator
         End Try
     End Sub
 
-    Public Function EnableExcel(ByVal enable As Boolean) As Boolean Implements IOperator.EnableExcel
+    Public Function EnableExcel(ByVal enable As Boolean) As Boolean
         ' Returns True only when Interactive actually changed. The field records the last
         ' requested or observed state.
         If _eventsPending = enable Then
@@ -37,11 +37,11 @@ Partial Public Class xlOperator
         Return True 'effected
     End Function
 
-    Public Sub CacheActiveCell() Implements IOperator.CacheActiveCell
+    Public Sub CacheActiveCell()
         _cachedActiveCell = ExcelHost.ExcelApplication.ActiveCell
     End Sub
 
-    Public Sub CachedActiveCellReselect() Implements IOperator.CachedActiveCellReselect
+    Public Sub CachedActiveCellReselect()
         If _cachedActiveCell Is Nothing Then Exit Sub
         SelectRange(_cachedActiveCell)
     End Sub
@@ -50,7 +50,7 @@ Partial Public Class xlOperator
     ''' 顯示訊息到excel視窗
     ''' </summary>
     ''' <param name="msg"></param>
-    Public Sub EchoMsg(ByVal msg As String, Optional ByVal icon As System.Windows.Forms.MessageBoxIcon = System.Windows.Forms.MessageBoxIcon.Information) Implements IOperator.EchoMsg
+    Public Sub EchoMsg(ByVal msg As String, Optional ByVal icon As System.Windows.Forms.MessageBoxIcon = System.Windows.Forms.MessageBoxIcon.Information)
         Dim isStartPendingExcelEvents As Boolean = False
         Try
             ' Events are stopped afterwards only if this call started them, so an outer caller's
@@ -75,7 +75,7 @@ Partial Public Class xlOperator
     ''' <param name="buttons"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function EchoQuestion(ByVal msg As String, ByVal buttons As System.Windows.Forms.MessageBoxButtons, Optional ByVal defaultButton As System.Windows.Forms.MessageBoxDefaultButton = System.Windows.Forms.MessageBoxDefaultButton.Button2) As System.Windows.Forms.DialogResult Implements IOperator.EchoQuestion
+    Public Function EchoQuestion(ByVal msg As String, ByVal buttons As System.Windows.Forms.MessageBoxButtons, Optional ByVal defaultButton As System.Windows.Forms.MessageBoxDefaultButton = System.Windows.Forms.MessageBoxDefaultButton.Button2) As System.Windows.Forms.DialogResult
         Dim isStartPendingExcelEvents As Boolean = False
         Dim dlgResult As System.Windows.Forms.DialogResult
         Try
@@ -185,7 +185,7 @@ Partial Public Class xlOperator
 
     End Sub
 
-    Public Function IsSupportPaperSize(pageSize As Excel.XlPaperSize) As Boolean Implements IOperator.IsSupportPaperSize
+    Public Function IsSupportPaperSize(pageSize As Excel.XlPaperSize) As Boolean
         Try
             Dim oldPageSize As Excel.XlPaperSize
             Dim objSheet As Excel.Worksheet = TryCast(ExcelHost.ExcelApplication.ActiveSheet, Excel.Worksheet)
@@ -329,7 +329,7 @@ Partial Public Class xlOperator
                                 ' The lookup key joins the cell's position, counted from the
                                 ' second row and first column, with its text. For example, the
                                 ' value "abc" at row 3, column 2 gives the key "1_1_abc".
-                                If (Not k.StartsWith("P")) OrElse (Not k.StartsWith("L")) Then
+                                If (Not k.StartsWith("P")) AndAlso (Not k.StartsWith("L")) Then
                                     k = (i3 - 2) & "_" & (i4 - 1) & "_" & k
                                 End If
                                 If dictHyp.ContainsKey(k) Then

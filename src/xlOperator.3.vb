@@ -9,7 +9,7 @@ Partial Public Class xlOperator
     Inherits System.Runtime.InteropServices.StandardOleMarshalObject
     Implements IOperator
 
-    Public Sub PrintBook2(fileName As String)
+    Public Sub PrintBook2(fileName As String) Implements IOperator.PrintBook2
         Dim bk1 As Excel.Workbook
         bk1 = ExcelApplication.Workbooks.Open(fileName)
         ' LineStyle 1 and Weight 2 give a continuous thin border on every used cell. The book
@@ -184,7 +184,7 @@ Partial Public Class xlOperator
     Public Function readXlsData(fileName As String,
                                 Optional cursor As Integer = 1,
                                 Optional fetchSize As Integer = 0,
-                                Optional ByRef toTheEnd As Boolean = False) As Object
+                                Optional ByRef toTheEnd As Boolean = False) As Object Implements IOperator.readXlsData
         ' fetchSize=0表示取剩余行数
         Dim bk As Excel.Workbook
         Dim sh As Excel.Worksheet
@@ -504,16 +504,16 @@ Partial Public Class xlOperator
         ' PasteVOnly is Boolean, so "<> 0" means True. The Paste and PasteSpecial controls are
         ' held only in values-only paste mode and released otherwise.
         If Paste AndAlso PasteVOnly <> 0 Then
-            PasteButton = ExcelApplication.CommandBars.FindControl(, CESEnum_ExlMenu.Paste, , )
-            PasteSpecialButton = ExcelApplication.CommandBars.FindControl(, CESEnum_ExlMenu.PasteSpecial, , )
+            m_mnuPaste = ExcelApplication.CommandBars.FindControl(, CESEnum_ExlMenu.Paste, , )
+            m_mnuPasteSpecial = ExcelApplication.CommandBars.FindControl(, CESEnum_ExlMenu.PasteSpecial, , )
         Else
-            PasteButton = Nothing
-            PasteSpecialButton = Nothing
+            m_mnuPaste = Nothing
+            m_mnuPasteSpecial = Nothing
 
         End If
     End Sub
 
-    Private Sub UpdatePrintMenuState()
+    Private Sub UpdatePrintMenuState() Implements IOperator.dealMenuPrint
         Dim Printed As Boolean = CustomUIState.PrintEnabled
         ExlMenuTip(Printed, CESEnum_ExlMenu.bPrint, CESEnum_ExlMenu.bPrintT, CESEnum_ExlMenu.PrintPreview)
     End Sub

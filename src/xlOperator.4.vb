@@ -17,7 +17,7 @@ Partial Public Class xlOperator
 
 #Region "处理超链接的路径信息"
 
-    Public Sub Updlinks() Implements IOperator.Updlinks
+    Public Sub Updlinks()
         Dim pb As String = ExcelHost.ExcelApplication.ActiveWorkbook.Path.ToLower()
 
         For Each oSht As Microsoft.Office.Interop.Excel.Worksheet In ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets
@@ -38,7 +38,7 @@ Partial Public Class xlOperator
 
 #End Region
 
-    Public Function setBackgroundPic(ByVal waterMarkPic As String) As Object Implements IOperator.setBackgroundPic
+    Public Function setBackgroundPic(ByVal waterMarkPic As String) As Object
         Try
             ' The first failing sheet ends the loop. Earlier sheets keep the picture, and Nothing
             ' is returned either way.
@@ -53,7 +53,7 @@ Partial Public Class xlOperator
 
     Public Function saveBook(ByVal workDir As String, ByRef fullName As String, _
                     ByRef fileName As String, Optional ByRef oldFileName As String = "", Optional ByVal noBeforeSaveEvent As Boolean = False, _
-                    Optional ByVal compatibleDownward As Integer = 0) As Boolean
+                    Optional ByVal compatibleDownward As Integer = 0) As Boolean Implements IOperator.saveBook
         'if BookName<>""  按“Save As”的语义处理(含存盘后，改文件名等操作)
         Dim eventEnabled As Boolean
         Dim alertsDisplayed As Boolean
@@ -364,7 +364,7 @@ Partial Public Class xlOperator
         End If
     End Function
 
-    Public Function EnableCalculation(ByVal enabled As Boolean) As Boolean Implements IOperator.EnableCalculation
+    Public Function EnableCalculation(ByVal enabled As Boolean) As Boolean
         'xlCalculationAutomatic = -4105, XlCalculationManual, XlCalculationSemiautomatic
         '会重新计算, xlCalculationManual 不会重新计算
 
@@ -438,7 +438,7 @@ Partial Public Class xlOperator
         End If
     End Sub
 
-    Public Function XlFileExists(ByVal path As String) As Boolean Implements IOperator.XlFileExists
+    Public Function XlFileExists(ByVal path As String) As Boolean
         '判断路径的时候可以替换掉 Dir() 函数来实现
 
         If ExcelHost.ExcelApplication.Visible AndAlso ExcelHost.ExcelApplication.Workbooks.Count > 0 Then

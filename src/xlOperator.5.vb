@@ -1,9 +1,7 @@
 Option Strict Off
 Option Explicit On
 
-Imports Interop.CoESDBWrapperLib_x64
 Imports ESDm_x64
-Imports Interop.ADODB
 Imports CLDBCommon_x64
 Imports CLESNFS_x64
 Imports EsBarcode_x64

@@ -362,7 +362,7 @@ Partial Public Class xlOperator
         Return msOut
     End Function
 
-    Public Sub ChangePicNames(picChangedNames As String) Implements IOperator.ChangePicNames
+    Public Sub ChangePicNames(picChangedNames As String)
         If String.IsNullOrEmpty(picChangedNames) Then Return
         Dim delimChan() As Char = {";"c}
         Dim delimSp() As Char = {":"c}

@@ -83,7 +83,7 @@ Partial Public Class xlOperator : Inherits System.Runtime.InteropServices.Standa
         Next
         num = n
     End Sub
-    Public Function GetRngVal_(sheetId As Integer, r1 As Integer, c1 As Integer, r2 As Integer, c2 As Integer, Optional ignoreZero As Boolean = False, Optional ByRef address As String = "", Optional asOne As Boolean = False) As Object
+    Public Function GetRngVal_(sheetId As Integer, r1 As Integer, c1 As Integer, r2 As Integer, c2 As Integer, Optional ignoreZero As Boolean = False, Optional ByRef address As String = "", Optional asOne As Boolean = False) As Object Implements IOperator.GetRngVal_
         Dim rng As Excel.Range
         Dim sht As Excel.Worksheet
         sht = ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets(sheetId)
@@ -133,7 +133,7 @@ Partial Public Class xlOperator : Inherits System.Runtime.InteropServices.Standa
         End If
         Return arrV
     End Function
-    Public Function GetRngFormula_(sheetId As Integer, r1 As Integer, c1 As Integer, r2 As Integer, c2 As Integer) As Object
+    Public Function GetRngFormula_(sheetId As Integer, r1 As Integer, c1 As Integer, r2 As Integer, c2 As Integer) As Object Implements IOperator.GetRngFormula_
         Dim sht As Excel.Worksheet
         sht = ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets(sheetId)
         Dim rng = sht.Range(sht.Cells(r1, c1), sht.Cells(r2, c2))
@@ -261,7 +261,7 @@ Partial Public Class xlOperator : Inherits System.Runtime.InteropServices.Standa
             ExcelHost.ExcelApplication.Application.FindFormat.MergeCells = v1
         End If
     End Sub
-    Public Sub lockAllSheets()
+    Public Sub lockAllSheets() Implements IOperator.lockAllSheets
         Dim sht As Excel.Worksheet
         For Each sht In ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets
             ' A failure on one sheet, such as a protected sheet, is ignored so the remaining
@@ -273,7 +273,7 @@ Partial Public Class xlOperator : Inherits System.Runtime.InteropServices.Standa
             End Try
         Next
     End Sub
-    Public Function LockFormula(sheetId As Integer, r1 As Integer, c1 As Integer, r2 As Integer, c2 As Integer, isSingleCell As Boolean) As Boolean
+    Public Function LockFormula(sheetId As Integer, r1 As Integer, c1 As Integer, r2 As Integer, c2 As Integer, isSingleCell As Boolean) As Boolean Implements IOperator.LockFormula
         Dim sht As Excel.Worksheet
         sht = ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets(sheetId)
         Dim rng = sht.Range(sht.Cells(r1, c1), sht.Cells(r2, c2))

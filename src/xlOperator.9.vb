@@ -7,7 +7,7 @@ Partial Public Class xlOperator
 
     '当前表单的保护密码
     '保护表单
-    Public Function ProtectBook(ByVal sheetIds As String, ByVal pwd As String, ByVal SelLockedCell As Boolean, ByVal setFormat As Boolean, Optional ByVal fileName As String = "", Optional ByRef sheetIdsProtected As String = "") As Boolean
+    Public Function ProtectBook(ByVal sheetIds As String, ByVal pwd As String, ByVal SelLockedCell As Boolean, ByVal setFormat As Boolean, Optional ByVal fileName As String = "", Optional ByRef sheetIdsProtected As String = "") As Boolean Implements IOperator.ProtectBook
         Dim bFound As Boolean
         ProtectBook = False
         ' An empty pwd keeps the stored password but still protects with the empty one.
@@ -336,7 +336,7 @@ Partial Public Class xlOperator
                 For i = r1 To r2
                     v = vs(i - r1 + 1, 1)  '是 1。不要用 0 
                     If isDepend Then
-                        vDepend = IIf(dependR1 <= i <= dependR2, vsDepend(i - r1 + 1, 1), "")
+                        vDepend = If(dependR1 <= i AndAlso i <= dependR2, vsDepend(i - dependR1 + 1, 1), "")
                     End If
                     If Not isDepend AndAlso CStr(v) = CStr(lastV) Then
                     ElseIf isDepend AndAlso CStr(v) = CStr(lastV) AndAlso CStr(vDepend) = CStr(lastVDepend) Then
@@ -388,7 +388,7 @@ Partial Public Class xlOperator
                 lastJ = c1
                 For j = c1 To c2
                     v = vs(1, j - c1 + 1)
-                    If isDepend Then vDepend = IIf(dependC1 <= j <= dependC2, vsDepend(1, j - c1 + 1), "")
+                    If isDepend Then vDepend = If(dependC1 <= j AndAlso j <= dependC2, vsDepend(1, j - dependC1 + 1), "")
                     If Not isDepend AndAlso CStr(v) = CStr(lastV) Then
                     ElseIf isDepend AndAlso CStr(v) = CStr(lastV) AndAlso CStr(vDepend) = CStr(lastVDepend) Then
                     Else

@@ -263,7 +263,7 @@ Partial Public Class xlOperator
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property activeColumn() As Integer
+    Public ReadOnly Property activeColumn() As Integer Implements IOperator.activeColumn
         Get
             Return ExcelHost.ExcelApplication.ActiveCell.Column
         End Get
@@ -275,7 +275,7 @@ Partial Public Class xlOperator
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property activeRow() As Integer
+    Public ReadOnly Property activeRow() As Integer Implements IOperator.activeRow
         Get
             Return ExcelHost.ExcelApplication.ActiveCell.Row
         End Get
@@ -287,7 +287,7 @@ Partial Public Class xlOperator
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property activeSheetId() As Integer
+    Public ReadOnly Property activeSheetId() As Integer Implements IOperator.activeSheetId
         Get
             ' The active sheet must be a worksheet; the cast throws when a chart sheet is active.
             Return CType(ExcelHost.ExcelApplication.ActiveSheet, Excel.Worksheet).Index
@@ -300,7 +300,7 @@ Partial Public Class xlOperator
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property selection() As String
+    Public ReadOnly Property selection() As String Implements IOperator.selection
         Get
             ' The address is in A1 style with absolute references, e.g. "$B$2:$D$4". The cast
             ' throws when the selection is not a range.
@@ -313,7 +313,7 @@ Partial Public Class xlOperator
     ''' </summary>
     ''' <value></value>
     ''' <remarks></remarks>
-    Public Property value2() As Object
+    Public Property value2() As Object Implements IOperator.value2
         Get
             Return CType(ExcelHost.ExcelApplication.ActiveCell.Cells(1, 1), Excel.Range).Value2
         End Get
@@ -328,7 +328,7 @@ Partial Public Class xlOperator
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property ActivateWorkBook() As String
+    Public ReadOnly Property ActivateWorkBook() As String Implements IOperator.ActivateWorkBook
         Get
             ' Checks the workbook count rather than ActiveWorkbook, and returns an empty string
             ' when no workbook is open.
@@ -531,7 +531,7 @@ Partial Public Class xlOperator
     ''' <param name="c1">起始列</param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function getValue2(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer) As Object
+    Public Function getValue2(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer) As Object Implements IOperator.getValue2
 
         Dim rng As Excel.Range
         Dim sh As Excel.Worksheet
@@ -552,7 +552,7 @@ Partial Public Class xlOperator
     ''' <param name="r1">起始行</param>
     ''' <param name="c1">起始列</param>
     ''' <remarks></remarks>
-    Public Sub setValue2(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer, ByVal value As Object)
+    Public Sub setValue2(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer, ByVal value As Object) Implements IOperator.setValue2
 
         Dim rng As Excel.Range
         Dim sh As Excel.Worksheet
@@ -576,7 +576,7 @@ Partial Public Class xlOperator
     ''' <param name="c2">终止列</param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function getValue2(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer, ByVal r2 As Integer, ByVal c2 As Integer) As Object
+    Public Function getValue2(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer, ByVal r2 As Integer, ByVal c2 As Integer) As Object Implements IOperator.getValue2
         Dim rng As Excel.Range
         Dim sh As Excel.Worksheet
         sh = TryCast(CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Worksheets(sheetId), Excel.Worksheet)
@@ -615,7 +615,7 @@ Partial Public Class xlOperator
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Property activeSheetName() As String
+    Public Property activeSheetName() As String Implements IOperator.activeSheetName
         Get
             Return CType(ExcelHost.ExcelApplication.ActiveSheet, Excel.Worksheet).Name
         End Get
@@ -633,7 +633,7 @@ Partial Public Class xlOperator
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Property changed() As Boolean
+    Public Property changed() As Boolean Implements IOperator.changed
         Get
             ' Unsaved changes are reported as the inverse of Workbook.Saved.
             Return Not CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Saved
@@ -651,7 +651,7 @@ Partial Public Class xlOperator
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property sheetCount() As Integer
+    Public ReadOnly Property sheetCount() As Integer Implements IOperator.sheetCount
         Get
             Return CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Worksheets.Count
         End Get
@@ -687,7 +687,7 @@ Partial Public Class xlOperator
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property sheetId(ByVal sheetName As String) As Integer
+    Public ReadOnly Property sheetId(ByVal sheetName As String) As Integer Implements IOperator.sheetId
         Get
             If ExcelHost.ExcelApplication.ActiveWorkbook Is Nothing Then
                 Return 0
@@ -713,7 +713,7 @@ Partial Public Class xlOperator
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property hasLink() As Boolean
+    Public ReadOnly Property hasLink() As Boolean Implements IOperator.hasLink
         Get
             ' A selection that is not a range, such as a shape or chart, gives False.
             If Not TypeOf ExcelHost.ExcelApplication.Selection Is Excel.Range Then

@@ -159,8 +159,8 @@ Namespace ESIntefaces
         UpdStack = 1
     End Enum
     Public Enum CESEnum_ExportFileType
-        xls = 0
-        xlsx = 1
+        xlsx = 0
+        xls = 1
     End Enum
     Public Enum CesEnum_FillDirect
         vert = 0

@@ -1,0 +1,113 @@
+Imports System.IO
+Imports Xunit
+Imports ESClient10
+Imports Excel = Microsoft.Office.Interop.Excel
+
+''' <summary>
+''' xlOperator, the add-in's hands on Excel, against the Excel stand-in: the sheet work it does for the
+''' engine and the case books.
+''' </summary>
+<Collection("Excel host")>
+Public Class OperatorTests
+
+    Private ReadOnly _op As New xlOperator
+    Private ReadOnly _sheet As Excel.Worksheet
+
+    Public Sub New()
+        ExcelHost.ExcelApplication = New Excel.Application
+        _sheet = ExcelHost.ExcelApplication.Workbooks.Add().Worksheets(1)
+    End Sub
+
+    <Fact>
+    Public Sub ValuesWrittenToCellsAndRangesReadBack()
+        _op.setValue2(1, 2, 2, "Pen")
+        _sheet.Range("B3:C3").Merge()
+        _op.SetRangeValue("12", 1, 3, 3, 0)
+        Assert.Equal("Pen", _op.getValue2(1, 2, 2))
+        ' Text fields keep a number as text; the merged block reads its value in every cell.
+        Assert.Equal("12", _sheet.Range("B3").Value2)
+        Dim v As Object(,) = _op.GetRngVal_(1, 2, 2, 3, 3)
+        Assert.Equal("Pen", v(1, 1))
+        Assert.Equal("12", v(2, 1))
+        Assert.Equal("12", v(2, 2))
+    End Sub
+
+    <Fact>
+    Public Sub InsertedRowsTakeFormulasButNotValuesAndDeletedRowsCloseUp()
+        For r As Integer = 1 To 10
+            _sheet.Cells(r, 1).Value2 = r
+            _sheet.Cells(r, 2).Formula = "=A" & r & "*2"
+        Next
+        Assert.True(_op.InsertRC(CESEnum_TabStyle.byRow, 1, 3, 2))
+        Assert.Null(_sheet.Range("A3").Value2)
+        Assert.Equal("=A4*2", _sheet.Range("B4").Formula)
+        Assert.Equal(3.0, _sheet.Range("A5").Value2)
+        Assert.Equal(10.0, _sheet.Range("B7").Value2)
+
+        ' Rows 5 and 6 of the table on rows 2 to 12 go; what lies below moves up.
+        Assert.True(_op.DeleteRC(CESEnum_TabStyle.byRow, 1, 5, 2, 2, 12, 1))
+        Assert.Equal(5.0, _sheet.Range("A5").Value2)
+        Assert.Equal(10.0, _sheet.Range("A10").Value2)
+        Assert.Null(_sheet.Range("A11").Value2)
+    End Sub
+
+    <Fact>
+    Public Sub ProtectedBookRefusesUnprotectedBookAccepts()
+        _op.SetRngLocked(1, 2, 2, 2, 2, False, True)
+        Assert.True(_op.ProtectBook("*", "pw", True, False))
+        Assert.False(CBool(_sheet.Range("A1").AllowEdit))
+        Assert.True(CBool(_sheet.Range("B2").AllowEdit))
+        Assert.ThrowsAny(Of Exception)(Sub() ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets.Add())
+
+        Assert.True(_op.UnProtectBook("*", "pw"))
+        Assert.True(CBool(_sheet.Range("A1").AllowEdit))
+        Assert.False(ExcelHost.ExcelApplication.ActiveWorkbook.ProtectStructure)
+    End Sub
+
+    <Fact>
+    Public Sub ExportedBookReadsBack()
+        Dim file As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".xlsx")
+        Dim rows As Array = Array.CreateInstance(GetType(Object), {3, 2}, {1, 1})
+        rows.SetValue("Item", 1, 1) : rows.SetValue("Qty", 1, 2)
+        rows.SetValue("Pen", 2, 1) : rows.SetValue(3, 2, 2)
+        rows.SetValue("Ink", 3, 1) : rows.SetValue(5, 3, 2)
+        Dim textColumns As Array = Array.CreateInstance(GetType(String), {2}, {1})
+        _op.ExportExl(file, New String() {"Orders"}, New Object() {rows, textColumns, Nothing})
+        Assert.True(IO.File.Exists(file))
+
+        Dim toTheEnd As Boolean
+        Dim first As Object(,) = _op.readXlsData(file, 1, 2, toTheEnd)
+        Assert.False(toTheEnd)
+        Assert.Equal("Pen", first(2, 1))
+        Dim rest As Object(,) = _op.readXlsData(file, 3, 2, toTheEnd)
+        Assert.True(toTheEnd)
+        Assert.Equal("Ink", rest(1, 1))
+        Assert.Equal(5.0, CDbl(rest(1, 2)))
+        IO.File.Delete(file)
+    End Sub
+
+    <Fact>
+    Public Sub EqualValuesMergeOnlyWhereTheirDependingColumnAgrees()
+        For Each cell In {("A1", "a"), ("A2", "a"), ("A3", "b"), ("A4", "b"), ("A5", "b"), ("B4", "x"), ("B5", "y")}
+            _sheet.Range(cell.Item1).Value2 = cell.Item2
+        Next
+        _op.setMerge(2, 1, 1, 1, 5, 1, False, 4, 2, 5, 2)
+        Assert.Equal("$A$1:$A$2", _sheet.Range("A1").MergeArea.Address)
+        Assert.Equal("$A$3", _sheet.Range("A3").MergeArea.Address)
+        Assert.Equal("$A$5", _sheet.Range("A5").MergeArea.Address)
+    End Sub
+
+    <Fact>
+    Public Sub FillPromptsShowInEmptyCellsAndLeaveBeforeSaving()
+        _op.CacheStyleOfFillPromptCellOnFld("name please", 1, 2, 2)
+        _op.CacheStyleOfFillPromptCellOnFld("date please", 1, 3, 2)
+        _sheet.Range("B3").Value2 = "Ann"
+        _op.SetStyleOfFillPromptCell_All()
+        Assert.Equal("name please", _sheet.Range("B2").Value2)
+        Assert.Equal("Ann", _sheet.Range("B3").Value2)
+        _op.ClearStyleOfFillPromptCell_All()
+        Assert.Null(_sheet.Range("B2").Value2)
+        Assert.Equal("Ann", _sheet.Range("B3").Value2)
+    End Sub
+
+End Class
