@@ -161,8 +161,8 @@ Namespace ESIntefaces
         TmpKey = 3
     End Enum
     Public Enum CESEnum_ExportFileType
-        xls = 0
-        xlsx = 1
+        xlsx = 0
+        xls = 1
     End Enum
     Public Enum CesEnum_FillDirect
         vert = 0
