@@ -411,7 +411,7 @@ Partial Public Class ESXlMain
         CustomUIState.Visible(CESEnum_MenuPara.FillInsColumn) = editable AndAlso hasCols
         CustomUIState.Visible(CESEnum_MenuPara.FillDelColumn) = editable AndAlso hasCols
         CustomUIState.Visible(CESEnum_MenuPara.CaseEdit) = book.IsReadOnlyCase
-        CustomUIState.Visible(CESEnum_MenuPara.FillPrint) = book.IsCaseOpened
+        CustomUIState.Visible(CESEnum_MenuPara.FillPrint) = book.CanPrint
         CustomUIState.Visible(CESEnum_MenuPara.FillUntreadWI) = book.TempTag <> ""
         [Operator].createRuleCut(RuleCutList(book))
         [Operator].createGrpCut(GroupCutList(book))
