@@ -77,10 +77,8 @@ Partial Public Class xlOperator
         Try
             Dim at As Integer = If(baseStick, base + 1, base)
             Dim source As Integer = If(baseCopyToInsRng > 0, baseCopyToInsRng, base)
-            Dim lines As Excel.Range = LinesOf(sh, byRow, at, at + num - 1)
-            lines.Insert(If(byRow, Excel.XlDirection.xlDown, Excel.XlDirection.xlToRight))
+            LinesOf(sh, byRow, at, at + num - 1).Insert(If(byRow, Excel.XlDirection.xlDown, Excel.XlDirection.xlToRight))
             If source >= at Then source += num
-            lines = LinesOf(sh, byRow, at, at + num - 1)
             For i As Integer = at To at + num - 1
                 LinesOf(sh, byRow, source, source).Copy(LinesOf(sh, byRow, i, i))
             Next
@@ -575,11 +573,11 @@ Partial Public Class xlOperator
     ''' </summary>
     Public Sub PrintBook(Optional ByVal sheetName As String = "", Optional ByVal printerName As String = "") Implements IOperator.PrintBook
         Dim book As Excel.Workbook = ExcelHost.ExcelApplication.ActiveWorkbook
-        Dim printer As Object = If(printerName = "", Type.Missing, printerName)
-        If sheetName = "" Then
-            book.PrintOut(ActivePrinter:=printer)
+        Dim target As Object = If(sheetName = "", CObj(book), book.Worksheets(sheetName))
+        If printerName = "" Then
+            target.PrintOut()
         Else
-            CObj(book.Worksheets(sheetName)).PrintOut(ActivePrinter:=printer)
+            target.PrintOut(ActivePrinter:=printerName)
         End If
     End Sub
 
