@@ -157,10 +157,12 @@ Namespace ESIntefaces
     End Enum
     Public Enum CESEnum_SysId
         UpdStack = 1
+        CaseKey = 2
+        TmpKey = 3
     End Enum
     Public Enum CESEnum_ExportFileType
-        xls = 0
-        xlsx = 1
+        xlsx = 0
+        xls = 1
     End Enum
     Public Enum CesEnum_FillDirect
         vert = 0
