@@ -213,7 +213,8 @@ Partial Public Class xlOperator
         Dim id As String = node.GetAttribute("id")
         Dim menuPara As String = node.GetAttribute("MenuPara")
         With button
-            .Caption = If(node.GetAttribute("Label") = "", id, CustomUIState.Label(id))
+            ' Menu items carry a resource number; recent items and shortcuts their own text.
+            .Caption = If(id.Contains("Menu_"), CustomUIState.Label(id), node.GetAttribute("Label"))
             If menuPara <> "" Then .FaceId = CustomUIState.faceId(CInt(menuPara))
             .Tag = keyPrefix & If(menuPara = "", id, menuPara)
             .Parameter = id

@@ -3,11 +3,13 @@ Imports Xunit
 Imports ESClient10
 Imports Excel = Microsoft.Office.Interop.Excel
 
+' The add-in's host (ExcelHost) and menu model (CustomUIState) are shared by the whole process: tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' xlOperator, the add-in's hands on Excel, against the Excel stand-in: the sheet work it does for the
 ''' engine and the case books.
 ''' </summary>
-<Collection("Excel host")>
 Public Class OperatorTests
 
     Private ReadOnly _op As New xlOperator
@@ -108,6 +110,21 @@ Public Class OperatorTests
         _op.ClearStyleOfFillPromptCell_All()
         Assert.Null(_sheet.Range("B2").Value2)
         Assert.Equal("Ann", _sheet.Range("B3").Value2)
+    End Sub
+
+    <Fact>
+    Public Sub CommandBarMenusOfOldExcelShowTheLoginStateAndReportClicks()
+        CustomUIState.getUIState()
+        Dim clicked As String = ""
+        AddHandler _op.ButtonClick, Sub(id) clicked = id
+        _op.initMenu()
+        _op.SetLoginState(True, False, True, True, "7,9|Orders,Stock", "|", "|")
+        _op.RefreshMenuState()
+        Dim bars As Microsoft.Office.Core.CommandBars = ExcelHost.ExcelApplication.CommandBars
+        Assert.False(bars.FindControl(Tag:="1").Visible)
+        Assert.Equal("Stock", bars.FindControl(Tag:="Tmp_9").Caption)
+        CType(bars.FindControl(Tag:="Tmp_7"), Microsoft.Office.Core.CommandBarButton).Execute()
+        Assert.Equal("Tmp_7", clicked)
     End Sub
 
 End Class
