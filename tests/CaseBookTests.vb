@@ -73,6 +73,7 @@ Friend Class OpenedCase
     End Function
 End Class
 
+<Collection("Excel host")>
 Public Class CaseBookTests
 
     <Fact>

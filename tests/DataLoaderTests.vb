@@ -3,6 +3,7 @@ Imports ESClient10
 Imports ESIntefaces
 Imports Xunit
 
+<Collection("Excel host")>
 Public Class DataLoaderTests
 
     Private Shared Sub UseStore(ByVal ParamArray rows() As String)
