@@ -461,7 +461,7 @@ Partial Public Class xlOperator
     ''' The top and left, in points, of the first cell the active window shows.
     ''' </summary>
     Private Sub getRangeRealLoc(ByVal rngCurr As Excel.Range, ByRef rTop As Double, ByRef rLeft As Double)
-        Dim win As Object = ExcelHost.ExcelApplication.ActiveWindow
+        Dim win As Excel.Window = ExcelHost.ExcelApplication.ActiveWindow
         Dim first As Excel.Range = CType(rngCurr.Worksheet.Cells(win.ScrollRow, win.ScrollColumn), Excel.Range)
         rTop = CDbl(first.Top)
         rLeft = CDbl(first.Left)

@@ -284,6 +284,9 @@ Namespace Microsoft.Office.Interop.Excel
         Public Property FreezePanes As Boolean
         Public Property SplitRow As Integer
         Public Property SplitColumn As Integer
+        ''' <summary>The first row and column the window shows (it is not scrolled here).</summary>
+        Public Property ScrollRow As Integer = 1
+        Public Property ScrollColumn As Integer = 1
         Public Property WindowState As Integer = -4137
         Public Property Zoom As Object = 100.0
         Public Property Visible As Boolean = True

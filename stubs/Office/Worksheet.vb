@@ -270,7 +270,8 @@ Namespace Microsoft.Office.Interop.Excel
             Range(SelectionAddress).PasteSpecial(If(t Like "*Text*", XlPasteType.xlPasteValues, XlPasteType.xlPasteAll))
         End Sub
 
-        Public Sub PrintOut(Optional From As Object = Nothing, Optional [To] As Object = Nothing, Optional Copies As Object = Nothing, Optional Preview As Object = Nothing)
+        Public Sub PrintOut(Optional From As Object = Nothing, Optional [To] As Object = Nothing, Optional Copies As Object = Nothing, Optional Preview As Object = Nothing,
+                            Optional ActivePrinter As Object = Nothing)
             If Book.App.OnBeforePrint(Book) Then Return
             Book.App.PrintLog.Add(Book.Name & "!" & Name)
         End Sub
