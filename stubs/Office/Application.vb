@@ -250,6 +250,7 @@ Namespace Microsoft.Office.Interop.Excel
             Dim b As New Workbook(_app, "Book" & _made)
             b.Worksheets.Add()
             b.Saved = True
+            List.Add(b)
             b.Activate()
             Return b
         End Function
@@ -263,6 +264,7 @@ Namespace Microsoft.Office.Interop.Excel
                 If Not System.IO.File.Exists(full) Then Throw Application.Err1004("'" & Filename & "' could not be found.")
                 b = New Workbook(_app, System.IO.Path.GetFileName(full)) With {.FullName = full}
                 b.Load(full)
+                List.Add(b)
             End If
             b.Activate()
             Return b
