@@ -5,8 +5,9 @@
 '
 '   click <control id>              click a ribbon control: Excel calls the onAction the ribbon XML names for it
 '   call <Member> [args]            Application.COMAddIns("ESClient10.EsExcelAddIn").Object.Member args, as VBA
-'                                   does (args: "text", numbers, True/False; Member may be a chain: A.B)
-'   login                           the login program (stubs/ES2012) hands its session back: Object.outerLogin
+'                                   does (args: "text", numbers, True/False, Nothing; Member may be a chain: A.B)
+'   login [settings file]           the login program (stubs/ES2012) hands its session back: Object.outerLogin
+'                                   (connectBase) with the settings beside the example (login.json)
 '   open <file> | save | close | print        the active workbook
 '   select <range> | type <cell> <value>      on the active sheet
 '   quit
@@ -95,7 +96,7 @@ Module Example
             Case "call"
                 CallMember(rest)
             Case "login"
-                Say("= " & Shown(AddInObject().outerLogin(New connectBase(Path.Combine(m_dir, "login.json")))))
+                Say("= " & Shown(AddInObject().outerLogin(New connectBase(Path.Combine(m_dir, If(rest = "", "login.json", rest))))))
             Case "open"
                 m_app.Workbooks.Open(Path.GetFullPath(rest))
                 Say("active: " & ActiveBook())
@@ -105,6 +106,7 @@ Module Example
                 Say(book.Name & If(book.Saved, " saved", " not saved"))
             Case "close"
                 m_app.ActiveWorkbook.Close()
+                Application.DoEvents()
                 Say("active: " & ActiveBook())
             Case "print"
                 Dim n = m_app.PrintLog.Count
@@ -218,11 +220,12 @@ Module Example
         Next
     End Sub
 
-    ''' <summary>A VBA literal: "text", True/False, a whole or decimal number; anything else is taken as text.</summary>
+    ''' <summary>A VBA literal: "text", True/False, Nothing, a whole or decimal number; anything else is taken as text.</summary>
     Private Function Literal(ByVal m As Match) As Object
         Dim s = m.Value
         If m.Groups(1).Success Then Return m.Groups(1).Value.Replace("""""", """")
         If s = "True" OrElse s = "False" Then Return CBool(s)
+        If s = "Nothing" Then Return Nothing
         Dim n As Integer, d As Double
         If Integer.TryParse(s, n) Then Return n
         If Double.TryParse(s, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, d) Then Return d
@@ -248,20 +251,20 @@ Module Example
         Next
     End Sub
 
-    ''' <summary>Answers the modal dialogs that are open: prints caption and text, then presses Enter's button, or closes it.</summary>
+    ''' <summary>Answers the modal dialogs that are open: prints caption and text (a list: its selected item), then presses Enter's button, or closes it.</summary>
     Private Sub AnswerDialogs(ByVal sender As Object, ByVal e As EventArgs)
         For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Visible AndAlso x.Modal).ToList()
             Dim text = TryCast(f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)?.GetValue(f), String)
             If text Is Nothing Then text = String.Join(" | ", Texts(f))
-            Say("[" & f.Text & "] " & text)
             Dim b = If(TryCast(f.ActiveControl, IButtonControl), f.AcceptButton)
+            Say("[" & f.Text & "] " & text & " -> " & If(b Is Nothing, "closed", CType(b, Control).Text))
             If b IsNot Nothing Then b.PerformClick() Else f.Close()
         Next
     End Sub
 
     Private Iterator Function Texts(ByVal c As Control) As IEnumerable(Of String)
         For Each child As Control In c.Controls
-            If (TypeOf child Is Label OrElse TypeOf child Is TextBoxBase) AndAlso child.Text <> "" Then Yield child.Text
+            If (TypeOf child Is Label OrElse TypeOf child Is TextBoxBase OrElse TypeOf child Is ListControl) AndAlso child.Text <> "" Then Yield child.Text
             For Each t In Texts(child)
                 Yield t
             Next

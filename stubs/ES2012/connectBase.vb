@@ -1,8 +1,11 @@
 ' Stands in for the connectBase object of ES2012.exe, the product's main client: the session it hands to the add-in
 ' through Connect.outerLogin. The add-in reads InitParams and hands over its operator (SetExcelOpt); the engine
-' asks it for the main client's own screens. This stand-in's session comes from a settings file holding InitParams'
-' JSON, and it says what it is asked.
+' (ESXlMain) asks it for the main client's own screens. This stand-in's session comes from a settings file holding
+' InitParams' JSON; it says what it is asked, and its two pickers (a template, a case) list the store's rows in a
+' plain dialog.
 Imports System.IO
+Imports System.Windows.Forms
+Imports ESIntefaces
 Imports Newtonsoft.Json.Linq
 
 Public Class connectBase
@@ -25,6 +28,125 @@ Public Class connectBase
     Public Sub SetExcelOpt(ByVal op As Object)
         _ExcelOpt = op
         Say("holds the add-in's operator")
+    End Sub
+
+    ''' <summary>The template picked to fill in (or to design): its RtId, "" when cancelled.</summary>
+    Public Function SelectTemplate(ByVal forDesign As Boolean) As String
+        Return Pick(If(forDesign, "Design a template", "Fill in a template"), "select RtId, Name from cTmp order by RtId")
+    End Function
+
+    ''' <summary>The case picked to open, the newest first: its key, "" when cancelled.</summary>
+    Public Function SelectCase() As String
+        Return Pick("Open a case", "select c.kk, t.Name from es_case c join cTmp t on t.RtId = c.rtId order by c.rowid desc")
+    End Function
+
+    ''' <summary>The main client's picker: the rows' key and name, the first one selected.</summary>
+    Private Function Pick(ByVal caption As String, ByVal sql As String) As String
+        Say("asked: " & caption)
+        Dim list As New ListBox With {.Dock = DockStyle.Fill}
+        Using dba = DBHelper.CreateDba(Nothing)
+            Using rs = dba.ExecQuery(sql, Nothing)
+                While Not rs.eof
+                    list.Items.Add(CStr(rs(0)) & "  " & CStr(rs(1)))
+                    rs.MoveNext()
+                End While
+            End Using
+        End Using
+        If list.Items.Count > 0 Then list.SelectedIndex = 0
+        Dim ok As New Button With {.Text = "OK", .DialogResult = DialogResult.OK, .Dock = DockStyle.Bottom}
+        Using f As New Form With {.Text = "ES2012: " & caption, .AcceptButton = ok}
+            f.Controls.AddRange({list, ok})
+            If f.ShowDialog() <> DialogResult.OK OrElse list.SelectedItem Is Nothing Then Return ""
+            Return CStr(list.SelectedItem).Split(" "c)(0)
+        End Using
+    End Function
+
+    Public Function ShowStdTree(ByVal treeId As Object, ByVal treeName As String) As Object
+        Say("asked to pick from the standard tree " & treeName & " (" & CStr(treeId) & "): nothing picked")
+        Return Nothing
+    End Function
+
+    Public Function ReturnWorkItem(ByVal kk As String, ByVal wiId As String, ByRef errMsg As String) As Boolean
+        Say("asked to submit the work item " & wiId & " of case " & kk)
+        errMsg = "no workflow in this login program"
+        Return False
+    End Function
+
+    Public Sub UntreadWorkItem(ByVal kk As String, ByVal wiId As String)
+        Say("asked to send back the work item " & wiId & " of case " & kk)
+    End Sub
+
+    Public Function NewWordReport(ByVal rtKey As String, ByVal keyType As Integer, ByVal kk As String) As Boolean
+        Say("asked for the Word report " & rtKey & " (key type " & keyType & ") of case " & kk & ": no Word here")
+        Return False
+    End Function
+
+    Public Sub AddWordParam(ByVal name As String, ByVal value As Object)
+        Say("asked to set the Word report parameter " & name & " = " & CStr(value))
+    End Sub
+
+    Public Sub PrintCustom(ByVal rcId As String, ByVal xml As String, ByVal tsXml As String, ByVal shape As Object, ByVal printerName As String)
+        Say("asked to print case " & rcId & " its own way on """ & printerName & """")
+    End Sub
+
+    Public Sub ShowRules(ByVal rtId As String, ByVal fullName As String)
+        Say("asked to show the rules of template " & rtId)
+    End Sub
+
+    Public Sub ShowDesignDialog(ByVal menuPara As Integer, ByVal rtId As String, ByVal fullName As String, ByVal spec As String)
+        Say("asked for the design dialog " & menuPara & " of template " & rtId & " at " & spec)
+    End Sub
+
+    Public Sub CloseDesignWindows(ByVal fullName As String)
+        Say("asked to close its design windows of " & Path.GetFileName(fullName))
+    End Sub
+
+    Public Sub ShowRelatedDocs(ByVal kk As String)
+        Say("asked to show the documents related to case " & kk)
+    End Sub
+
+    Public Sub SignCase(ByVal kk As String)
+        Say("asked to sign case " & kk)
+    End Sub
+
+    Public Sub GatherFingerprint()
+        Say("asked to take a fingerprint")
+    End Sub
+
+    Public Sub ShowWorkBench(ByVal tmpName As String, ByVal nodeType As Integer)
+        Say("asked to show the workbench (" & tmpName & ", node type " & nodeType & ")")
+    End Sub
+
+    Public Sub ShowSetting(ByVal menuPara As Integer)
+        Say("asked to show the settings (" & menuPara & ")")
+    End Sub
+
+    Public Sub ChangePassword()
+        Say("asked to change the password")
+    End Sub
+
+    Public Sub ShowBulletin(ByVal menuPara As Integer)
+        Say("asked to show the bulletins (" & menuPara & ")")
+    End Sub
+
+    Public Sub ShowAdmin()
+        Say("asked to show the administration")
+    End Sub
+
+    Public Sub ShowScreen(ByVal menuPara As Integer)
+        Say("asked to show its screen " & menuPara)
+    End Sub
+
+    Public Sub ShowAssistant()
+        Say("asked to show the assistant")
+    End Sub
+
+    Public Sub CloseAssistant()
+        Say("asked to close the assistant")
+    End Sub
+
+    Public Sub ReLogin()
+        Say("asked to log in again: the session stays")
     End Sub
 
     Private Sub Say(ByVal what As String)

@@ -28,7 +28,7 @@ Module Relay
         Public ReadOnly Docs As New HashSet(Of String)
     End Class
 
-    ''' <summary>The open cases by database and case id.</summary>
+    ''' <summary>The open cases by case id.</summary>
     Private ReadOnly m_docs As New Dictionary(Of String, Doc)
     Private m_key As String = ""
 
@@ -170,7 +170,7 @@ Module Relay
             Console.WriteLine("unreadable message: " & ex.Message)
             Return
         End Try
-        Dim op = CInt(d("Op")), k = CStr(d("DB")) & "/" & CStr(d("RcId"))
+        Dim op = CInt(d("Op")), k = CStr(d("RcId"))
         Console.WriteLine("case " & k & ": op " & op)
         SyncLock m_docs
             Dim doc As Doc = Nothing
