@@ -143,8 +143,9 @@ Partial Public Class ESXlMain
         book.SetFullPath([Operator].ActiveWorkbookFullName)
         Try
             book.CaseKey = kk
-            book.PicFolder = m_userLogin
+            book.PicFolder = dir
             book.UserName2 = cs.loginInfo.sesId
+            book.OwnerName = ""
             book.TempTag = wiId
             book.IsReadOnlyCase = isReadonly
             book.IsCompact = isPreview
@@ -156,6 +157,7 @@ Partial Public Class ESXlMain
             book.LoadUserPermissions()
             book.LoadRules()
             book.LoadOpGroups()
+            book.RefreshFieldRanges()
             If copyFrom IsNot Nothing AndAlso Not book.CopyCaseTables(copyFrom, "") Then Throw BookError(book)
             If isNew Then SaveInitData(book)
             book._collectItems = SharedState.ShareDocs.OnCaseOpen(kk, AddressOf ApplyShareDocUpdate)
@@ -164,7 +166,10 @@ Partial Public Class ESXlMain
         Catch ex As Exception
             m_books.Remove(book.GetFullPath())
             SharedState.ShareDocs.OnCaseClose(kk)
-            [Operator].CloseBook(True, False, book.GetFullPath())
+            Try
+                [Operator].CloseBook(True, False, book.GetFileName())
+            Catch closeError As Exception
+            End Try
             Throw
         End Try
         OnWorkbookActivate(book.GetFullPath(), book.GetFileName())
@@ -488,7 +493,7 @@ Partial Public Class ESXlMain
     Private Sub CloseTrackedBook(ByVal fullName As String)
         If Not m_books.Contains(fullName) Then Exit Sub
         Try
-            [Operator].CloseBook(True, False, fullName)
+            [Operator].CloseBook(True, False, FindBook(fullName).GetFileName())
         Catch ex As Exception
         End Try
         AfterClose(fullName)

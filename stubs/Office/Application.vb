@@ -43,7 +43,14 @@ Namespace Microsoft.Office.Interop.Excel
         Public Property StandardFontSize As Double = 11
         Public ReadOnly Property Version As String = "16.0"
         Public ReadOnly Property Build As Integer = 4266
-        Public ReadOnly Property Hwnd As Integer = 1
+        ''' <summary>Excel's main window: a hidden window of this process, so that the add-in's dialogs can have it as owner.</summary>
+        Public ReadOnly Property Hwnd As Integer
+            Get
+                If m_window Is Nothing Then m_window = New System.Windows.Forms.Form With {.ShowInTaskbar = False}
+                Return m_window.Handle.ToInt32()
+            End Get
+        End Property
+        Private m_window As System.Windows.Forms.Form
         Public ReadOnly Property OperatingSystem As String = Environment.OSVersion.ToString()
         ''' <summary>Keys assigned through OnKey, with the macro each runs.</summary>
         Public ReadOnly Property KeyAssignments As New Dictionary(Of String, Object)

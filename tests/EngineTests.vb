@@ -1,0 +1,242 @@
+Imports System.IO
+Imports ESClient10
+Imports ESIntefaces
+Imports Xunit
+Imports Excel = Microsoft.Office.Interop.Excel
+
+''' <summary>
+''' The login program as the engine knows it: the session it hands over, and the main client's screens the
+''' engine asks of it.
+''' </summary>
+Public Class LoginProgram
+    Public ReadOnly Property InitParams As String
+    Public ReadOnly Asked As New List(Of String)
+
+    Public Sub New(ByVal workDir As String)
+        InitParams = "{""conn"":{""server"":""localhost"",""port"":8080,""db"":""es"",""isLocal"":1,""loginInfo"":{""userId"":1,""loginOk"":true,""sesId"":""S1"",""workDir"":" &
+            Newtonsoft.Json.JsonConvert.ToString(workDir) & "}},""xlformat"":1}"
+    End Sub
+
+    Public Sub SetExcelOpt(ByVal op As Object)
+    End Sub
+
+    Public Sub ShowWorkBench(ByVal tmpName As String, ByVal nodeType As Integer)
+        Asked.Add("ShowWorkBench " & tmpName & " " & nodeType)
+    End Sub
+End Class
+
+''' <summary>
+''' Excel with the add-in connected, and a store the test fills: user 1 (alice), template RT1 "Order" whose
+''' workbook names its fields: T1 Head (simple): Qty A1, Total B1, Remark A6; T2 Lines (by row, rows 3-4):
+''' Item A, Amount B.
+''' </summary>
+Friend Class Session
+    Implements IDisposable
+    Private ReadOnly m_versionFlags() As Boolean = {ExcelHost.asw, ExcelHost.asz, ExcelHost.ata, ExcelHost.atb, ExcelHost.atc}
+    Friend ReadOnly App As New Excel.Application
+    Friend ReadOnly AddIn As New Connect
+    Friend ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+    Friend Program As LoginProgram
+
+    ''' <param name="rows">SQL run on the store besides the template's rows.</param>
+    Friend Sub New(ByVal ParamArray rows() As String)
+        DBHelper.StorePath = Path.Combine(Dir, "es.db")
+        Using store = DBHelper.CreateDba(Nothing)
+            For Each stmt In {"insert into ESUser(Id,Name,LoginName,IsDesigner) values(1,'Alice','alice',1)",
+                              "insert into cTmp(RtId,Name,RtName) values('RT1','Order','Order')",
+                              "insert into cTmpProp(RtId,ProtectPwd,ProtectType,MaxPrintTimes) values('RT1','',0,1)",
+                              "insert into cUserTmpAcl values(1,'RT1',1,1,1,1,1)",
+                              "insert into ESRtTable(Id,RtId,Name,Style,SheetId,Rf,Cf,Rt,Ct,ExtDownward) values(1,'RT1','Head',1,1,1,1,6,2,0),(2,'RT1','Lines',2,1,3,1,4,2,1)",
+                              "insert into ESRtField(Id,RttId,Name,BaseType,SheetId,Rf,Cf,Rt,Ct) values(1,1,'Qty',2,1,1,1,1,1),(2,1,'Total',2,1,1,2,1,2),(6,1,'Remark',1,1,6,1,6,1),(4,2,'Item',1,1,3,1,4,1),(5,2,'Amount',2,1,3,2,4,2)"}.Concat(rows)
+                store.ExecSql(stmt, Nothing)
+            Next
+        End Using
+        Dim sheet As Excel.Worksheet = CType(App.Workbooks.Add().Worksheets(1), Excel.Worksheet)
+        For Each fld In {"1 A1", "2 B1", "6 A6", "4 A3:A4", "5 B3:B4"}
+            sheet.Names.Add("_ESF" & fld.Split(" "c)(0), sheet.Range(fld.Split(" "c)(1)))
+        Next
+        Dim file = Path.Combine(Dir, "order.xlsx")
+        App.ActiveWorkbook.SaveAs(file)
+        App.ActiveWorkbook.Close()
+        CaseStore.SaveBook(Nothing, "tmp", "RT1", file)
+        Dim inst = App.COMAddIns.Register("ESClient10.EsExcelAddIn", "ESClient10")
+        inst.Connect = True
+        AddIn.OnConnection(App, Extensibility.ext_ConnectMode.ext_cm_Startup, inst, New Object() {})
+    End Sub
+
+    Friend Function LogIn() As Session
+        Program = New LoginProgram(Dir)
+        Assert.True(AddIn.outerLogin(Program))
+        Return Me
+    End Function
+
+    ''' <summary>A new case of RT1, made as the main client makes it.</summary>
+    Friend Function NewCase() As String
+        [Operator].NewCase("RT1", "Order", False, "", False, False, "", Nothing, -1)
+        Return CaseKey()
+    End Function
+
+    Friend ReadOnly Property [Operator] As IESClient10Operator
+        Get
+            Return CType(AddIn.GetXlOperator(), IESClient10Operator)
+        End Get
+    End Property
+
+    Friend Function CaseKey() As String
+        Return CType(SharedState.XlMain.ActiveBook(), CaseBook).CaseKey
+    End Function
+
+    Friend Function Cell(ByVal address As String) As String
+        Return CStr(CType(App.ActiveSheet, Excel.Worksheet).Range(address).Value2)
+    End Function
+
+    Friend Sub Type(ByVal address As String, ByVal value As Object)
+        CType(App.ActiveSheet, Excel.Worksheet).Range(address).Value2 = value
+    End Sub
+
+    ''' <summary>Excel quits: the add-in hears of it and is disconnected; the host is left as the session found it.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        AddIn.OnBeginShutdown(New Object() {})
+        App.Quit()
+        AddIn.OnDisconnection(Extensibility.ext_DisconnectMode.ext_dm_HostShutdown, New Object() {})
+        ExcelHost.asw = m_versionFlags(0) : ExcelHost.asz = m_versionFlags(1) : ExcelHost.ata = m_versionFlags(2)
+        ExcelHost.atb = m_versionFlags(3) : ExcelHost.atc = m_versionFlags(4)
+    End Sub
+
+    Friend Function Store(ByVal sql As String) As Object
+        Using dba = DBHelper.CreateDba(Nothing)
+            Using rs = dba.ExecQuery(sql, Nothing)
+                Return If(rs.eof, Nothing, rs.fields(0))
+            End Using
+        End Using
+    End Function
+End Class
+
+''' <summary>
+''' ESXlMain, the engine, reached through Connect and ESClient10Operator as Excel, VBA and the main client reach it.
+''' </summary>
+<Collection("Excel host")>
+Public Class EngineTests
+
+    <Fact>
+    Public Sub ANewCaseFromATemplateShowsTheSeededValues()
+        Using s = New Session().LogIn()
+            s.Operator.AddInitData("RT1", "Head.Qty", 7)
+            s.NewCase()
+            Assert.Equal("7", s.Cell("A1"))
+            Assert.Equal(1, s.Operator.EsBookCount)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ACellEditRunsItsRule()
+        Using s = New Session("insert into cRule(RuleId,RuleName,RuleKind,RtId,SuperRuleType,Op,AppOrder,Spec,DestTabLocalName,OrientPartn) values(1,'R1','qry','RT1',1,'1,6',1,'select T1.F1*2 as F2 from T1 where T1.kk=@kk','T1','F2')",
+                                "insert into ES_RuleRel_Rtfs values(1,1)").LogIn()
+            s.NewCase()
+            s.Type("A1", 5)
+            Assert.Equal("10", s.Cell("B1"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SaveCasePutsTheSheetsValuesIntoTheStoreAndReopeningShowsThem()
+        Using s = New Session().LogIn()
+            Dim kk = s.NewCase()
+            s.Type("A1", 3)
+            s.Type("A3", "pen")
+            Assert.True(s.AddIn.SaveCase(False, False, False))
+            Assert.Equal(3.0, CDbl(s.Store("select F1 from T1 where kk='" & kk & "'")))
+            s.App.ActiveWorkbook.Close()
+            Assert.Equal(0, s.Operator.EsBookCount)
+            s.Operator.OpenCase(kk, False, False, Nothing, -1)
+            Assert.Equal({"3", "pen"}, {s.Cell("A1"), s.Cell("A3")})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RowsInsertedAndDeletedMoveTheFieldsBelow()
+        Using s = New Session().LogIn()
+            s.NewCase()
+            s.Type("A6", "kept")
+            s.AddIn.InsertRow(1, 4, 2)
+            Assert.Equal("kept", s.Cell("A8"))
+            s.AddIn.DeleteRow(1, 4, 2)
+            Assert.Equal("kept", s.Cell("A6"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AProceduresRowsComeBackThroughExecQryProc()
+        Using s = New Session("insert into es_proc values('double','select ?*2 as v')").LogIn()
+            s.NewCase()
+            Dim rs As Object = Nothing, errMsg As String = ""
+            Assert.True(s.AddIn.ExecQryProc("double", rs, errMsg, 21))
+            Assert.Equal(42L, rs.fields(0))
+            Assert.False(s.AddIn.ExecQryProc("missing", rs, errMsg))
+            Assert.Contains("missing", errMsg)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NfsUploadThenDownloadGivesTheSameBytes()
+        Using s = New Session().LogIn()
+            s.NewCase()
+            Dim file = Path.Combine(s.Dir, "a.bin")
+            IO.File.WriteAllBytes(file, {1, 2, 3, 250})
+            Dim errMsg As String = ""
+            Assert.True(s.AddIn.NFS_uploadFile(file, "/docs", errMsg), errMsg)
+            Assert.Contains("/docs/a.bin", s.AddIn.NFS_listRemoteDir(True, True))
+            Assert.True(s.AddIn.NFS_downloadFile("/docs/a.bin", Path.Combine(s.Dir, "back"), "b.bin", errMsg), errMsg)
+            Assert.Equal(IO.File.ReadAllBytes(file), IO.File.ReadAllBytes(Path.Combine(s.Dir, "back", "b.bin")))
+            Assert.False(s.AddIn.NFS_downloadFile("/../es.db", s.Dir, "", errMsg))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub APrintIsCountedAndTheLimitStopsTheNext()
+        Using s = New Session().LogIn()
+            Dim kk = s.NewCase()
+            s.AddIn.PrintReport()
+            Assert.Equal(1, s.App.PrintLog.Count)
+            Dim message As String = Nothing
+            DialogAnswer.Run(Sub() s.AddIn.PrintReport(), Sub(f) message = MessageText(f))
+            Assert.Equal(1, s.App.PrintLog.Count)
+            Assert.Contains("打印次数", message)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AMenuClickReachesItsAction()
+        Using s = New Session().LogIn()
+            s.AddIn.ShowWorkBench("Order", 2)
+            Assert.Equal({"ShowWorkBench Order 2"}, s.Program.Asked)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub JobsWaitForTheLoginAndTheSessionAnswersForItsConnection()
+        Using s = New Session()
+            Assert.False(s.AddIn.SaveCase())
+            Assert.False(s.AddIn.checkUserLogin("localhost", 8080, "es", "alice"))
+            s.LogIn()
+            Assert.True(s.AddIn.checkUserLogin("elsewhere", 8080, "ES", "Alice"))
+            Assert.False(s.AddIn.checkUserLogin("localhost", 8080, "es", "bob"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnUnknownTemplateIsReportedAndOpensNothing()
+        Using s = New Session().LogIn()
+            Dim detail As String = Nothing
+            DialogAnswer.Run(Sub() s.Operator.NewCase("RT9", "", False, "", False, False, "", Nothing, -1),
+                             Sub(f) detail = f.Controls.Find("txtDetail", True)(0).Text)
+            Assert.Contains("RT9", detail)
+            Assert.Equal(0, s.Operator.EsBookCount)
+        End Using
+    End Sub
+
+    ''' <summary>The text of a message box (Mono's message form keeps it in msgbox_text).</summary>
+    Private Shared Function MessageText(ByVal f As System.Windows.Forms.Form) As String
+        Return CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f))
+    End Function
+End Class
