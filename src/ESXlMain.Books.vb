@@ -138,6 +138,13 @@ Partial Public Class ESXlMain
         If Not isNew Then file = CaseStore.BookToLocal(cs, "case", kk, dir)
         If file = "" Then file = CaseStore.BookToLocal(cs, "tmp", tmp.RtId, dir)
         If file = "" Then Throw New ESCustomedException(tmp.Name & ": no workbook in the store", -1)
+        ' Excel keeps one book of a name open: a case's workbook is named by its key.
+        Dim caseFile As String = Path.Combine(dir, kk & Path.GetExtension(file))
+        If file <> caseFile Then
+            IO.File.Copy(file, caseFile, True)
+            IO.File.Delete(file)
+            file = caseFile
+        End If
         If Not [Operator].openBook(dir, file, CESEnum_BookType.BkCase) Then Throw New ESCustomedException(file, -1)
         Dim book As New CaseBook(db, [Operator], tmp.RtId, rtTables)
         book.SetFullPath([Operator].ActiveWorkbookFullName)

@@ -157,12 +157,13 @@ Partial Public Class ESXlMain
                 book.SetLabel(name)
             End If
             [Operator].setActivateWorkBook(book.GetFullPath())
+            ' The workbook keeps the names of the template's table and field ranges, by which cases find their fields.
+            If Not book.RefreshTables() Then Throw BookError(book)
             Dim fullName As String = book.GetFullPath()
             Dim fileName As String = ""
             If Not [Operator].saveBook(Path.GetDirectoryName(fullName), fullName, fileName, "", True) Then Throw New ESCustomedException(fullName, -1)
             CaseStore.SaveBook(SharedState.ConnectionState, "tmp", book.GetPath(), fullName)
             book.SavePageSetup()
-            If Not book.RefreshTables() Then Throw BookError(book)
             Return True
         Catch ex As Exception
             ShowError(ex, "TmpSave")
