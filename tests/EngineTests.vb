@@ -235,6 +235,19 @@ Public Class EngineTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ATemplateWithOverlappingFieldsIsSavedOnlyWhenTheDesignerConfirms()
+        Using s = New Session("insert into ESRtField(Id,RttId,Name,BaseType,SheetId,Rf,Cf,Rt,Ct,DataRng) values(7,2,'Note',1,1,4,1,4,2,'A4:B4')").LogIn()
+            s.Operator.OpenTmp("RT1", "Order")
+            Dim message As String = Nothing
+            DialogAnswer.Run(Sub() s.App.ActiveWorkbook.Save(), Sub(f) message = MessageText(f))
+            Assert.Contains("Lines.Note(A4:B4)", message)
+            Assert.Equal(0L, s.Store("select count(*) from ESSheetPropXml"))
+            DialogAnswer.Run(Sub() s.App.ActiveWorkbook.Save(), Sub(f) f.DialogResult = System.Windows.Forms.DialogResult.Yes)
+            Assert.Equal(1L, s.Store("select count(*) from ESSheetPropXml where RtId='RT1'"))
+        End Using
+    End Sub
+
     ''' <summary>The text of a message box (Mono's message form keeps it in msgbox_text).</summary>
     Private Shared Function MessageText(ByVal f As System.Windows.Forms.Form) As String
         Return CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f))
