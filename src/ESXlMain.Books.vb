@@ -8,9 +8,16 @@ Partial Public Class ESXlMain
     Private m_books As New BookHandlerList
 
 #Region "工作簿清单"
+    ''' <summary>
+    ''' 按全名(或文件名)找本插件的工作簿
+    ''' </summary>
     Friend Function FindBook(ByVal fullName As String) As SheetExporterBase
-        If String.IsNullOrEmpty(fullName) OrElse Not m_books.Contains(fullName) Then Return Nothing
-        Return m_books.GetItem(fullName)
+        If String.IsNullOrEmpty(fullName) Then Return Nothing
+        If m_books.Contains(fullName) Then Return m_books.GetItem(fullName)
+        For Each book As SheetExporterBase In m_books
+            If String.Equals(book.GetFileName(), fullName, StringComparison.OrdinalIgnoreCase) Then Return book
+        Next
+        Return Nothing
     End Function
 
     Friend Function ActiveBook() As SheetExporterBase
@@ -109,7 +116,7 @@ Partial Public Class ESXlMain
         Try
             Dim book As CaseBook = FindCaseByKey(rcId)
             If book IsNot Nothing Then
-                [Operator].setActivateWorkBook(book.GetFullPath())
+                [Operator].setActivateWorkBook(book.GetFileName())
                 Exit Sub
             End If
             Dim tmp As cTmp = GetTemplate(CaseStore.GetCaseRtId(SharedState.ConnectionState, rcId), 1)
@@ -232,7 +239,7 @@ Partial Public Class ESXlMain
             book = FindCaseByKey(rcId)
             If book Is Nothing Then Exit Sub
         Else
-            [Operator].setActivateWorkBook(book.GetFullPath())
+            [Operator].setActivateWorkBook(book.GetFileName())
         End If
         Dim errMsg As String = ""
         succeed = SaveCase(False, True, False, False, errMsg, True)
@@ -272,7 +279,7 @@ Partial Public Class ESXlMain
         Try
             Dim open As SheetExporterBase = FindBookByRtId(rtId, CESEnum_BookType.BkTmp)
             If open IsNot Nothing Then
-                [Operator].setActivateWorkBook(open.GetFullPath())
+                [Operator].setActivateWorkBook(open.GetFileName())
                 Exit Sub
             End If
             Dim tmp As cTmp = GetTemplate(rtId, 1)
@@ -322,7 +329,7 @@ Partial Public Class ESXlMain
     Public Sub SetActivateBookByRtId(ByVal rtId As String)
         Dim book As SheetExporterBase = FindBookByRtId(rtId, CESEnum_BookType.BkTmp)
         If book Is Nothing Then book = FindBookByRtId(rtId, CESEnum_BookType.BkCase)
-        If book IsNot Nothing Then [Operator].setActivateWorkBook(book.GetFullPath())
+        If book IsNot Nothing Then [Operator].setActivateWorkBook(book.GetFileName())
     End Sub
 #End Region
 
@@ -462,7 +469,7 @@ Partial Public Class ESXlMain
     Public Sub OnClose(ByVal fullName As String)
         Dim book As SheetExporterBase = FindBook(fullName)
         If book Is Nothing Then Exit Sub
-        [Operator].setActivateWorkBook(fullName)
+        [Operator].setActivateWorkBook(book.GetFileName())
         Dim answer As DialogResult = DialogResult.No
         If Not book.GetIsReadOnly() Then
             answer = [Operator].EchoQuestion(Localizer.FormatText("是否保存对 @ 的修改？", book.GetFileName()), MessageBoxButtons.YesNoCancel, MessageBoxDefaultButton.Button1)

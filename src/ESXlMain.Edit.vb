@@ -286,7 +286,7 @@ Partial Public Class ESXlMain
         Dim book As TempSheetTable = TryCast(FindBook(bookName), TempSheetTable)
         If book Is Nothing Then Return ""
         Dim fldId As Integer, fldName As String = "", tabName As String = ""
-        [Operator].setActivateWorkBook(bookName)
+        [Operator].setActivateWorkBook(book.GetFileName())
         If Not book.FindFieldAt([Operator].sheetId(sheetName), r1, c1, r2, c2, fldId, fldName, tabName) Then Return ""
         Return tabName & "." & fldName
     End Function

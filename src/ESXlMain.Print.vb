@@ -43,11 +43,15 @@ Partial Public Class ESXlMain
             If book Is Nothing Then Exit Sub
         End If
         Try
-            [Operator].setActivateWorkBook(book.GetFullPath())
+            [Operator].setActivateWorkBook(book.GetFileName())
             If Not CanPrint(book) Then Exit Sub
             If useCustom Then
                 Dim xml As String = "", tsXml As String = "", xl As String = "", shape As String = ""
-                If Not book.PrepareCasePrint("", xml, tsXml, xl, shape) Then Throw BookError(book)
+                If Not book.PrepareCasePrint("", xml, tsXml, xl, shape) Then
+                    ' CaseBook has said what stops the print unless it left its error.
+                    If book.GetErrNumber() <> 0 Then Throw BookError(book)
+                    Exit Sub
+                End If
                 m_connectBase.PrintCustom(rcId, xml, tsXml, shape, printerName)
             Else
                 Dim eventsOff As Boolean = [Operator].EnableEvent(False)

@@ -61,7 +61,7 @@ Partial Public Class ESXlMain
         Dim book As SheetExporterBase = FindBook(fullName)
         If book Is Nothing Then Exit Sub
         cancel = True
-        [Operator].setActivateWorkBook(fullName)
+        [Operator].setActivateWorkBook(book.GetFileName())
         If TypeOf book Is CaseBook Then
             Dim errMsg As String = ""
             SaveCase(False, False, False, False, errMsg, False)
@@ -122,7 +122,7 @@ Partial Public Class ESXlMain
         End If
         Dim name As String = If(String.IsNullOrEmpty(caseName), rcId & If(num > 0, "_" & num, ""), caseName)
         caseName = Path.Combine(Path.GetDirectoryName(book.GetFullPath()), name & If(fileType = CESEnum_ExportFileType.xls, ".xls", ".xlsx"))
-        [Operator].setActivateWorkBook(book.GetFullPath())
+        [Operator].setActivateWorkBook(book.GetFileName())
         [Operator].ActiveWorkbook.SaveCopyAs(caseName)
         If opened Then CloseTrackedBook(book.GetFullPath())
     End Sub
@@ -156,7 +156,7 @@ Partial Public Class ESXlMain
                 book.SetPath(tmp.RtId)
                 book.SetLabel(name)
             End If
-            [Operator].setActivateWorkBook(book.GetFullPath())
+            [Operator].setActivateWorkBook(book.GetFileName())
             ' The workbook keeps the names of the template's table and field ranges, by which cases find their fields.
             If Not book.RefreshTables() Then Throw BookError(book)
             Dim fullName As String = book.GetFullPath()
@@ -190,7 +190,7 @@ Partial Public Class ESXlMain
         StartTimer("s|" & fullPath, due, Sub()
                                              Dim book As CaseBook = TryCast(FindBook(fullPath), CaseBook)
                                              If book Is Nothing Then Exit Sub
-                                             [Operator].setActivateWorkBook(fullPath)
+                                             [Operator].setActivateWorkBook(book.GetFileName())
                                              book.SaveOnClose(Now)
                                          End Sub)
     End Sub
