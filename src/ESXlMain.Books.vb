@@ -69,11 +69,14 @@ Partial Public Class ESXlMain
     End Sub
 
     ''' <summary>
-    ''' 按模板新建案件: 模板工作簿打开后由CaseBook按案件数据(及AddInitData的初值)填写; rcId非空时作为新案件的kk
+    ''' 按模板新建案件: 模板工作簿打开后由CaseBook按案件数据(及AddInitData的初值)填写; rcId非空时作为新案件的kk.
+    ''' 填下一张(isNextOne)时关闭上一张案件keyOfLastbook
     ''' </summary>
     Public Sub NewCase(ByVal rtId As String, ByVal rtName As String, ByVal isNextOne As Boolean, ByVal keyOfLastbook As String, ByVal isCaxForm As Boolean, ByVal needRestoreWorkBench As Boolean, ByVal rcId As String, ByVal caller As Object, ByVal bannerId As Integer, ByVal recent As Boolean, ByVal srcBook As Object)
         Try
             CreateCase(GetTemplate(rtId, 1), rcId, Nothing)
+            Dim last As CaseBook = If(isNextOne, FindCaseByKey(keyOfLastbook), Nothing)
+            If last IsNot Nothing Then CloseTrackedBook(last.GetFullPath())
         Catch ex As Exception
             ShowError(ex, "NewCase")
         End Try

@@ -48,7 +48,7 @@ Partial Public Class ESXlMain
         Dim wasNew As Boolean = Not tempSave AndAlso m_newCases.Remove(kk)
         If wasNew AndAlso askFillNext AndAlso Not noForm AndAlso Not beforeClose AndAlso Not resave Then
             If [Operator].EchoQuestion("已保存。是否继续填写下一张？", MessageBoxButtons.YesNo) = DialogResult.Yes Then
-                NewCase(book.GetPath(), book.GetLabel(), False)
+                NewCase(book.GetPath(), book.GetLabel(), True, kk, False, False, "", Nothing, -1, True, Nothing)
             End If
         End If
         Return True

@@ -14,8 +14,6 @@ Public Class ESXlMain
     Private m_connectBase As Object
     Private m_syncContext As SynchronizationContext
     Private m_cmdXml As String = ""
-    Private m_scax As String = ""
-    Private m_appPath As String = ""
 
     Private m_tabVisible As Boolean
     Private m_security As Boolean
@@ -55,8 +53,6 @@ Public Class ESXlMain
     ''' </remarks>
     Public Sub Init(ByVal conn As CESTypeConnState, ByVal cmdXml As String, ByVal scax As String, ByVal xlHost As Integer, ByVal xlFormat As Integer, ByVal appPath As String, ByVal useDpi As Boolean, ByVal dpi As Single, ByVal oper As xlOperator)
         m_cmdXml = cmdXml
-        m_scax = scax
-        m_appPath = appPath
         SharedState.[Operator] = oper
         SharedState.ConnectionState = conn
         AppInstance.Host = xlHost
