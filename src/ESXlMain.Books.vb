@@ -155,6 +155,7 @@ Partial Public Class ESXlMain
             IO.File.Delete(file)
             file = caseFile
         End If
+        If isNew Then ExportInitSource()
         If Not [Operator].openBook(dir, file, CESEnum_BookType.BkCase) Then Throw New ESCustomedException(file, -1)
         Dim book As New CaseBook(db, [Operator], tmp.RtId, rtTables)
         book.SetFullPath([Operator].ActiveWorkbookFullName)

@@ -208,12 +208,22 @@ Partial Public Class ESXlMain
     End Sub
 
     ''' <summary>
+    ''' 初值的源案件先把工作表写回本地库(在新案件的工作簿打开之前, 操作器作用于当前工作簿)
+    ''' </summary>
+    Private Sub ExportInitSource()
+        If m_initData Is Nothing Then Exit Sub
+        Dim source As CaseBook = FindCaseByKey(m_initSrcKey)
+        If source Is Nothing Then Exit Sub
+        [Operator].setActivateWorkBook(source.GetFileName())
+        If Not source.ExportToLocalDb() Then Throw BookError(source)
+    End Sub
+
+    ''' <summary>
     ''' 把准备好的初值写入新案件的本地表(在其填写到工作表之前), 然后清除
     ''' </summary>
     Private Sub SaveInitData(ByVal book As CaseBook)
         If m_initData Is Nothing OrElse Not m_initData.m_bHasInitData Then Exit Sub
         Dim source As CaseBook = FindCaseByKey(m_initSrcKey)
-        If source IsNot Nothing Then source.ExportToLocalDb()
         Dim dcIds As String = ""
         Try
             m_initData.InitDbConnection(SharedState.ConnectionState.db)

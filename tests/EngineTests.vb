@@ -121,10 +121,13 @@ Public Class EngineTests
     <Fact>
     Public Sub ANewCaseFromATemplateShowsTheSeededValues()
         Using s = New Session().LogIn()
-            s.Operator.AddInitData("RT1", "Head.Qty", 7)
             s.NewCase()
-            Assert.Equal("7", s.Cell("A1"))
-            Assert.Equal(1, s.Operator.EsBookCount)
+            s.Type("A1", 7)
+            s.Operator.AddInitData("RT1", "Head.Qty", "Head.Qty", False)
+            s.Operator.AddInitData("RT1", "Head.Remark", "seeded")
+            s.NewCase()
+            Assert.Equal({"7", "seeded"}, {s.Cell("A1"), s.Cell("A6")})
+            Assert.Equal(2, s.Operator.EsBookCount)
         End Using
     End Sub
 
