@@ -229,7 +229,6 @@ Public Class ESXlMain
     ''' Excel退出前关闭本会话的工作簿(不保存), 此后Excel自行关闭其余工作簿
     ''' </summary>
     Public Sub CloseExcel()
-        ExcelHost.IsQuitting = True
         StopTimers()
         For Each fullName As String In BookNames()
             CloseTrackedBook(fullName)
