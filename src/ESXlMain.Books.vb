@@ -176,11 +176,15 @@ Partial Public Class ESXlMain
             book.LoadRules()
             book.LoadOpGroups()
             book.RefreshFieldRanges()
+            ' A saved case's tables may have grown: their extents come from its workbook too.
+            If Not isNew Then book.RefreshFieldRanges(False)
             If copyFrom IsNot Nothing AndAlso Not book.CopyCaseTables(copyFrom, "") Then Throw BookError(book)
             If isNew Then SaveInitData(book)
             book._collectItems = SharedState.ShareDocs.OnCaseOpen(kk, AddressOf ApplyShareDocUpdate)
             If Not book.OpenCase("", hideSpec, externalRules, False, forceRefresh) Then Throw BookError(book)
             SharedState.ShareDocs.OnCaseOpenEnd(kk)
+            ' A reopened case shows what the store holds: nothing to save until it is edited.
+            If Not isNew Then ExcelHost.ExcelApplication.ActiveWorkbook.Saved = True
         Catch ex As Exception
             m_books.Remove(book.GetFullPath())
             SharedState.ShareDocs.OnCaseClose(kk)

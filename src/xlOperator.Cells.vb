@@ -78,6 +78,7 @@ Partial Public Class xlOperator
             Dim at As Integer = If(baseStick, base + 1, base)
             Dim source As Integer = If(baseCopyToInsRng > 0, baseCopyToInsRng, base)
             LinesOf(sh, byRow, at, at + num - 1).Insert(If(byRow, Excel.XlDirection.xlDown, Excel.XlDirection.xlToRight))
+            If baseStick Then GrowNamesEndingAt(sh, byRow, base, num)
             If source >= at Then source += num
             For i As Integer = at To at + num - 1
                 LinesOf(sh, byRow, source, source).Copy(LinesOf(sh, byRow, i, i))
@@ -92,6 +93,22 @@ Partial Public Class xlOperator
             If Not isInBatch Then AfterInsertRow()
         End Try
     End Function
+
+    ''' <summary>
+    ''' The sheet's names that end on line base (a table's fields and the table) grow over the num lines
+    ''' inserted after it, as they would had the lines gone in inside them: a reopened case finds its
+    ''' tables' rows by these names.
+    ''' </summary>
+    Private Sub GrowNamesEndingAt(ByVal sh As Excel.Worksheet, ByVal byRow As Boolean, ByVal base As Integer, ByVal num As Integer)
+        For Each nm As Excel.Name In sh.Names
+            Dim rg As Excel.Range = nm.RefersToRange
+            If byRow AndAlso rg.Row + rg.Rows.Count - 1 = base Then
+                nm.RefersTo = "='" & sh.Name & "'!" & rg.Resize(rg.Rows.Count + num, rg.Columns.Count).Address()
+            ElseIf Not byRow AndAlso rg.Column + rg.Columns.Count - 1 = base Then
+                nm.RefersTo = "='" & sh.Name & "'!" & rg.Resize(rg.Rows.Count, rg.Columns.Count + num).Address()
+            End If
+        Next
+    End Sub
 
     Private Function LinesOf(ByVal sh As Excel.Worksheet, ByVal byRow As Boolean, ByVal first As Integer, ByVal last As Integer) As Excel.Range
         If byRow Then Return sh.Range(sh.Cells(first, 1), sh.Cells(last, 1)).EntireRow

@@ -147,12 +147,16 @@ Public Class EngineTests
             Dim kk = s.NewCase()
             s.Type("A1", 3)
             s.Type("A3", "pen")
+            s.AddIn.InsertRow(1, 4, 1)
+            s.Type("A5", "ink")
             Assert.True(s.AddIn.SaveCase(False, False, False))
             Assert.Equal(3.0, CDbl(s.Store("select F1 from T1 where kk='" & kk & "'")))
             s.App.ActiveWorkbook.Close()
             Assert.Equal(0, s.Operator.EsBookCount)
             s.Operator.OpenCase(kk, False, False, Nothing, -1)
-            Assert.Equal({"3", "pen"}, {s.Cell("A1"), s.Cell("A3")})
+            ' the line inserted after the table's last is one of its rows again, and nothing is left to save
+            Assert.Equal({"3", "pen", "ink", Nothing}, {s.Cell("A1"), s.Cell("A3"), s.Cell("A5"), s.Cell("A6")})
+            Assert.True(s.App.ActiveWorkbook.Saved)
         End Using
     End Sub
 

@@ -75,7 +75,7 @@ Namespace CLDBCommon
         Sub DeleteTable(ByVal table As String, ByVal keys As cESParams, Optional ByVal p3 As Object = Nothing, Optional ByVal p4 As Object = Nothing, Optional ByVal p5 As Object = Nothing)
     End Interface
 
-    ''' <summary>The rows of a query, read whole; a null field gives the caller's default.</summary>
+    ''' <summary>The rows of a query, read whole; a null field gives the caller's default, or Nothing in GetRows.</summary>
     Public Class ESRecordset
         Implements IESRecordset
         Private ReadOnly m_names As New List(Of String)
@@ -135,7 +135,7 @@ Namespace CLDBCommon
             Dim a(m_names.Count - 1, n - 1) As Object
             For r As Integer = 0 To n - 1
                 For f As Integer = 0 To m_names.Count - 1
-                    a(f, r) = m_rows(start + r)(f)
+                    a(f, r) = If(IsDBNull(m_rows(start + r)(f)), Nothing, m_rows(start + r)(f))
                 Next
             Next
             Return a

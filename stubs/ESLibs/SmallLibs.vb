@@ -17,13 +17,14 @@ End Namespace
 
 Namespace ESFpCore_x64
     ''' <summary>
-    ''' Kinds of form cell editor (1 is the number editor, which the add-in tests by value).
+    ''' Kinds of form cell editor. The add-in compares them with a field's CESEnum_BaseType, so they share
+    ''' its numbers: text 1, date-time 3; the data library has no memo or Este field kind.
     ''' </summary>
     Public Enum CESEnum_EsApp
-        CES_Edit = 0
-        CES_Date = 2
-        CES_Memo = 3
-        CES_Este = 4
+        CES_Edit = 1
+        CES_Date = 3
+        CES_Memo = 12
+        CES_Este = 13
     End Enum
 End Namespace
 
