@@ -30,6 +30,7 @@ Module Example
     Private m_app As Excel.Application
     Private m_addIn As Object
     Private m_ui As SynchronizationContext
+    Private m_answered As Form
 
     ''' <summary>Runs Excel's window thread; the typed commands are carried out on it, one after another.</summary>
     Sub Main()
@@ -251,12 +252,14 @@ Module Example
         Next
     End Sub
 
-    ''' <summary>Answers the modal dialogs that are open: prints caption and text (a list: its selected item), then presses Enter's button, or closes it.</summary>
+    ''' <summary>Answers the modal dialogs that are open: prints caption and text (a list: its selected item), then presses Enter's button, or closes it;
+    ''' a dialog that Enter leaves open (a file dialog with no name typed) is closed.</summary>
     Private Sub AnswerDialogs(ByVal sender As Object, ByVal e As EventArgs)
         For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Visible AndAlso x.Modal).ToList()
             Dim text = TryCast(f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)?.GetValue(f), String)
             If text Is Nothing Then text = String.Join(" | ", Texts(f))
-            Dim b = If(TryCast(f.ActiveControl, IButtonControl), f.AcceptButton)
+            Dim b = If(f Is m_answered, Nothing, If(TryCast(f.ActiveControl, IButtonControl), f.AcceptButton))
+            m_answered = f
             Say("[" & f.Text & "] " & text & " -> " & If(b Is Nothing, "closed", CType(b, Control).Text))
             If b IsNot Nothing Then b.PerformClick() Else f.Close()
         Next

@@ -322,6 +322,8 @@ Partial Public Class ESXlMain
         book.BindCcVvCell(SharedState.ConnectionState.db, [Operator])
         m_books.Add(book, book.GetFullPath())
         If rtId <> "" AndAlso Not book.RefreshTables() Then ShowError(BookError(book), "OpenTmp")
+        ' A template opened from the store shows what the store holds: nothing to save until it is edited.
+        If rtId <> "" Then ExcelHost.ExcelApplication.ActiveWorkbook.Saved = True
         OnWorkbookActivate(book.GetFullPath(), book.GetFileName())
         Return book
     End Function

@@ -329,7 +329,8 @@ Namespace Microsoft.Office.Interop.Excel
             If v Is Nothing Then Return ""
             If TypeOf v Is Boolean Then Return If(CBool(v), "TRUE", "FALSE")
             If TypeOf v Is Integer Then Return XlRef.ErrorText(CInt(v))
-            If TypeOf v Is Double Then Return New NPOI.SS.UserModel.DataFormatter().FormatRawCellContents(CDbl(v), -1, CStr(Fmt(r, c, "NumberFormat")))
+            ' "G/通用格式" is General as Chinese Excel names it.
+            If TypeOf v Is Double Then Return New NPOI.SS.UserModel.DataFormatter().FormatRawCellContents(CDbl(v), -1, CStr(Fmt(r, c, "NumberFormat")).Replace("G/通用格式", "General"))
             Return CStr(v)
         End Function
 
