@@ -348,8 +348,8 @@ Partial Public Class xlOperator
         Next
 
         ' An existing file is removed before saving.
-        If AddInInfo.FileUtilities.FileSystem.FileExists(fileName) Then
-            AddInInfo.FileUtilities.FileSystem.DeleteFile(fileName)
+        If My.Computer.FileSystem.FileExists(fileName) Then
+            My.Computer.FileSystem.DeleteFile(fileName)
         End If
         ' The last argument is 1 for ".xls" or ".esd" names and 0 for any other extension.
         saveBook("", fileName, "", "", False, IIf(Not (LCase(Right(fileName, 4)) = ".xls" OrElse LCase(Right(fileName, 4)) = ".esd"), 0, 1))
@@ -391,8 +391,8 @@ Partial Public Class xlOperator
         ' Only the call with start row 1 and sheet 1 deletes the file and creates a new book.
         ' Every other call reopens the saved file, so that call must come first.
         If iStartRowIndex = 1 And iSheet = 1 Then
-            If AddInInfo.FileUtilities.FileSystem.FileExists(fileName) Then
-                AddInInfo.FileUtilities.FileSystem.DeleteFile(fileName)
+            If My.Computer.FileSystem.FileExists(fileName) Then
+                My.Computer.FileSystem.DeleteFile(fileName)
             End If
             oBk = ExcelHost.ExcelApplication.Workbooks.Add
             '設定隱藏

@@ -94,8 +94,8 @@ Partial Public Class xlOperator
             Else
                 ' Any file at the target is deleted first. If the delete raises, the method
                 ' returns False.
-                If AddInInfo.FileUtilities.FileSystem.FileExists(newFullName) Then
-                    AddInInfo.FileUtilities.FileSystem.DeleteFile(newFullName)
+                If My.Computer.FileSystem.FileExists(newFullName) Then
+                    My.Computer.FileSystem.DeleteFile(newFullName)
                 End If
                 If compatibleDownward = 1 And ExcelHost.IsStandalone Then    '(2005-10-25 创建有宏则自动SaveAs *.xls)
                     ExcelHost.ExcelApplication.ActiveWorkbook.SaveAs(newFullName, 56, AddToMru:=False) '存为*.xls

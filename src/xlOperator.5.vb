@@ -427,7 +427,7 @@ Partial Public Class xlOperator
         Dim addInFileName As String
         addInFileName = fileName & "." & fileSuffix
         Dim addInPath As String
-        addInPath = AddInInfo.cik.Info.DirectoryPath & "\" & addInFileName
+        addInPath = My.Application.Info.DirectoryPath & "\" & addInFileName
 
         addInCount = ExcelHost.ExcelApplication.AddIns.Count
         needsAdd = True
@@ -435,7 +435,7 @@ Partial Public Class xlOperator
             If UCase(ExcelHost.ExcelApplication.AddIns.Item(index).Name) = UCase(addInFileName) Then
                 ' An add-in with the same file name, registered from another directory, is
                 ' uninstalled and added again from the add-in directory.
-                If ExcelHost.ExcelApplication.AddIns.Item(index).Path <> AddInInfo.cik.Info.DirectoryPath Then
+                If ExcelHost.ExcelApplication.AddIns.Item(index).Path <> My.Application.Info.DirectoryPath Then
                     ExcelHost.ExcelApplication.AddIns.Item(index).Installed = False
                     needsAdd = True
                 Else
