@@ -114,6 +114,7 @@ Public Class OperatorTests
 
     <Fact>
     Public Sub CommandBarMenusOfOldExcelShowTheLoginStateAndReportClicks()
+        ExcelHost.asz = False : ExcelHost.ata = False
         CustomUIState.getUIState()
         Dim clicked As String = ""
         AddHandler _op.ButtonClick, Sub(id) clicked = id
