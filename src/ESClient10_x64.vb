@@ -189,6 +189,7 @@ Public Class ESClient10Operator
                               [async].Completed()
                           End If
                       End Sub, Nothing, [async] IsNot Nothing)
+        saveSucceed = succeed
     End Sub
 
     ''' <summary>

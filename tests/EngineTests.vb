@@ -157,6 +157,9 @@ Public Class EngineTests
             ' the line inserted after the table's last is one of its rows again, and nothing is left to save
             Assert.Equal({"3", "pen", "ink", Nothing}, {s.Cell("A1"), s.Cell("A3"), s.Cell("A5"), s.Cell("A6")})
             Assert.True(s.App.ActiveWorkbook.Saved)
+            Dim resaved As Boolean
+            s.Operator.ResaveCase(kk, resaved)
+            Assert.True(resaved)
         End Using
     End Sub
 
