@@ -35,6 +35,19 @@ Partial Public Class ESXlMain
         Return Nothing
     End Function
 
+    ''' <summary>
+    ''' 案件rcId: 已打开的, 否则在后台只读打开(opened为True, 用完由调用者关闭)
+    ''' </summary>
+    Private Function CaseForJob(ByVal rcId As String, ByRef opened As Boolean) As CaseBook
+        Dim book As CaseBook = FindCaseByKey(rcId)
+        opened = book Is Nothing
+        If opened Then
+            OpenCase(rcId, True, "", "", False, False, Nothing, True, False, -1, True, "", False, False, False, False, False, False)
+            book = FindCaseByKey(rcId)
+        End If
+        Return book
+    End Function
+
     Private Function FindBookByRtId(ByVal rtId As String, ByVal bookType As CESEnum_BookType) As SheetExporterBase
         For Each book As SheetExporterBase In m_books
             If book.GetPath() = rtId AndAlso book.GetBookType() = bookType Then Return book

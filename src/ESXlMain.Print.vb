@@ -35,13 +35,9 @@ Partial Public Class ESXlMain
     ''' 打印案件rcId的工作表sheetName(空为全部)到打印机printerName; useCustom时由登录程序按模板的打印格式打印
     ''' </summary>
     Public Sub PrintRep(ByVal rcId As String, ByVal sheetName As String, ByVal useCustom As Boolean, ByVal printerName As String)
-        Dim book As CaseBook = FindCaseByKey(rcId)
-        Dim opened As Boolean = book Is Nothing
-        If opened Then
-            OpenCase(rcId, True, "", "", False, False, Nothing, True, False, -1, True, "", False, False, False, False, False, False)
-            book = FindCaseByKey(rcId)
-            If book Is Nothing Then Exit Sub
-        End If
+        Dim opened As Boolean
+        Dim book As CaseBook = CaseForJob(rcId, opened)
+        If book Is Nothing Then Exit Sub
         Try
             [Operator].setActivateWorkBook(book.GetFileName())
             If Not CanPrint(book) Then Exit Sub

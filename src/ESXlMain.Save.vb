@@ -113,13 +113,9 @@ Partial Public Class ESXlMain
     ''' 案件rcId另存为报表文件(fileType格式), 文件全名由caseName返回; 未打开的案件先打开, 存后关闭
     ''' </summary>
     Public Sub SaveAsRep(ByVal rcId As String, ByVal nameType As String, ByVal num As Integer, ByRef caseName As String, ByVal fileType As CESEnum_ExportFileType, ByVal quiet As Boolean, ByVal waterMarkXml As String)
-        Dim book As CaseBook = FindCaseByKey(rcId)
-        Dim opened As Boolean = book Is Nothing
-        If opened Then
-            OpenCase(rcId, True, "", "", False, False, Nothing, True, False, -1, True, "", False, False, False, False, False, False)
-            book = FindCaseByKey(rcId)
-            If book Is Nothing Then Exit Sub
-        End If
+        Dim opened As Boolean
+        Dim book As CaseBook = CaseForJob(rcId, opened)
+        If book Is Nothing Then Exit Sub
         Dim name As String = If(String.IsNullOrEmpty(caseName), rcId & If(num > 0, "_" & num, ""), caseName)
         caseName = Path.Combine(Path.GetDirectoryName(book.GetFullPath()), name & If(fileType = CESEnum_ExportFileType.xls, ".xls", ".xlsx"))
         [Operator].setActivateWorkBook(book.GetFileName())
