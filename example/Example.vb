@@ -10,6 +10,7 @@
 '                                   (connectBase) with the settings beside the example (login.json)
 '   open <file> | save | close | print        the active workbook
 '   select <range> | type <cell> <value>      on the active sheet
+'   answer <text>                   what the person types into the next box that asks for text, before its Enter
 '   quit
 Imports System.IO
 Imports System.Reflection
@@ -31,6 +32,7 @@ Module Example
     Private m_addIn As Object
     Private m_ui As SynchronizationContext
     Private m_answered As Form
+    Private m_typed As String
 
     ''' <summary>Runs Excel's window thread; the typed commands are carried out on it, one after another.</summary>
     Sub Main()
@@ -123,6 +125,8 @@ Module Example
                 r.Select()
                 r.Value = a.Groups(2).Value
                 ShowRange(r)
+            Case "answer"
+                m_typed = rest
             Case "quit"
                 Quit()
             Case Else
@@ -252,10 +256,15 @@ Module Example
         Next
     End Sub
 
-    ''' <summary>Answers the modal dialogs that are open: prints caption and text (a list: its selected item), then presses Enter's button, or closes it;
-    ''' a dialog that Enter leaves open (a file dialog with no name typed) is closed.</summary>
+    ''' <summary>Answers the modal dialogs that are open: types the answer given (answer) into the text box that has the focus, prints caption
+    ''' and text (a list: its selected item), then presses Enter's button, or closes it; a dialog that Enter leaves open (a file dialog with no
+    ''' name typed) is closed.</summary>
     Private Sub AnswerDialogs(ByVal sender As Object, ByVal e As EventArgs)
         For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Visible AndAlso x.Modal).ToList()
+            If m_typed IsNot Nothing AndAlso TypeOf f.ActiveControl Is TextBoxBase Then
+                f.ActiveControl.Text = m_typed
+                m_typed = Nothing
+            End If
             Dim text = TryCast(f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)?.GetValue(f), String)
             If text Is Nothing Then text = String.Join(" | ", Texts(f))
             Dim b = If(f Is m_answered, Nothing, If(TryCast(f.ActiveControl, IButtonControl), f.AcceptButton))

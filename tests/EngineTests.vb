@@ -258,6 +258,18 @@ Public Class EngineTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ANewTemplateIsSavedUnderTheNameTypedIntoExcelsInputBox()
+        Using s = New Session("insert into es_sysid(kind,lastId) values(3,1)").LogIn()
+            s.AddIn.Button_Click(New Microsoft.Office.Core.RibbonControl("Menu_10"))
+            DialogAnswer.Run(Sub() s.App.ActiveWorkbook.Save(), Sub(f)
+                                                                    f.ActiveControl.Text = "Invoice"
+                                                                    f.DialogResult = System.Windows.Forms.DialogResult.OK
+                                                                End Sub)
+            Assert.Equal("Invoice", s.Store("select Name from cTmp where RtId='RT2'"))
+        End Using
+    End Sub
+
     ''' <summary>The text of a message box (Mono's message form keeps it in msgbox_text).</summary>
     Private Shared Function MessageText(ByVal f As System.Windows.Forms.Form) As String
         Return CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f))

@@ -58,8 +58,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property PrintLog As New List(Of String)
         ''' <summary>Addresses handed to the system by FollowHyperlink (a browser or the file's program would open them).</summary>
         Public ReadOnly Property FollowedLinks As New List(Of String)
-        ''' <summary>Answers InputBox gives, in turn; an empty queue answers False, as Cancel does.</summary>
-        Public ReadOnly Property InputAnswers As New Queue(Of Object)
         Friend CopySource As Range
         Friend Active As Workbook
         Friend LastFind As Object()
@@ -165,13 +163,20 @@ Namespace Microsoft.Office.Interop.Excel
             KeyAssignments(Key) = Procedure
         End Sub
 
-        ''' <summary>Excel's input box: the answers come from InputAnswers (the user); none left answers False (Cancel).</summary>
+        ''' <summary>Excel's input box: the prompt over a text box holding Default, with OK and Cancel. OK gives what the user typed
+        ''' (Type 8: the range it names), Cancel gives False.</summary>
         Public Function InputBox(Prompt As String, Optional Title As Object = Nothing, Optional [Default] As Object = Nothing, Optional Left As Object = Nothing,
                                  Optional Top As Object = Nothing, Optional HelpFile As Object = Nothing, Optional HelpContextID As Object = Nothing, Optional Type As Object = Nothing) As Object
-            If InputAnswers.Count = 0 Then Return False
-            Dim a = InputAnswers.Dequeue()
-            If Type IsNot Nothing AndAlso CInt(Type) = 8 AndAlso TypeOf a Is String Then Return Range(a)
-            Return a
+            Using box As New System.Windows.Forms.Form With {.Text = CStr(Worksheet.Opt(Title, "Input")), .ShowInTaskbar = False, .AutoSize = True}
+                Dim typed As New System.Windows.Forms.TextBox With {.Text = CStr(Worksheet.Opt([Default], "")), .Dock = System.Windows.Forms.DockStyle.Top}
+                Dim ok As New System.Windows.Forms.Button With {.Text = "OK", .DialogResult = System.Windows.Forms.DialogResult.OK, .Dock = System.Windows.Forms.DockStyle.Bottom}
+                Dim cancel As New System.Windows.Forms.Button With {.Text = "Cancel", .DialogResult = System.Windows.Forms.DialogResult.Cancel, .Dock = System.Windows.Forms.DockStyle.Bottom}
+                box.Controls.AddRange({typed, New System.Windows.Forms.Label With {.Text = Prompt, .Dock = System.Windows.Forms.DockStyle.Top, .AutoSize = True}, ok, cancel})
+                box.AcceptButton = ok : box.CancelButton = cancel : box.ActiveControl = typed
+                If box.ShowDialog() <> System.Windows.Forms.DialogResult.OK Then Return False
+                If Type IsNot Nothing AndAlso CInt(Type) = 8 Then Return Range(typed.Text)
+                Return typed.Text
+            End Using
         End Function
 
         ''' <summary>Runs a macro of an open workbook or add-in. VBA is not run here: a macro that exists is taken as run.</summary>
