@@ -10,6 +10,7 @@
 '                                   (connectBase) with the settings beside the example (login.json)
 '   open <file> | save | close | print        the active workbook
 '   select <range> | type <cell> <value>      on the active sheet
+'   copy <range>                    Ctrl+C on the range: Excel keeps it for pasting and puts its text on the clipboard
 '   answer <text>                   what the person types into the next box that asks for text, before its Enter
 '   quit
 Imports System.IO
@@ -125,6 +126,9 @@ Module Example
                 r.Select()
                 r.Value = a.Groups(2).Value
                 ShowRange(r)
+            Case "copy"
+                m_app.Range(rest).Copy()
+                Say("copied: " & m_app.CutCopyMode.ToString())
             Case "answer"
                 m_typed = rest
             Case "quit"

@@ -270,6 +270,21 @@ Public Class EngineTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub PastingIntoAValuesOnlyCasePastesTextCopiedInExcelOrInAnotherProgram()
+        Using s = New Session("insert into CESType_UserOption(UserId,Security) values(1,1)").LogIn()
+            s.NewCase()
+            s.Type("A3", "pen")
+            s.App.Range("A3").Copy()
+            s.App.Range("A4").Select()
+            s.AddIn.OnCtrlV()
+            System.Windows.Forms.Clipboard.SetText("ink" & vbTab & "2")
+            s.App.Range("A3").Select()
+            s.AddIn.OnCtrlV()
+            Assert.Equal({"ink", "2", "pen"}, {s.Cell("A3"), s.Cell("B3"), s.Cell("A4")})
+        End Using
+    End Sub
+
     ''' <summary>The text of a message box (Mono's message form keeps it in msgbox_text).</summary>
     Private Shared Function MessageText(ByVal f As System.Windows.Forms.Form) As String
         Return CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f))

@@ -59,6 +59,8 @@ Namespace Microsoft.Office.Interop.Excel
         ''' <summary>Addresses handed to the system by FollowHyperlink (a browser or the file's program would open them).</summary>
         Public ReadOnly Property FollowedLinks As New List(Of String)
         Friend CopySource As Range
+        ''' <summary>The text Excel's last copy put on the clipboard: its copy lasts while the clipboard holds that text.</summary>
+        Friend CopyText As String
         Friend Active As Workbook
         Friend LastFind As Object()
 
@@ -139,7 +141,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Property CutCopyMode As XlCutCopyMode
             Get
-                Return If(CopySource Is Nothing, 0, XlCutCopyMode.xlCopy)
+                Return If(CopySource Is Nothing OrElse System.Windows.Forms.Clipboard.GetText() <> CopyText, 0, XlCutCopyMode.xlCopy)
             End Get
             Set(value As XlCutCopyMode)
                 If value = 0 Then CopySource = Nothing

@@ -698,11 +698,16 @@ Namespace Microsoft.Office.Interop.Excel
         End Property
 
         ' ---- copy, insert, delete ----
-        ''' <summary>Copies values, formulas (their relative references moved) and formats to Destination, or keeps them for Paste.</summary>
+        ''' <summary>Copies values, formulas (their relative references moved) and formats to Destination, or keeps them for Paste
+        ''' and puts their text on the clipboard as Excel does: the cells' texts tab-separated, each row ending in CRLF.</summary>
         Public Function Copy(Optional Destination As Object = Nothing) As Object
             Dim d = TryCast(Worksheet.Opt(Destination, Nothing), Range)
             If d Is Nothing Then
                 Sheet.Book.App.CopySource = Me
+                Dim used = Sheet.UsedRange.R
+                Dim rows = Enumerable.Range(R.R1, Math.Max(1, Math.Min(R.R2, used.R2) - R.R1 + 1)), cols = Enumerable.Range(R.C1, Math.Max(1, Math.Min(R.C2, used.C2) - R.C1 + 1))
+                Sheet.Book.App.CopyText = String.Concat(rows.Select(Function(i) String.Join(vbTab, cols.Select(Function(j) Sheet.GetText(i, j))) & vbCrLf))
+                System.Windows.Forms.Clipboard.SetText(Sheet.Book.App.CopyText)
             Else
                 CopyTo(d, XlPasteType.xlPasteAll)
             End If
@@ -733,10 +738,10 @@ Namespace Microsoft.Office.Interop.Excel
             End If
             If fill IsNot Nothing Then target.Value2 = fill
         End Sub
-        ''' <summary>Pastes what Copy kept onto this range.</summary>
+        ''' <summary>Pastes what Copy kept onto this range, while Excel's copy is on the clipboard.</summary>
         Public Function PasteSpecial(Optional Paste As XlPasteType = XlPasteType.xlPasteAll, Optional Operation As Object = Nothing, Optional SkipBlanks As Object = Nothing, Optional Transpose As Object = Nothing) As Object
             Dim src = Sheet.Book.App.CopySource
-            If src Is Nothing Then Throw Application.Err1004("PasteSpecial method of Range class failed")
+            If Sheet.Book.App.CutCopyMode = 0 Then Throw Application.Err1004("PasteSpecial method of Range class failed")
             src.CopyTo(Me, Paste)
             Return True
         End Function

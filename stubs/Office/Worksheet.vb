@@ -264,10 +264,19 @@ Namespace Microsoft.Office.Interop.Excel
             Dim target = If(TryCast(Opt(Destination, Nothing), Range), Range(SelectionAddress))
             target.PasteSpecial()
         End Sub
-        ''' <summary>Pastes the copied cells at the selection as text (Format "Text"/"Unicode Text") or whole.</summary>
+        ''' <summary>Pastes at the selection: as text (Format "Text"/"Unicode Text", "Unicode 文本" in Chinese Excel) the clipboard's
+        ''' text, whichever program put it there (tab-separated cells, a line a row), taken as typed; else what was copied, whole.</summary>
         Public Sub PasteSpecial(Optional Format As Object = Nothing, Optional Link As Object = Nothing, Optional DisplayAsIcon As Object = Nothing)
             Dim t = CStr(Opt(Format, ""))
-            Range(SelectionAddress).PasteSpecial(If(t Like "*Text*", XlPasteType.xlPasteValues, XlPasteType.xlPasteAll))
+            If Not (t Like "*Text*" OrElse t Like "*文本*") Then Range(SelectionAddress).PasteSpecial() : Return
+            Dim text = System.Windows.Forms.Clipboard.GetText()
+            If text = "" Then Throw Application.Err1004("PasteSpecial method of Worksheet class failed")
+            Dim lines = text.Replace(vbCrLf, vbLf).TrimEnd(ChrW(10)).Split(ChrW(10)).Select(Function(l) l.Split(ChrW(9))).ToArray()
+            Dim fill(lines.Length - 1, lines.Max(Function(l) l.Length) - 1) As Object
+            For i = 0 To lines.Length - 1
+                For j = 0 To lines(i).Length - 1 : fill(i, j) = lines(i)(j) : Next
+            Next
+            Range(SelectionAddress).Resize(fill.GetLength(0), fill.GetLength(1)).Value = fill
         End Sub
 
         Public Sub PrintOut(Optional From As Object = Nothing, Optional [To] As Object = Nothing, Optional Copies As Object = Nothing, Optional Preview As Object = Nothing,
