@@ -157,13 +157,14 @@ Module Example
         Say("OnStartupComplete")
     End Sub
 
-    ''' <summary>Excel's quit: the add-in hears of the shutdown, the books close, and the add-in is disconnected.</summary>
+    ''' <summary>Excel's quit: the books close (each raising WorkbookBeforeClose), the add-in hears of the shutdown, and it is disconnected.</summary>
     Private Sub Quit()
         Dim custom As Array = New Object() {}
         Dim ext = DirectCast(m_addIn, Extensibility.IDTExtensibility2)
+        m_app.Quit()
+        Application.DoEvents()
         ext.OnBeginShutdown(custom)
         Say("OnBeginShutdown")
-        m_app.Quit()
         ext.OnDisconnection(Extensibility.ext_DisconnectMode.ext_dm_HostShutdown, custom)
         Say("OnDisconnection")
         Application.ExitThread()
@@ -260,11 +261,11 @@ Module Example
         Next
     End Sub
 
-    ''' <summary>Answers the modal dialogs that are open: types the answer given (answer) into the text box that has the focus, prints caption
-    ''' and text (a list: its selected item), then presses Enter's button, or closes it; a dialog that Enter leaves open (a file dialog with no
-    ''' name typed) is closed.</summary>
+    ''' <summary>Answers the modal dialog on top (the one a person can reach): types the answer given (answer) into its text box that has the
+    ''' focus, prints caption and text (a list: its selected item), then presses Enter's button, or closes it; a dialog that Enter leaves open
+    ''' (a file dialog with no name typed) is closed.</summary>
     Private Sub AnswerDialogs(ByVal sender As Object, ByVal e As EventArgs)
-        For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Visible AndAlso x.Modal).ToList()
+        For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Visible AndAlso x.Modal).Reverse().Take(1).ToList()
             If m_typed IsNot Nothing AndAlso TypeOf f.ActiveControl Is TextBoxBase Then
                 f.ActiveControl.Text = m_typed
                 m_typed = Nothing

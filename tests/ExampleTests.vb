@@ -1,33 +1,44 @@
 Imports System.Diagnostics
 Imports System.IO
+Imports CLDBCommon
 Imports Xunit
 
 ''' <summary>
 ''' The example (Excel's part) driven as a person uses Excel with the add-in, on a fresh sample store.
 ''' </summary>
 Public Class ExampleTests
+    Private Shared ReadOnly Dir As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "example", "bin", "Debug", "net48"))
+    Private Shared ReadOnly StoreFile As String = Path.Combine(Dir, "store", "es.db")
 
-    <Fact>
-    Public Sub APersonLogsInFillsInACaseSavesItAndReopensIt()
-        Dim dir = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "example", "bin", "Debug", "net48"))
+    ''' <summary>Drops the store and the work folder: the example's next start builds the store afresh from the sample.</summary>
+    Private Shared Sub FreshStore()
         For Each d In {"store", "work-alice"}
-            If Directory.Exists(Path.Combine(dir, d)) Then Directory.Delete(Path.Combine(dir, d), True)
+            If Directory.Exists(Path.Combine(Dir, d)) Then Directory.Delete(Path.Combine(Dir, d), True)
         Next
-        Dim psi As New ProcessStartInfo("mono", "Example.exe") With {.WorkingDirectory = dir, .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
+    End Sub
+
+    ''' <summary>Runs the example on the commands; what came back at each step, by its command ("start" included).</summary>
+    Private Shared Function RunExample(ByVal ParamArray commands() As String) As Dictionary(Of String, String)
+        Dim psi As New ProcessStartInfo("mono", "Example.exe") With {.WorkingDirectory = Dir, .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
         Dim output As String
         Using p = Process.Start(psi)
             Dim read = p.StandardOutput.ReadToEndAsync()
-            p.StandardInput.Write(String.Join(vbLf, {"login", "click Case_RT1", "type B3 Acme", "type A8 Pen", "type B8 2", "type C8 1.5",
-                                                     "click Menu_36", "close", "click Menu_35", "select A3:D8", "quit"}) & vbLf)
+            p.StandardInput.Write(String.Join(vbLf, commands) & vbLf)
             p.StandardInput.Close()
             If Not p.WaitForExit(120000) Then p.Kill()
             output = read.Result
         End Using
-        ' what came back at each step, by its command
-        Dim steps = output.Split({vbLf & "> "}, StringSplitOptions.None).Skip(1).ToDictionary(Function(s) s.Split(CChar(vbLf))(0), Function(s) s)
-        Assert.Contains("OnConnection: COMAddIn.Object is Connect", output)
-        Assert.Contains("rxIRibbonUI_OnLoad: active tab tab_0", output)
+        Return (vbLf & output).Split({vbLf & "> "}, StringSplitOptions.None).Skip(1).ToDictionary(Function(s) s.Split(CChar(vbLf))(0), Function(s) s)
+    End Function
+
+    <Fact>
+    Public Sub APersonLogsInFillsInACaseSavesItAndReopensIt()
+        FreshStore()
+        Dim steps = RunExample("login", "click Case_RT1", "type B3 Acme", "type A8 Pen", "type B8 2", "type C8 1.5",
+                               "click Menu_36", "close", "click Menu_35", "select A3:D8", "quit")
+        Assert.Contains("OnConnection: COMAddIn.Object is Connect", steps("start"))
+        Assert.Contains("rxIRibbonUI_OnLoad: active tab tab_0", steps("start"))
         Assert.Contains("= True", steps("login"))
         Assert.Contains("newCase_Click done", steps("click Case_RT1"))
         Assert.Contains("B3: Acme", steps("type B3 Acme"))
@@ -38,6 +49,16 @@ Public Class ExampleTests
                       "A6: " & vbTab & vbTab & vbTab, "A7: Item" & vbTab & "Qty" & vbTab & "Price" & vbTab & "Amount", "A8: Pen" & vbTab & "2" & vbTab & "1.5" & vbTab & "3"},
                      steps("select A3:D8").Split(CChar(vbLf)).Skip(1).Take(6).ToArray())
         Assert.Contains("OnDisconnection", steps("quit"))
+    End Sub
+
+    <Fact>
+    Public Sub QuittingExcelWithAChangedCaseAsksToSaveItFirst()
+        FreshStore()
+        Dim quit = RunExample("login", "click Case_RT1", "type B3 Acme", "quit")("quit")
+        Assert.InRange(quit.IndexOf("是否保存对 RC2.xlsx 的修改？ -> Yes"), 0, quit.IndexOf("OnBeginShutdown"))
+        Using store As New SqliteAccessor(StoreFile)
+            Assert.Equal("Acme", store.ExecQuery("select F2 from T1 where kk=?", SqliteAccessor.Params("RC2")).fields(0))
+        End Using
     End Sub
 
 End Class
