@@ -11,6 +11,8 @@
 '   open <file> | save | close | print        the active workbook
 '   select <range> | type <cell> <value>      on the active sheet
 '   copy <range>                    Ctrl+C on the range: Excel keeps it for pasting and puts its text on the clipboard
+'   doubleclick <cell> | rightclick <range> | follow <cell>   double-clicks the cell, right-clicks the range (printing
+'                                   the ribbon controls that the right-click shows or hides), follows the cell's link
 '   answer <text>                   what the person types into the next box that asks for text, before its Enter
 '   quit
 Imports System.IO
@@ -129,6 +131,27 @@ Module Example
             Case "copy"
                 m_app.Range(rest).Copy()
                 Say("copied: " & m_app.CutCopyMode.ToString())
+            Case "doubleclick"
+                Dim r = m_app.Range(rest)
+                r.Select()
+                Say(If(m_app.DoubleClick(), "double-click cancelled", "double-click: editing the cell"))
+                ShowRange(r)
+            Case "rightclick"
+                m_app.Range(rest).Select()
+                Dim before = VisibleControls()
+                Dim cancelled = m_app.RightClick()
+                Dim after = VisibleControls()
+                Say(If(cancelled, "right-click: no menu", "right-click: the cell menu") & String.Concat(after.Except(before).Select(Function(c) " +" & c)) & String.Concat(before.Except(after).Select(Function(c) " -" & c)))
+            Case "follow"
+                Dim r = m_app.Range(rest)
+                r.Select()
+                If r.Hyperlinks.Count = 0 Then
+                    Say("no link")
+                Else
+                    r.Hyperlinks(1).Follow()
+                    Application.DoEvents()
+                    Say("active: " & ActiveBook())
+                End If
             Case "answer"
                 m_typed = rest
             Case "quit"
@@ -188,7 +211,7 @@ Module Example
         Dim onAction = e.GetAttribute("onAction")
         Dim args() As Object = {New RibbonControl(id, e.GetAttribute("tag"))}
         If e.LocalName = "command" Then args = {args(0), False}
-        NewLateBinding.LateCall(m_addIn, Nothing, onAction, args, Nothing, Nothing, Nothing, True)
+        NewLateBinding.LateCall(m_addIn, Nothing, onAction, args, Nothing, Nothing, {False, True}.Take(args.Length).ToArray(), True)
         Say(onAction & If(args.Length > 1, ": CancelDefault " & CStr(args(1)), " done"))
     End Sub
 
@@ -212,6 +235,12 @@ Module Example
             If e.GetAttribute("id") = id OrElse e.GetAttribute("idMso") = id Then Return e
         Next
         Return Nothing
+    End Function
+
+    ''' <summary>The labels of the ribbon's controls that show now (their getVisible callback), by id.</summary>
+    Private Function VisibleControls() As List(Of String)
+        Return m_ribbonXml.SelectNodes("//*[@getVisible and @id]").Cast(Of XmlElement)().Where(Function(e) CBool(NewLateBinding.LateGet(m_addIn, Nothing, e.GetAttribute("getVisible"), {New RibbonControl(e.GetAttribute("id"), e.GetAttribute("tag"))}, Nothing, Nothing, Nothing))) _
+            .Select(Function(e) e.GetAttribute("id") & If(e.HasAttribute("getLabel"), " " & CStr(NewLateBinding.LateGet(m_addIn, Nothing, e.GetAttribute("getLabel"), {New RibbonControl(e.GetAttribute("id"), e.GetAttribute("tag"))}, Nothing, Nothing, Nothing)), "")).ToList()
     End Function
 
     ''' <summary>Calls the member as VBA does and prints what comes back, and the ByRef arguments as the member left them.</summary>

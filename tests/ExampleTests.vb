@@ -61,4 +61,20 @@ Public Class ExampleTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ADoubleClickARightClickAndALinkReachTheAddIn()
+        FreshStore()
+        RunExample("quit")
+        Using store As New SqliteAccessor(StoreFile)
+            ' the order's number (B2) is a link field to orders
+            store.ExecSql("update ESRtField set LinkType=? where Id=?", SqliteAccessor.Params(1, 1))
+            store.ExecSql("insert into ESRtFldLink(RtfId,LinkRtId,LinkRtName) values(?,?,?)", SqliteAccessor.Params(1, "RT1", "Order"))
+        End Using
+        Dim steps = RunExample("login", "click Case_RT1", "doubleclick B4", "rightclick B3", "rightclick A8", "type B2 RC1", "follow B2", "quit")
+        Assert.Contains("B4: " & Today.ToString("yyyy/M/d", Globalization.CultureInfo.InvariantCulture), steps("doubleclick B4"))
+        Assert.Contains("-Menu_41", steps("rightclick B3"))
+        Assert.Contains("+Menu_41", steps("rightclick A8"))
+        Assert.Contains("active: RC1.xlsx", steps("follow B2"))
+    End Sub
+
 End Class
