@@ -10,6 +10,10 @@
 '                                   (connectBase) with the settings beside the example (login.json)
 '   open <file> | save | close | print        the active workbook
 '   select <range> | type <cell> <value>      on the active sheet
+'   copy <range>                    Ctrl+C on the range: Excel keeps it for pasting and puts its text on the clipboard
+'   doubleclick <cell> | rightclick <range> | follow <cell>   double-clicks the cell, right-clicks the range (printing
+'                                   the ribbon controls that the right-click shows or hides), follows the cell's link
+'   answer <text>                   what the person types into the next box that asks for text, before its Enter
 '   quit
 Imports System.IO
 Imports System.Reflection
@@ -31,6 +35,7 @@ Module Example
     Private m_addIn As Object
     Private m_ui As SynchronizationContext
     Private m_answered As Form
+    Private m_typed As String
 
     ''' <summary>Runs Excel's window thread; the typed commands are carried out on it, one after another.</summary>
     Sub Main()
@@ -123,6 +128,32 @@ Module Example
                 r.Select()
                 r.Value = a.Groups(2).Value
                 ShowRange(r)
+            Case "copy"
+                m_app.Range(rest).Copy()
+                Say("copied: " & m_app.CutCopyMode.ToString())
+            Case "doubleclick"
+                Dim r = m_app.Range(rest)
+                r.Select()
+                Say(If(m_app.DoubleClick(), "double-click cancelled", "double-click: editing the cell"))
+                ShowRange(r)
+            Case "rightclick"
+                m_app.Range(rest).Select()
+                Dim before = VisibleControls()
+                Dim cancelled = m_app.RightClick()
+                Dim after = VisibleControls()
+                Say(If(cancelled, "right-click: no menu", "right-click: the cell menu") & String.Concat(after.Except(before).Select(Function(c) " +" & c)) & String.Concat(before.Except(after).Select(Function(c) " -" & c)))
+            Case "follow"
+                Dim r = m_app.Range(rest)
+                r.Select()
+                If r.Hyperlinks.Count = 0 Then
+                    Say("no link")
+                Else
+                    r.Hyperlinks(1).Follow()
+                    Application.DoEvents()
+                    Say("active: " & ActiveBook())
+                End If
+            Case "answer"
+                m_typed = rest
             Case "quit"
                 Quit()
             Case Else
@@ -149,13 +180,14 @@ Module Example
         Say("OnStartupComplete")
     End Sub
 
-    ''' <summary>Excel's quit: the add-in hears of the shutdown, the books close, and the add-in is disconnected.</summary>
+    ''' <summary>Excel's quit: the books close (each raising WorkbookBeforeClose), the add-in hears of the shutdown, and it is disconnected.</summary>
     Private Sub Quit()
         Dim custom As Array = New Object() {}
         Dim ext = DirectCast(m_addIn, Extensibility.IDTExtensibility2)
+        m_app.Quit()
+        Application.DoEvents()
         ext.OnBeginShutdown(custom)
         Say("OnBeginShutdown")
-        m_app.Quit()
         ext.OnDisconnection(Extensibility.ext_DisconnectMode.ext_dm_HostShutdown, custom)
         Say("OnDisconnection")
         Application.ExitThread()
@@ -179,7 +211,7 @@ Module Example
         Dim onAction = e.GetAttribute("onAction")
         Dim args() As Object = {New RibbonControl(id, e.GetAttribute("tag"))}
         If e.LocalName = "command" Then args = {args(0), False}
-        NewLateBinding.LateCall(m_addIn, Nothing, onAction, args, Nothing, Nothing, Nothing, True)
+        NewLateBinding.LateCall(m_addIn, Nothing, onAction, args, Nothing, Nothing, {False, True}.Take(args.Length).ToArray(), True)
         Say(onAction & If(args.Length > 1, ": CancelDefault " & CStr(args(1)), " done"))
     End Sub
 
@@ -203,6 +235,12 @@ Module Example
             If e.GetAttribute("id") = id OrElse e.GetAttribute("idMso") = id Then Return e
         Next
         Return Nothing
+    End Function
+
+    ''' <summary>The labels of the ribbon's controls that show now (their getVisible callback), by id.</summary>
+    Private Function VisibleControls() As List(Of String)
+        Return m_ribbonXml.SelectNodes("//*[@getVisible and @id]").Cast(Of XmlElement)().Where(Function(e) CBool(NewLateBinding.LateGet(m_addIn, Nothing, e.GetAttribute("getVisible"), {New RibbonControl(e.GetAttribute("id"), e.GetAttribute("tag"))}, Nothing, Nothing, Nothing))) _
+            .Select(Function(e) e.GetAttribute("id") & If(e.HasAttribute("getLabel"), " " & CStr(NewLateBinding.LateGet(m_addIn, Nothing, e.GetAttribute("getLabel"), {New RibbonControl(e.GetAttribute("id"), e.GetAttribute("tag"))}, Nothing, Nothing, Nothing)), "")).ToList()
     End Function
 
     ''' <summary>Calls the member as VBA does and prints what comes back, and the ByRef arguments as the member left them.</summary>
@@ -252,10 +290,15 @@ Module Example
         Next
     End Sub
 
-    ''' <summary>Answers the modal dialogs that are open: prints caption and text (a list: its selected item), then presses Enter's button, or closes it;
-    ''' a dialog that Enter leaves open (a file dialog with no name typed) is closed.</summary>
+    ''' <summary>Answers the modal dialog on top (the one a person can reach): types the answer given (answer) into its text box that has the
+    ''' focus, prints caption and text (a list: its selected item), then presses Enter's button, or closes it; a dialog that Enter leaves open
+    ''' (a file dialog with no name typed) is closed.</summary>
     Private Sub AnswerDialogs(ByVal sender As Object, ByVal e As EventArgs)
-        For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Visible AndAlso x.Modal).ToList()
+        For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Visible AndAlso x.Modal).Reverse().Take(1).ToList()
+            If m_typed IsNot Nothing AndAlso TypeOf f.ActiveControl Is TextBoxBase Then
+                f.ActiveControl.Text = m_typed
+                m_typed = Nothing
+            End If
             Dim text = TryCast(f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)?.GetValue(f), String)
             If text Is Nothing Then text = String.Join(" | ", Texts(f))
             Dim b = If(f Is m_answered, Nothing, If(TryCast(f.ActiveControl, IButtonControl), f.AcceptButton))
