@@ -447,6 +447,13 @@ Partial Friend Class CaseBook
             End If
         Next i
     End Sub
+    ''' <summary>Value2 of one cell as the 1-based one-by-one array that Value2 gives for several cells.</summary>
+    Private Shared Function AsCellArray(ByVal value As Object) As Object
+        If TypeOf value Is Array Then Return value
+        Dim cells = ArrayInstance.CreateWithBounds(1, 1, 1, 1)
+        cells.SetValue(value, 1, 1)
+        Return cells
+    End Function
     ''填入数值
     Private Sub CaptureFieldValues(ByVal row1 As Integer, ByVal col1 As Integer, ByVal row2 As Integer, ByVal col2 As Integer, ByVal field As XlField, ByVal table As XlTable, ByRef done As HashSet(Of Integer))
         Dim entry As CellItem
@@ -482,7 +489,7 @@ Partial Friend Class CaseBook
             ' A by-row capture uses the field's own columns, not the selection's. Result row 0 is
             ' the 1-based record number within the field and row 1 is the value. For example, a
             ' field from row 5 with selection rows 7 to 8 gives records 3 and 4.
-            rowSource = [Operator].getValue2(rng.sheetIdx, rng.Row1, rng.Column1, rng.Row2, rng.Column2)
+            rowSource = AsCellArray([Operator].getValue2(rng.sheetIdx, rng.Row1, rng.Column1, rng.Row2, rng.Column2))
             rowCount = rowSource.GetLength(0)
             ReDim rowValues(1, rowCount - 1)
             For rowIndex = 0 To rowCount - 1
@@ -494,7 +501,7 @@ Partial Friend Class CaseBook
         ElseIf table.Style = CESEnum_TabStyle.byCol OrElse (table.Style = CESEnum_TabStyle.cross AndAlso field.headMark = 2) Then
             ''按列插入 
             rng.SetRng(field.CurrentRange.Row1, col1, field.CurrentRange.Row2, col2, table.SheetId)
-            colSource = [Operator].getValue2(rng.sheetIdx, rng.Row1, rng.Column1, rng.Row2, rng.Column2)
+            colSource = AsCellArray([Operator].getValue2(rng.sheetIdx, rng.Row1, rng.Column1, rng.Row2, rng.Column2))
             ' This uses the same layout as by row, with record numbers counted from the field's
             ' first column.
             colCount = colSource.GetLength(1)

@@ -272,16 +272,19 @@ Public Class EngineTests
 
     <Fact>
     Public Sub PastingIntoAValuesOnlyCasePastesTextCopiedInExcelOrInAnotherProgram()
-        Using s = New Session("insert into CESType_UserOption(UserId,Security) values(1,1)").LogIn()
+        Using s = New Session("insert into CESType_UserOption(UserId,Security) values(1,1)", "insert into ESShareDocSetting values(1,'127.0.0.1:8790')").LogIn()
             s.NewCase()
             s.Type("A3", "pen")
-            s.App.Range("A3").Copy()
+            s.Type("B3", 1)
+            s.App.Range("A3:B3").Copy()
             s.App.Range("A4").Select()
-            s.AddIn.OnCtrlV()
+            Dim shown As String = Nothing
+            DialogAnswer.Run(Sub() s.AddIn.OnCtrlV(), Sub(f) shown = MessageText(f))
             System.Windows.Forms.Clipboard.SetText("ink" & vbTab & "2")
             s.App.Range("A3").Select()
             s.AddIn.OnCtrlV()
-            Assert.Equal({"ink", "2", "pen"}, {s.Cell("A3"), s.Cell("B3"), s.Cell("A4")})
+            Assert.Null(shown)
+            Assert.Equal({"ink", "2", "pen", "1"}, {s.Cell("A3"), s.Cell("B3"), s.Cell("A4"), s.Cell("B4")})
         End Using
     End Sub
 
