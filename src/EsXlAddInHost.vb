@@ -82,6 +82,9 @@ Friend Class EsXlAddInHost
         Call OfficeAddInHelper.DetectOfficeVersion()
         Call ESClient10.CustomUIState.getUIState()
         Call m_oOperator.initMenu()
+        ' Before login a book is a plain one, with Excel's own tabs, as after logout.
+        ESClient10.CustomUIState.TabVisible = True
+        Call m_oOperator.ResetMenuState()
         Dim officeVersion = ExcelHost.OfficeVersion
     End Sub
 
@@ -452,6 +455,12 @@ Friend Class EsXlAddInHost
             If m_oApp.Workbooks.Count > 0 Then
                 Call m_oApp.Workbooks.Item(1).Close()
             End If
+        End If
+        ' The menus of the book that is active at login, as its activation gives them.
+        If m_oApp.ActiveWorkbook Is Nothing Then
+            SharedState.XlMain.OnWorkbookActivate("", "")
+        Else
+            SharedState.XlMain.OnWorkbookActivate(m_oApp.ActiveWorkbook.FullName, m_oApp.ActiveWorkbook.Name)
         End If
         ConnectExcelMain = True
 

@@ -378,8 +378,9 @@ Partial Public Class xlOperator
 
         With ExcelHost.ExcelApplication.Application
             ' The existing fields are reused to hold the saved settings. Address holds the status
-            ' bar text, Direction the move direction, and Locked the formula bar setting.
-            _toolbarState.Address = CStr(.StatusBar)
+            ' bar text (Nothing when Excel shows its own, StatusBar False), Direction the move
+            ' direction, and Locked the formula bar setting.
+            _toolbarState.Address = If(TypeOf .StatusBar Is String, .StatusBar, Nothing)
             .StatusBar = statusText
             _toolbarState.Direction = .MoveAfterReturnDirection
             ' A moveMode other than 0 or 1 keeps the current direction.
@@ -400,7 +401,7 @@ Partial Public Class xlOperator
         ' Merged is never cleared, so every later call restores the same saved values.
         If _toolbarState.Merged = True Then
             With ExcelHost.ExcelApplication
-                .StatusBar = _toolbarState.Address
+                .StatusBar = If(_toolbarState.Address, CObj(False))
                 .MoveAfterReturnDirection = _toolbarState.Direction
                 .DisplayFormulaBar = _toolbarState.Locked
             End With

@@ -51,10 +51,14 @@ Partial Public Class xlOperator
     End Sub
 
     ''' <summary>
-    ''' After logout: the host's edit settings go back to what they were before login.
+    ''' After logout, and before login: the host's edit settings go back to what they were before login,
+    ''' a book is a plain one, and no rule or group buttons are left.
     ''' </summary>
     Friend Sub ResetMenuState()
         RestoreEditMode()
+        bookProp(CESEnum_BookType.BkGeneral, True, False, False, False)
+        createRuleCut("")
+        createGrpCut("")
     End Sub
 
     ''' <summary>

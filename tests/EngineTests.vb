@@ -1,6 +1,7 @@
 Imports System.IO
 Imports ESClient10
 Imports ESIntefaces
+Imports Microsoft.Office.Core
 Imports Xunit
 Imports Excel = Microsoft.Office.Interop.Excel
 
@@ -255,6 +256,34 @@ Public Class EngineTests
             Assert.Equal(0L, s.Store("select count(*) from ESSheetPropXml"))
             DialogAnswer.Run(Sub() s.App.ActiveWorkbook.Save(), Sub(f) f.DialogResult = System.Windows.Forms.DialogResult.Yes)
             Assert.Equal(1L, s.Store("select count(*) from ESSheetPropXml where RtId='RT1'"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub APlainBookHasExcelsTabsAndPasteBeforeAndAfterLogin()
+        ' the menus' state as Excel's start leaves it (zeroed), and again before the login
+        Dim zeroed = Sub()
+                         CustomUIState.SetBookProp(CESEnum_BookType.BkGeneral, False, False, False)
+                         CustomUIState.NotCaseBook = False
+                         CustomUIState.TabVisible = False
+                     End Sub
+        zeroed()
+        Using s = New Session()
+            Assert.Equal({True, True, True}, {s.AddIn.getTabVisible(Nothing), s.AddIn.getPasteVisible(Nothing), s.AddIn.getNotCaseBook(Nothing)})
+            zeroed()
+            s.LogIn()
+            Assert.Equal({True, True, True}, {s.AddIn.getTabVisible(Nothing), s.AddIn.getPasteVisible(Nothing), s.AddIn.getNotCaseBook(Nothing)})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LogoutLeavesNoRuleButtonAndExcelsOwnStatusBar()
+        Using s = New Session("insert into cRule(RuleId,RuleName,RuleKind,RtId) values(1,'R1','qry','RT1')").LogIn()
+            s.NewCase()
+            Assert.True(s.AddIn.getShtRultCutVisible(Nothing))
+            s.AddIn.Button_Click(New RibbonControl("Menu_2"))
+            Assert.False(s.AddIn.getShtRultCutVisible(Nothing))
+            Assert.Equal(Of Object)(False, s.App.StatusBar)
         End Using
     End Sub
 
