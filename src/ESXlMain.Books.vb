@@ -138,6 +138,9 @@ Partial Public Class ESXlMain
             Dim tmp As cTmp = GetTemplate(CaseStore.GetCaseRtId(SharedState.ConnectionState, rcId), 1)
             book = OpenCaseBook(tmp, rcId, False, isReadonly, wiId, hideSpec, externalRules, isPreview, forceRefresh, Nothing)
             book.IsHiddenCase = isHidden
+            ' A case the caller may restore shows Redo.
+            book.IsUndoable = canRedo
+            If canRedo Then OnWorkbookActivate(book.GetFullPath(), book.GetFileName())
         Catch ex As Exception
             ShowError(ex, "OpenCase")
         End Try
@@ -412,6 +415,9 @@ Partial Public Class ESXlMain
     ''' 工作簿激活: 按其类型设置菜单状态(CustomUIState的工作簿类型、粘贴方式, 案件的菜单项和规则、操作组快捷方式)
     ''' </summary>
     Public Sub OnWorkbookActivate(ByVal fullName As String, ByVal name As String)
+        ' Save as and copy as new case follow the active book: ApplyCaseMenuState shows them for a case.
+        CustomUIState.Visible(CESEnum_MenuPara.CaseSaveAs) = False
+        CustomUIState.Visible(CESEnum_MenuPara.CaseCopyNew) = False
         Dim book As SheetExporterBase = FindBook(fullName)
         If book Is Nothing Then
             [Operator].bookProp(CESEnum_BookType.BkGeneral, True, False, False, False)
@@ -455,6 +461,12 @@ Partial Public Class ESXlMain
         CustomUIState.Visible(CESEnum_MenuPara.CaseEdit) = book.IsReadOnlyCase
         CustomUIState.Visible(CESEnum_MenuPara.FillPrint) = book.CanPrint
         CustomUIState.Visible(CESEnum_MenuPara.FillUntreadWI) = book.TempTag <> ""
+        CustomUIState.Visible(CESEnum_MenuPara.CaseRedo) = book.IsUndoable
+        CustomUIState.Visible(CESEnum_MenuPara.FillPrevPage) = [Operator].sheetCount > 1
+        CustomUIState.Visible(CESEnum_MenuPara.FillNextPage) = [Operator].sheetCount > 1
+        CustomUIState.Visible(CESEnum_MenuPara.FillRelatedDocs) = True
+        CustomUIState.Visible(CESEnum_MenuPara.GatherFingerprint) = editable AndAlso SharedState.Home.UseFingerPrint
+        CustomUIState.Visible(CESEnum_MenuPara.BkGrpAdd_t) = m_isDesigner
         [Operator].createRuleCut(RuleCutList(book))
         [Operator].createGrpCut(GroupCutList(book))
     End Sub

@@ -30,6 +30,7 @@ Partial Public Class xlOperator
         CustomUIState.Visible(CESEnum_MenuPara.Login) = Not loggedIn
         CustomUIState.Visible(CESEnum_MenuPara.Logout) = loggedIn
         CustomUIState.Visible(CESEnum_MenuPara.ChgPwd) = loggedIn
+        CustomUIState.Visible(CESEnum_MenuPara.ShowAi) = loggedIn
         CustomUIState.Visible(CESEnum_MenuPara.MyWork) = loggedIn
         CustomUIState.Visible(CESEnum_TopMenu.Design) = loggedIn AndAlso isDesigner
         CustomUIState.Visible(CESEnum_MenuPara.TmpNew) = loggedIn AndAlso isDesigner

@@ -277,6 +277,26 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub ACaseShowsTheItemsItsConditionsAllowAndNextPageTurnsTheSheet()
+        Using s = New Session("insert into es_case(kk,rtId,userId) values('RC9','RT1',1)", "insert into ESHome(UseFingerPrint) values(1)")
+            Dim file = Path.Combine(s.Dir, "order.xlsx")
+            s.App.Workbooks.Open(file).Worksheets.Add(After:=s.App.ActiveWorkbook.Worksheets(1))
+            s.App.ActiveWorkbook.Save()
+            s.App.ActiveWorkbook.Close()
+            CaseStore.SaveBook(Nothing, "tmp", "RT1", file)
+            s.LogIn()
+            s.Operator.OpenCase("RC9", False, False, Nothing, -1, False, True)
+            For Each id In {"Menu_64", "Menu_49", "Menu_50", "Menu_58", "Menu_60", "Menu_74", "Menu_77", "Menu_37"}
+                Assert.True(s.AddIn.getVisible(New RibbonControl(id)), id)
+            Next
+            s.AddIn.Button_Click(New RibbonControl("Menu_50"))
+            Assert.Equal(2, CType(s.App.ActiveSheet, Excel.Worksheet).Index)
+            s.App.Workbooks.Add()
+            Assert.False(s.AddIn.getVisible(New RibbonControl("Menu_37")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub LogoutLeavesNoRuleButtonAndExcelsOwnStatusBar()
         Using s = New Session("insert into cRule(RuleId,RuleName,RuleKind,RtId) values(1,'R1','qry','RT1')").LogIn()
             s.NewCase()
