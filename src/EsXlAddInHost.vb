@@ -55,6 +55,7 @@ Friend Class EsXlAddInHost
                 m_strOrigCulture = CultureInfo.CurrentCulture.ToString()
             End If
             EsXlUI.SettingXmlHelper.SetAppPath(My.Application.Info.DirectoryPath)
+            ExcelHost.m_blnAutoLogin = EsXlUI.SettingXmlHelper.GetAutoLogin()
             Dim strLanguage As String = EsXlUI.SettingXmlHelper.GetLanguage()
             If Not ESClient10.PubFunc.ItemExists(strLanguage, "zh-cn,en,zh-tw,ja,ko,th,vi,ar,da,de,fr,id,it,pt,es,sv,ru,default", ",") Then
                 Return
@@ -100,6 +101,7 @@ Friend Class EsXlAddInHost
         m_oApp = Nothing
         m_oOperator = Nothing
         SharedState.XlMain = Nothing
+        ExcelHost.IsConnected = False
     End Sub
 
     Friend Sub CloseExcelSafely()
@@ -430,6 +432,7 @@ Friend Class EsXlAddInHost
         SharedState.XlMain = New ESClient10.ESXlMain(obj)
 
         SharedState.XlMain.Init(settings.Connection, settings.CmdXml, settings.Scax, settings.XlHost, settings.XlFormat, settings.AppPath, settings.UseDpi, settings.Dpi, m_oOperator)
+        ExcelHost.IsConnected = True
 
         obj.SetExcelOpt(m_oESPublicFunc)
 
@@ -995,6 +998,7 @@ Friend Class EsXlAddInHost
     Private Sub FreeAftLogout() Handles m_oOperator.afterLogout
         SharedState.XlMain = Nothing
         m_bLibOpened = False
+        ExcelHost.IsConnected = False
         m_oOperator.ResetMenuState()
         m_oOperator.UnloadAddIn("ESFunc10", "xla")
     End Sub

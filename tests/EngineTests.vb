@@ -307,6 +307,34 @@ Public Class EngineTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ALoggedInSessionRefreshesTheRibbonWhenABookIsActivated()
+        Using s = New Session()
+            Dim ribbon As New RibbonUI
+            s.AddIn.rxIRibbonUI_OnLoad(ribbon)
+            s.LogIn()
+            Assert.Contains("*", ribbon.Invalidated)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AHiddenExcelWithKutoolsGetsABookForTheAutoLoginThatTheLoginCloses()
+        Dim setting = Path.Combine(Path.GetDirectoryName(GetType(Connect).Assembly.Location), EsXlUI.SettingXmlHelper.FileName)
+        IO.File.WriteAllText(setting, "<Setting><AutoLogin>1</AutoLogin></Setting>")
+        Try
+            Using s = New Session()
+                s.App.Visible = False
+                s.App.COMAddIns.Register("KTE.Connect", "Kutools for Excel").Connect = True
+                s.AddIn.OnStartupComplete(New Object() {})
+                Assert.Equal(1, s.App.Workbooks.Count)
+                s.LogIn()
+                Assert.Equal(0, s.App.Workbooks.Count)
+            End Using
+        Finally
+            IO.File.Delete(setting)
+        End Try
+    End Sub
+
     ''' <summary>The text of a message box (Mono's message form keeps it in msgbox_text).</summary>
     Private Shared Function MessageText(ByVal f As System.Windows.Forms.Form) As String
         Return CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f))

@@ -7,7 +7,7 @@ Namespace EsXlUI
 
     ''' <summary>
     ''' Reads the UI settings file (Setting.xml) kept in the add-in's folder:
-    ''' &lt;Setting&gt;&lt;Language&gt;zh-cn&lt;/Language&gt;&lt;/Setting&gt;.
+    ''' &lt;Setting&gt;&lt;Language&gt;zh-cn&lt;/Language&gt;&lt;AutoLogin&gt;1&lt;/AutoLogin&gt;&lt;/Setting&gt;.
     ''' </summary>
     Public Class SettingXmlHelper
         Public Const FileName As String = "Setting.xml"
@@ -28,6 +28,19 @@ Namespace EsXlUI
             Dim node As XmlNode = doc.SelectSingleNode("/Setting/Language")
             If node Is Nothing OrElse node.InnerText.Trim() = "" Then Return "default"
             Return node.InnerText.Trim()
+        End Function
+
+        ''' <summary>
+        ''' The AutoLogin element of the settings file, "1" or "true": the login program logs in by itself, so
+        ''' an Excel started hidden is readied for it. False when the file or the element is missing.
+        ''' </summary>
+        Public Shared Function GetAutoLogin() As Boolean
+            Dim file As String = Path.Combine(s_appPath, FileName)
+            If Not IO.File.Exists(file) Then Return False
+            Dim doc As New XmlDocument()
+            doc.Load(file)
+            Dim node As XmlNode = doc.SelectSingleNode("/Setting/AutoLogin")
+            Return node IsNot Nothing AndAlso (node.InnerText.Trim() = "1" OrElse node.InnerText.Trim().ToLower() = "true")
         End Function
     End Class
 
