@@ -10,6 +10,7 @@
 '                                   (connectBase) with the settings beside the example (login.json)
 '   open <file> | save | close | print        the active workbook
 '   select <range> | type <cell> <value>      on the active sheet
+'   state [control id]              a ribbon control shown or hidden, enabled or not; no id: the windows left open, the status bar
 '   quit
 Imports System.IO
 Imports System.Reflection
@@ -123,6 +124,8 @@ Module Example
                 r.Select()
                 r.Value = a.Groups(2).Value
                 ShowRange(r)
+            Case "state"
+                State(rest)
             Case "quit"
                 Quit()
             Case Else

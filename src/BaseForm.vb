@@ -8,20 +8,22 @@ Friend Class BaseForm
     Inherits Form
 
     ''' <summary>
-    ''' The help file, kept beside the add-in.
+    ''' The help file, plain text kept beside the add-in.
     ''' </summary>
-    Friend Const HelpFileName As String = "ESClient10.chm"
+    Friend Const HelpFileName As String = "ESClient10.txt"
 
     ''' <summary>
-    ''' Opens the help file with the program the system gives it; says so when the file is missing.
+    ''' Shows the help file in a window of the add-in; says so when the file is missing.
     ''' </summary>
     Friend Shared Sub ShowHelp()
-        Dim helpFile As String = Path.Combine(My.Application.Info.DirectoryPath, HelpFileName)
+        Dim helpFile As String = Path.Combine(Path.GetDirectoryName(GetType(BaseForm).Assembly.Location), HelpFileName)
         If Not File.Exists(helpFile) Then
             MessageBox.Show(LocalizedText.FormatText(ResourceExternal.LoadResString("R28890"), helpFile), ResourceExternal.LoadResString("R14"), MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return
         End If
-        Process.Start(helpFile)
+        Dim help As New BaseForm With {.Text = ResourceExternal.LoadResString("R28808"), .ClientSize = New Size(560, 420), .StartPosition = FormStartPosition.CenterScreen}
+        help.Controls.Add(New TextBox With {.Multiline = True, .ReadOnly = True, .ScrollBars = ScrollBars.Vertical, .Dock = DockStyle.Fill, .Lines = File.ReadAllLines(helpFile)})
+        help.Show()
     End Sub
 
 End Class

@@ -27,7 +27,8 @@ Friend Class frm_AboutMe
     ''' product and its look; this edition has one of each.
     ''' </summary>
     Friend Sub ShowAndReturn(ByVal strAdditional As String, ByVal Id As Integer, ByVal bModal As Boolean, ByVal nStyle As Integer)
-        With My.Application.Info
+        ' The add-in's own assembly: My.Application.Info is the hosting program's.
+        With New Microsoft.VisualBasic.ApplicationServices.AssemblyInfo(GetType(frm_AboutMe).Assembly)
             Me.Text = ResourceExternal.LoadResString("R28809") & " " & .Title
             m_info.Text = .Title & vbCrLf & .Version.ToString() & vbCrLf & .Copyright
         End With

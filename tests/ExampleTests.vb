@@ -40,4 +40,21 @@ Public Class ExampleTests
         Assert.Contains("OnDisconnection", steps("quit"))
     End Sub
 
+    <Fact>
+    Public Sub HelpAndAboutShowTheAddInsOwnPageNameAndVersion()
+        Dim dir = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "example", "bin", "Debug", "net48"))
+        Dim psi As New ProcessStartInfo("mono", "Example.exe") With {.WorkingDirectory = dir, .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
+        Dim output As String
+        Using p = Process.Start(psi)
+            Dim read = p.StandardOutput.ReadToEndAsync()
+            p.StandardInput.Write("click Menu_8" & vbLf & "click Menu_9" & vbLf & "state" & vbLf & "quit" & vbLf)
+            p.StandardInput.Close()
+            If Not p.WaitForExit(60000) Then p.Kill()
+            output = read.Result
+        End Using
+        ' the windows left open: the help page and the About box with the add-in's own name and version
+        Assert.Contains("[帮助] ESClient10 帮助", output)
+        Assert.Contains("[关于 ESClient10] ESClient10" & vbCrLf & GetType(ESClient10.Connect).Assembly.GetName().Version.ToString(), output)
+    End Sub
+
 End Class
