@@ -14,6 +14,7 @@
 '   doubleclick <cell> | rightclick <range> | follow <cell>   double-clicks the cell, right-clicks the range (printing
 '                                   the ribbon controls that the right-click shows or hides), follows the cell's link
 '   answer <text>                   what the person types into the next box that asks for text, before its Enter
+'   state [control id]              a ribbon control shown or hidden, enabled or not; no id: the windows left open, the status bar
 '   quit
 Imports System.IO
 Imports System.Reflection
@@ -154,6 +155,8 @@ Module Example
                 End If
             Case "answer"
                 m_typed = rest
+            Case "state"
+                State(rest)
             Case "quit"
                 Quit()
             Case Else

@@ -55,6 +55,7 @@ Friend Class EsXlAddInHost
                 m_strOrigCulture = CultureInfo.CurrentCulture.ToString()
             End If
             EsXlUI.SettingXmlHelper.SetAppPath(My.Application.Info.DirectoryPath)
+            ExcelHost.m_blnAutoLogin = EsXlUI.SettingXmlHelper.GetAutoLogin()
             Dim strLanguage As String = EsXlUI.SettingXmlHelper.GetLanguage()
             If Not ESClient10.PubFunc.ItemExists(strLanguage, "zh-cn,en,zh-tw,ja,ko,th,vi,ar,da,de,fr,id,it,pt,es,sv,ru,default", ",") Then
                 Return
@@ -82,6 +83,9 @@ Friend Class EsXlAddInHost
         Call OfficeAddInHelper.DetectOfficeVersion()
         Call ESClient10.CustomUIState.getUIState()
         Call m_oOperator.initMenu()
+        ' Before login a book is a plain one, with Excel's own tabs, as after logout.
+        ESClient10.CustomUIState.TabVisible = True
+        Call m_oOperator.ResetMenuState()
         Dim officeVersion = ExcelHost.OfficeVersion
     End Sub
 
@@ -97,6 +101,7 @@ Friend Class EsXlAddInHost
         m_oApp = Nothing
         m_oOperator = Nothing
         SharedState.XlMain = Nothing
+        ExcelHost.IsConnected = False
     End Sub
 
     Friend Sub CloseExcelSafely()
@@ -427,6 +432,7 @@ Friend Class EsXlAddInHost
         SharedState.XlMain = New ESClient10.ESXlMain(obj)
 
         SharedState.XlMain.Init(settings.Connection, settings.CmdXml, settings.Scax, settings.XlHost, settings.XlFormat, settings.AppPath, settings.UseDpi, settings.Dpi, m_oOperator)
+        ExcelHost.IsConnected = True
 
         obj.SetExcelOpt(m_oESPublicFunc)
 
@@ -452,6 +458,12 @@ Friend Class EsXlAddInHost
             If m_oApp.Workbooks.Count > 0 Then
                 Call m_oApp.Workbooks.Item(1).Close()
             End If
+        End If
+        ' The menus of the book that is active at login, as its activation gives them.
+        If m_oApp.ActiveWorkbook Is Nothing Then
+            SharedState.XlMain.OnWorkbookActivate("", "")
+        Else
+            SharedState.XlMain.OnWorkbookActivate(m_oApp.ActiveWorkbook.FullName, m_oApp.ActiveWorkbook.Name)
         End If
         ConnectExcelMain = True
 
@@ -986,6 +998,7 @@ Friend Class EsXlAddInHost
     Private Sub FreeAftLogout() Handles m_oOperator.afterLogout
         SharedState.XlMain = Nothing
         m_bLibOpened = False
+        ExcelHost.IsConnected = False
         m_oOperator.ResetMenuState()
         m_oOperator.UnloadAddIn("ESFunc10", "xla")
     End Sub

@@ -30,6 +30,7 @@ Partial Public Class xlOperator
         CustomUIState.Visible(CESEnum_MenuPara.Login) = Not loggedIn
         CustomUIState.Visible(CESEnum_MenuPara.Logout) = loggedIn
         CustomUIState.Visible(CESEnum_MenuPara.ChgPwd) = loggedIn
+        CustomUIState.Visible(CESEnum_MenuPara.ShowAi) = loggedIn
         CustomUIState.Visible(CESEnum_MenuPara.MyWork) = loggedIn
         CustomUIState.Visible(CESEnum_TopMenu.Design) = loggedIn AndAlso isDesigner
         CustomUIState.Visible(CESEnum_MenuPara.TmpNew) = loggedIn AndAlso isDesigner
@@ -51,10 +52,14 @@ Partial Public Class xlOperator
     End Sub
 
     ''' <summary>
-    ''' After logout: the host's edit settings go back to what they were before login.
+    ''' After logout, and before login: the host's edit settings go back to what they were before login,
+    ''' a book is a plain one, and no rule or group buttons are left.
     ''' </summary>
     Friend Sub ResetMenuState()
         RestoreEditMode()
+        bookProp(CESEnum_BookType.BkGeneral, True, False, False, False)
+        createRuleCut("")
+        createGrpCut("")
     End Sub
 
     ''' <summary>

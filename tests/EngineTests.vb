@@ -1,6 +1,7 @@
 Imports System.IO
 Imports ESClient10
 Imports ESIntefaces
+Imports Microsoft.Office.Core
 Imports Xunit
 Imports Excel = Microsoft.Office.Interop.Excel
 
@@ -271,6 +272,23 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub APlainBookHasExcelsTabsAndPasteBeforeAndAfterLogin()
+        ' the menus' state as Excel's start leaves it (zeroed), and again before the login
+        Dim zeroed = Sub()
+                         CustomUIState.SetBookProp(CESEnum_BookType.BkGeneral, False, False, False)
+                         CustomUIState.NotCaseBook = False
+                         CustomUIState.TabVisible = False
+                     End Sub
+        zeroed()
+        Using s = New Session()
+            Assert.Equal({True, True, True}, {s.AddIn.getTabVisible(Nothing), s.AddIn.getPasteVisible(Nothing), s.AddIn.getNotCaseBook(Nothing)})
+            zeroed()
+            s.LogIn()
+            Assert.Equal({True, True, True}, {s.AddIn.getTabVisible(Nothing), s.AddIn.getPasteVisible(Nothing), s.AddIn.getNotCaseBook(Nothing)})
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PastingIntoAValuesOnlyCasePastesTextCopiedInExcelOrInAnotherProgram()
         Using s = New Session("insert into CESType_UserOption(UserId,Security) values(1,1)", "insert into ESShareDocSetting values(1,'127.0.0.1:8790')").LogIn()
             s.NewCase()
@@ -286,6 +304,64 @@ Public Class EngineTests
             Assert.Null(shown)
             Assert.Equal({"ink", "2", "pen", "1"}, {s.Cell("A3"), s.Cell("B3"), s.Cell("A4"), s.Cell("B4")})
         End Using
+    End Sub
+
+    Public Sub ACaseShowsTheItemsItsConditionsAllowAndNextPageTurnsTheSheet()
+        Using s = New Session("insert into es_case(kk,rtId,userId) values('RC9','RT1',1)", "insert into ESHome(UseFingerPrint) values(1)")
+            Dim file = Path.Combine(s.Dir, "order.xlsx")
+            s.App.Workbooks.Open(file).Worksheets.Add(After:=s.App.ActiveWorkbook.Worksheets(1))
+            s.App.ActiveWorkbook.Save()
+            s.App.ActiveWorkbook.Close()
+            CaseStore.SaveBook(Nothing, "tmp", "RT1", file)
+            s.LogIn()
+            s.Operator.OpenCase("RC9", False, False, Nothing, -1, False, True)
+            For Each id In {"Menu_64", "Menu_49", "Menu_50", "Menu_58", "Menu_60", "Menu_74", "Menu_77", "Menu_37"}
+                Assert.True(s.AddIn.getVisible(New RibbonControl(id)), id)
+            Next
+            s.AddIn.Button_Click(New RibbonControl("Menu_50"))
+            Assert.Equal(2, CType(s.App.ActiveSheet, Excel.Worksheet).Index)
+            s.App.Workbooks.Add()
+            Assert.False(s.AddIn.getVisible(New RibbonControl("Menu_37")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LogoutLeavesNoRuleButtonAndExcelsOwnStatusBar()
+        Using s = New Session("insert into cRule(RuleId,RuleName,RuleKind,RtId) values(1,'R1','qry','RT1')").LogIn()
+            s.NewCase()
+            Assert.True(s.AddIn.getShtRultCutVisible(Nothing))
+            s.AddIn.Button_Click(New RibbonControl("Menu_2"))
+            Assert.False(s.AddIn.getShtRultCutVisible(Nothing))
+            Assert.Equal(Of Object)(False, s.App.StatusBar)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ALoggedInSessionRefreshesTheRibbonWhenABookIsActivated()
+        Using s = New Session()
+            Dim ribbon As New RibbonUI
+            s.AddIn.rxIRibbonUI_OnLoad(ribbon)
+            s.LogIn()
+            Assert.Contains("*", ribbon.Invalidated)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AHiddenExcelWithKutoolsGetsABookForTheAutoLoginThatTheLoginCloses()
+        Dim setting = Path.Combine(Path.GetDirectoryName(GetType(Connect).Assembly.Location), EsXlUI.SettingXmlHelper.FileName)
+        IO.File.WriteAllText(setting, "<Setting><AutoLogin>1</AutoLogin></Setting>")
+        Try
+            Using s = New Session()
+                s.App.Visible = False
+                s.App.COMAddIns.Register("KTE.Connect", "Kutools for Excel").Connect = True
+                s.AddIn.OnStartupComplete(New Object() {})
+                Assert.Equal(1, s.App.Workbooks.Count)
+                s.LogIn()
+                Assert.Equal(0, s.App.Workbooks.Count)
+            End Using
+        Finally
+            IO.File.Delete(setting)
+        End Try
     End Sub
 
     ''' <summary>The text of a message box (Mono's message form keeps it in msgbox_text).</summary>

@@ -77,4 +77,12 @@ Public Class ExampleTests
         Assert.Contains("active: RC1.xlsx", steps("follow B2"))
     End Sub
 
+    <Fact>
+    Public Sub HelpAndAboutShowTheAddInsOwnPageNameAndVersion()
+        Dim state = RunExample("click Menu_8", "click Menu_9", "state", "quit")("state")
+        ' the windows left open: the help page and the About box with the add-in's own name and version
+        Assert.Contains("[帮助] ESClient10 帮助", state)
+        Assert.Contains("[关于 ESClient10] ESClient10" & vbCrLf & GetType(ESClient10.Connect).Assembly.GetName().Version.ToString(), state)
+    End Sub
+
 End Class
