@@ -74,7 +74,7 @@ Partial Public Class ESXlMain
                 Dim sel As XlRange = book.GetSelection()
                 Dim flag As Integer = If(caseBook IsNot Nothing AndAlso caseBook.ActiveTable IsNot Nothing AndAlso caseBook.ActiveTable.Style = CESEnum_TabStyle.byCol, 3, 2)
                 If menuPara = CESEnum_MenuPara.FillMerge Then
-                    [Operator].setMerge(flag, sel.sheetIdx, sel.Row1, sel.Column1, sel.Row2, sel.Column2)
+                    [Operator].setMerge(flag, 0, 0, 0, 0, 0)
                 Else
                     [Operator].UnMerge(flag, sel.sheetIdx, sel.Row1, sel.Column1, sel.Row2, sel.Column2)
                 End If

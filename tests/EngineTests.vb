@@ -258,6 +258,17 @@ Public Class EngineTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub MergeJoinsTheSelectedCellsOfEqualValue()
+        Using s = New Session().LogIn()
+            s.NewCase()
+            s.Type("A3", "pen") : s.Type("A4", "pen")
+            CType(s.App.ActiveSheet, Excel.Worksheet).Range("A3:A4").Select()
+            s.AddIn.Button_Click(New Microsoft.Office.Core.RibbonControl("Menu_55"))
+            Assert.Equal("$A$3:$A$4", CType(s.App.ActiveSheet, Excel.Worksheet).Range("A3").MergeArea.Address)
+        End Using
+    End Sub
+
     ''' <summary>The text of a message box (Mono's message form keeps it in msgbox_text).</summary>
     Private Shared Function MessageText(ByVal f As System.Windows.Forms.Form) As String
         Return CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f))
