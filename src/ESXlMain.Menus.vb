@@ -153,7 +153,7 @@ Partial Public Class ESXlMain
         For Each t As XlTable In book.Tables
             For i As Integer = 1 To t.FieldNum
                 With t(i).CurrentRange
-                    [Operator].ClearRngVal(t(i).sheetId, .Row1, .Row2, .Column1, .Column2, False, t.Style = CESEnum_TabStyle.simple)
+                    [Operator].ClearRngVal(t(i).sheetId, .Row1, .Row2, .Column1, .Column2, False, t.Style = CESEnum_TabStyle.simple, clearVal:=True)
                 End With
             Next
         Next

@@ -269,6 +269,16 @@ Public Class EngineTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ClearAllEmptiesTheFieldsWhenConfirmed()
+        Using s = New Session().LogIn()
+            s.NewCase()
+            s.Type("A1", 3) : s.Type("A3", "pen")
+            DialogAnswer.Run(Sub() s.AddIn.Button_Click(New Microsoft.Office.Core.RibbonControl("Menu_76")), Sub(f) f.DialogResult = System.Windows.Forms.DialogResult.Yes)
+            Assert.Equal({Nothing, Nothing}, {s.Cell("A1"), s.Cell("A3")})
+        End Using
+    End Sub
+
     ''' <summary>The text of a message box (Mono's message form keeps it in msgbox_text).</summary>
     Private Shared Function MessageText(ByVal f As System.Windows.Forms.Form) As String
         Return CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f))
