@@ -60,6 +60,7 @@ Partial Public Class xlOperator
                         End If
                     Next
                 End If
+                sheetIdsProtected = sheetIds
             End If
             ' The active sheet is protected only after the other sheets. bFound is set only when
             ' the active sheet is in sheetIds, or sheetIds is "*".

@@ -279,6 +279,17 @@ Public Class EngineTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub UnprotectTakesTheTemplatesProtectionOffTheCase()
+        Using s = New Session("update cTmpProp set ProtectPwd='pw',ProtectType=1 where RtId='RT1'").LogIn()
+            s.NewCase()
+            Dim sheet = CType(s.App.ActiveSheet, Excel.Worksheet)
+            Assert.True(sheet.ProtectContents)
+            s.AddIn.Button_Click(New Microsoft.Office.Core.RibbonControl("Menu_68"))
+            Assert.False(sheet.ProtectContents)
+        End Using
+    End Sub
+
     ''' <summary>The text of a message box (Mono's message form keeps it in msgbox_text).</summary>
     Private Shared Function MessageText(ByVal f As System.Windows.Forms.Form) As String
         Return CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f))
