@@ -93,9 +93,10 @@ Partial Public Class ESXlMain
             Case CESEnum_MenuPara.ShowPic
                 If caseBook IsNot Nothing Then caseBook.RefreshPictures()
             Case CESEnum_MenuPara.DeletePic
-                If caseBook IsNot Nothing AndAlso op <> "" Then
+                If caseBook IsNot Nothing Then
                     Dim sel As XlRange = book.GetSelection()
-                    caseBook.DeletePicture(op, sel.sheetIdx, sel.Row1, sel.Column1)
+                    If op = "" Then op = CStr([Operator].GetCellVal(sel.sheetIdx, sel.Row1, sel.Column1))
+                    If op <> "" Then caseBook.DeletePicture(op, sel.sheetIdx, sel.Row1, sel.Column1)
                 End If
             Case CESEnum_MenuPara.FillDate
                 If caseBook IsNot Nothing Then SetActiveCellValue(caseBook, Today)

@@ -290,6 +290,27 @@ Public Class EngineTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub DeletePictureTakesThePictureOfTheSelectedField()
+        Using s = New Session(PhotoField).LogIn()
+            s.NewCase()
+            s.AddIn.AddPicture(Picture(s), 1, 2, 1)
+            CType(s.App.ActiveSheet, Excel.Worksheet).Range("A2").Select()
+            s.AddIn.Button_Click(New Microsoft.Office.Core.RibbonControl("Menu_65"))
+            Assert.Equal(0, CType(s.App.ActiveSheet, Excel.Worksheet).Shapes.Count)
+        End Using
+    End Sub
+
+    Private Const PhotoField As String = "insert into ESRtField(Id,RttId,Name,BaseType,SheetId,Rf,Cf,Rt,Ct) values(7,1,'Photo',4,1,2,1,2,1)"
+
+    Private Shared Function Picture(ByVal s As Session) As String
+        Dim file = Path.Combine(s.Dir, "p.png")
+        Using bmp As New System.Drawing.Bitmap(4, 4)
+            bmp.Save(file)
+        End Using
+        Return file
+    End Function
+
     ''' <summary>The text of a message box (Mono's message form keeps it in msgbox_text).</summary>
     Private Shared Function MessageText(ByVal f As System.Windows.Forms.Form) As String
         Return CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f))
