@@ -301,6 +301,19 @@ Public Class EngineTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ShowPicturePutsBackASavedPictureTakenOffTheSheet()
+        Using s = New Session(PhotoField).LogIn()
+            s.NewCase()
+            s.AddIn.AddPicture(Picture(s), 1, 2, 1)
+            Assert.True(s.AddIn.SaveCase(False, False, False))
+            Dim shapes = CType(s.App.ActiveSheet, Excel.Worksheet).Shapes
+            shapes.Item(1).Delete()
+            s.AddIn.Button_Click(New Microsoft.Office.Core.RibbonControl("Menu_59"))
+            Assert.Equal(1, shapes.Count)
+        End Using
+    End Sub
+
     Private Const PhotoField As String = "insert into ESRtField(Id,RttId,Name,BaseType,SheetId,Rf,Cf,Rt,Ct) values(7,1,'Photo',4,1,2,1,2,1)"
 
     Private Shared Function Picture(ByVal s As Session) As String
