@@ -15,7 +15,7 @@ Partial Public Class ESXlMain
     ''' <param name="beforeClose">因关闭而保存</param>
     ''' <param name="noForm">不显示对话框, 出错只返回errMsg</param>
     ''' <param name="askFillNext">新案件首次保存后询问是否继续填写下一张</param>
-    ''' <param name="tempSave">暂存: 只保存在本地, 不存入服务器</param>
+    ''' <param name="tempSave">暂存: 存入服务器以便再打开, 但不通知共享编辑的其他人, 新案件也仍按新案件对待</param>
     ''' <param name="resave">重新保存已保存的案件</param>
     Public Function SaveCase(ByVal beforeClose As Boolean, ByVal noForm As Boolean, ByVal askFillNext As Boolean, ByVal tempSave As Boolean, ByRef errMsg As String, ByVal resave As Boolean) As Boolean
         Dim book As CaseBook = ActiveCase()
@@ -30,10 +30,8 @@ Partial Public Class ESXlMain
             Dim fullName As String = book.GetFullPath()
             Dim fileName As String = ""
             If Not [Operator].saveBook(Path.GetDirectoryName(fullName), fullName, fileName, "", True) Then Throw New ESCustomedException(fullName, -1)
-            If Not tempSave Then
-                CaseStore.SaveCaseDb(cs, kk, book.GetPath())
-                CaseStore.SaveBook(cs, "case", kk, fullName)
-            End If
+            CaseStore.SaveCaseDb(cs, kk, book.GetPath())
+            CaseStore.SaveBook(cs, "case", kk, fullName)
             If isShared Then
                 Dim updId As Integer
                 If book.TryGetCachedSysId(updId) Then SharedState.ShareDocs.AsynOnCaseSaveEnd(kk, updId, book.SerializeUpdateStack())

@@ -314,6 +314,18 @@ Public Class EngineTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ATemporarilySavedCaseComesBackWhenReopened()
+        Using s = New Session().LogIn()
+            Dim kk = s.NewCase()
+            s.Type("A1", 5)
+            s.AddIn.Button_Click(New Microsoft.Office.Core.RibbonControl("Menu_51"))
+            s.App.ActiveWorkbook.Close()
+            s.Operator.OpenCase(kk, False, False, Nothing, -1)
+            Assert.Equal("5", s.Cell("A1"))
+        End Using
+    End Sub
+
     Private Const PhotoField As String = "insert into ESRtField(Id,RttId,Name,BaseType,SheetId,Rf,Cf,Rt,Ct) values(7,1,'Photo',4,1,2,1,2,1)"
 
     Private Shared Function Picture(ByVal s As Session) As String
