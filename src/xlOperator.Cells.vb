@@ -97,7 +97,8 @@ Partial Public Class xlOperator
     ''' <summary>
     ''' The sheet's names that end on line base (a table's fields and the table) grow over the num lines
     ''' inserted after it, as they would had the lines gone in inside them: a reopened case finds its
-    ''' tables' rows by these names.
+    ''' tables' rows by these names. So do the ranges of the sheet's formulas that end on it (a total
+    ''' =SUM(D8:D9) below the table).
     ''' </summary>
     Private Sub GrowNamesEndingAt(ByVal sh As Excel.Worksheet, ByVal byRow As Boolean, ByVal base As Integer, ByVal num As Integer)
         For Each nm As Excel.Name In sh.Names
@@ -107,6 +108,19 @@ Partial Public Class xlOperator
             ElseIf Not byRow AndAlso rg.Column + rg.Columns.Count - 1 = base Then
                 nm.RefersTo = "='" & sh.Name & "'!" & rg.Resize(rg.Rows.Count, rg.Columns.Count + num).Address()
             End If
+        Next
+        Dim formulas As Excel.Range = GetSpecialCells(sh.UsedRange, Excel.XlCellType.xlCellTypeFormulas)
+        If formulas Is Nothing Then Exit Sub
+        ' A range of the sheet: first column (2), first row (3), last column (4), last row (6).
+        Dim refs As New Text.RegularExpressions.Regex("(?<![!\w$])(\$?([A-Z]{1,3})\$?(\d+):\$?)([A-Z]{1,3})(\$?)(\d+)(?![\w(])")
+        For Each cell As Excel.Range In formulas
+            Dim grown As String = refs.Replace(CStr(cell.Formula), Function(m)
+                                                                       Dim first As Integer = If(byRow, CInt(m.Groups(3).Value), CellAddress.ColumnLettersToNumber(m.Groups(2).Value))
+                                                                       Dim last As Integer = If(byRow, CInt(m.Groups(6).Value), CellAddress.ColumnLettersToNumber(m.Groups(4).Value))
+                                                                       If last <> base OrElse first > base Then Return m.Value
+                                                                       Return m.Groups(1).Value & If(byRow, m.Groups(4).Value & m.Groups(5).Value & (base + num), CellAddress.NumberToColumnLetters(base + num) & m.Groups(5).Value & m.Groups(6).Value)
+                                                                   End Function)
+            If grown <> CStr(cell.Formula) Then cell.Formula = grown
         Next
     End Sub
 

@@ -326,6 +326,18 @@ Public Class EngineTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ATotalBelowATableTakesTheRowsInsertedAfterItsLast()
+        Using s = New Session().LogIn()
+            s.NewCase()
+            CType(s.App.ActiveSheet, Excel.Worksheet).Range("B5").Formula = "=SUM(B3:B4)"
+            s.Type("B3", 1) : s.Type("B4", 2)
+            s.AddIn.InsertRow(1, 4, 1)
+            s.Type("B5", 4)
+            Assert.Equal("7", s.Cell("B6"))
+        End Using
+    End Sub
+
     Private Const PhotoField As String = "insert into ESRtField(Id,RttId,Name,BaseType,SheetId,Rf,Cf,Rt,Ct) values(7,1,'Photo',4,1,2,1,2,1)"
 
     Private Shared Function Picture(ByVal s As Session) As String
