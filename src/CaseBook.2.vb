@@ -194,9 +194,13 @@ Partial Friend Class CaseBook
                     For j3 = 1 To xlTab.FieldNum
                         fld = xlTab(j3)
                         If fld.Status Then
-                            ' Every located field of a row or column table gets the table's
-                            ' overall row span. Its own columns are kept.
-                            fld.InitRng(tabR1, fld.CurrentRange.Column1, tabR2, fld.CurrentRange.Column2)
+                            ' Every located field of a row table gets the table's overall row span,
+                            ' of a column table its overall column span. Its own columns (rows) are kept.
+                            If xlTab.Style = CESEnum_TabStyle.byRow Then
+                                fld.InitRng(tabR1, fld.CurrentRange.Column1, tabR2, fld.CurrentRange.Column2)
+                            Else
+                                fld.InitRng(fld.CurrentRange.Row1, tabC1, fld.CurrentRange.Row2, tabC2)
+                            End If
                         End If
                     Next j3
                 End If

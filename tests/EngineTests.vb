@@ -338,6 +338,17 @@ Public Class EngineTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub EachFieldOfATableByColumnReadsItsOwnRow()
+        Using s = New Session("insert into ESRtTable(Id,RtId,Name,Style,SheetId,Rf,Cf,Rt,Ct,ExtRightward) values(3,'RT1','Months',3,1,8,1,9,2,1)",
+                              "insert into ESRtField(Id,RttId,Name,BaseType,SheetId,Rf,Cf,Rt,Ct) values(8,3,'Month',1,1,8,1,8,2),(9,3,'Sum',2,1,9,1,9,2)").LogIn()
+            Dim kk = s.NewCase()
+            s.Type("A8", "Jan") : s.Type("B8", "Mar") : s.Type("A9", 10) : s.Type("B9", 30)
+            Assert.True(s.AddIn.SaveCase(False, False, False))
+            Assert.Equal(30.0, CDbl(s.Store("select F9 from T3 where F8='Mar' and kk='" & kk & "'")))
+        End Using
+    End Sub
+
     Private Const PhotoField As String = "insert into ESRtField(Id,RttId,Name,BaseType,SheetId,Rf,Cf,Rt,Ct) values(7,1,'Photo',4,1,2,1,2,1)"
 
     Private Shared Function Picture(ByVal s As Session) As String
