@@ -881,13 +881,8 @@ Public Class Connect
     ''' <returns></returns>
     ''' <remarks></remarks>
     Function IsNotCaseBook(Optional ByVal fileName As String = "") As Boolean
-        ' An empty or null fileName reports the state the ribbon currently holds. Otherwise the
-        ' named book is checked.
-        If String.IsNullOrEmpty(fileName) Then
-            Return CustomUIState.NotCaseBook
-        Else
-            Return _xlOperator.IsNotCaseBookSafe(fileName)
-        End If
+        ' An empty or null fileName asks about the active book. Otherwise the named book is checked.
+        Return _xlOperator.IsNotCaseBookSafe(fileName)
     End Function
 
     ''' <summary>

@@ -384,7 +384,7 @@ Partial Public Class ESXlMain
     End Function
 
     Public Function IsNotCaseBook(ByVal fullName As String) As Boolean
-        Return Not TypeOf FindBook(fullName) Is CaseBook
+        Return Not TypeOf If(String.IsNullOrEmpty(fullName), ActiveBook(), FindBook(fullName)) Is CaseBook
     End Function
 
     ''' <summary>

@@ -349,6 +349,17 @@ Public Class EngineTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub IsNotCaseBookAnswersForTheActiveBook()
+        Using s = New Session()
+            Assert.True(s.AddIn.IsNotCaseBook())
+            s.LogIn().NewCase()
+            Assert.False(s.AddIn.IsNotCaseBook())
+            DialogAnswer.Run(Sub() s.App.ActiveWorkbook.Close(), Sub(f) f.DialogResult = System.Windows.Forms.DialogResult.No)
+            Assert.True(s.AddIn.IsNotCaseBook())
+        End Using
+    End Sub
+
     Private Const PhotoField As String = "insert into ESRtField(Id,RttId,Name,BaseType,SheetId,Rf,Cf,Rt,Ct) values(7,1,'Photo',4,1,2,1,2,1)"
 
     Private Shared Function Picture(ByVal s As Session) As String
