@@ -74,7 +74,7 @@ Partial Public Class ESXlMain
                 Dim sel As XlRange = book.GetSelection()
                 Dim flag As Integer = If(caseBook IsNot Nothing AndAlso caseBook.ActiveTable IsNot Nothing AndAlso caseBook.ActiveTable.Style = CESEnum_TabStyle.byCol, 3, 2)
                 If menuPara = CESEnum_MenuPara.FillMerge Then
-                    [Operator].setMerge(flag, sel.sheetIdx, sel.Row1, sel.Column1, sel.Row2, sel.Column2)
+                    [Operator].setMerge(flag, 0, 0, 0, 0, 0)
                 Else
                     [Operator].UnMerge(flag, sel.sheetIdx, sel.Row1, sel.Column1, sel.Row2, sel.Column2)
                 End If
@@ -93,9 +93,10 @@ Partial Public Class ESXlMain
             Case CESEnum_MenuPara.ShowPic
                 If caseBook IsNot Nothing Then caseBook.RefreshPictures()
             Case CESEnum_MenuPara.DeletePic
-                If caseBook IsNot Nothing AndAlso op <> "" Then
+                If caseBook IsNot Nothing Then
                     Dim sel As XlRange = book.GetSelection()
-                    caseBook.DeletePicture(op, sel.sheetIdx, sel.Row1, sel.Column1)
+                    If op = "" Then op = CStr([Operator].GetCellVal(sel.sheetIdx, sel.Row1, sel.Column1))
+                    If op <> "" Then caseBook.DeletePicture(op, sel.sheetIdx, sel.Row1, sel.Column1)
                 End If
             Case CESEnum_MenuPara.FillDate
                 If caseBook IsNot Nothing Then SetActiveCellValue(caseBook, Today)
@@ -153,7 +154,7 @@ Partial Public Class ESXlMain
         For Each t As XlTable In book.Tables
             For i As Integer = 1 To t.FieldNum
                 With t(i).CurrentRange
-                    [Operator].ClearRngVal(t(i).sheetId, .Row1, .Row2, .Column1, .Column2, False, t.Style = CESEnum_TabStyle.simple)
+                    [Operator].ClearRngVal(t(i).sheetId, .Row1, .Row2, .Column1, .Column2, False, t.Style = CESEnum_TabStyle.simple, clearVal:=True)
                 End With
             Next
         Next

@@ -306,6 +306,7 @@ Public Class EngineTests
         End Using
     End Sub
 
+    <Fact>
     Public Sub ACaseShowsTheItemsItsConditionsAllowAndNextPageTurnsTheSheet()
         Using s = New Session("insert into es_case(kk,rtId,userId) values('RC9','RT1',1)", "insert into ESHome(UseFingerPrint) values(1)")
             Dim file = Path.Combine(s.Dir, "order.xlsx")
@@ -326,6 +327,74 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub MergeJoinsTheSelectedCellsOfEqualValue()
+        Using s = New Session().LogIn()
+            s.NewCase()
+            s.Type("A3", "pen") : s.Type("A4", "pen")
+            CType(s.App.ActiveSheet, Excel.Worksheet).Range("A3:A4").Select()
+            s.AddIn.Button_Click(New Microsoft.Office.Core.RibbonControl("Menu_55"))
+            Assert.Equal("$A$3:$A$4", CType(s.App.ActiveSheet, Excel.Worksheet).Range("A3").MergeArea.Address)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ClearAllEmptiesTheFieldsWhenConfirmed()
+        Using s = New Session().LogIn()
+            s.NewCase()
+            s.Type("A1", 3) : s.Type("A3", "pen")
+            DialogAnswer.Run(Sub() s.AddIn.Button_Click(New Microsoft.Office.Core.RibbonControl("Menu_76")), Sub(f) f.DialogResult = System.Windows.Forms.DialogResult.Yes)
+            Assert.Equal({Nothing, Nothing}, {s.Cell("A1"), s.Cell("A3")})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UnprotectTakesTheTemplatesProtectionOffTheCase()
+        Using s = New Session("update cTmpProp set ProtectPwd='pw',ProtectType=1 where RtId='RT1'").LogIn()
+            s.NewCase()
+            Dim sheet = CType(s.App.ActiveSheet, Excel.Worksheet)
+            Assert.True(sheet.ProtectContents)
+            s.AddIn.Button_Click(New Microsoft.Office.Core.RibbonControl("Menu_68"))
+            Assert.False(sheet.ProtectContents)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DeletePictureTakesThePictureOfTheSelectedField()
+        Using s = New Session(PhotoField).LogIn()
+            s.NewCase()
+            s.AddIn.AddPicture(Picture(s), 1, 2, 1)
+            CType(s.App.ActiveSheet, Excel.Worksheet).Range("A2").Select()
+            s.AddIn.Button_Click(New Microsoft.Office.Core.RibbonControl("Menu_65"))
+            Assert.Equal(0, CType(s.App.ActiveSheet, Excel.Worksheet).Shapes.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ShowPicturePutsBackASavedPictureTakenOffTheSheet()
+        Using s = New Session(PhotoField).LogIn()
+            s.NewCase()
+            s.AddIn.AddPicture(Picture(s), 1, 2, 1)
+            Assert.True(s.AddIn.SaveCase(False, False, False))
+            Dim shapes = CType(s.App.ActiveSheet, Excel.Worksheet).Shapes
+            shapes.Item(1).Delete()
+            s.AddIn.Button_Click(New Microsoft.Office.Core.RibbonControl("Menu_59"))
+            Assert.Equal(1, shapes.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ATemporarilySavedCaseComesBackWhenReopened()
+        Using s = New Session().LogIn()
+            Dim kk = s.NewCase()
+            s.Type("A1", 5)
+            s.AddIn.Button_Click(New Microsoft.Office.Core.RibbonControl("Menu_51"))
+            s.App.ActiveWorkbook.Close()
+            s.Operator.OpenCase(kk, False, False, Nothing, -1)
+            Assert.Equal("5", s.Cell("A1"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub LogoutLeavesNoRuleButtonAndExcelsOwnStatusBar()
         Using s = New Session("insert into cRule(RuleId,RuleName,RuleKind,RtId) values(1,'R1','qry','RT1')").LogIn()
             s.NewCase()
@@ -333,6 +402,18 @@ Public Class EngineTests
             s.AddIn.Button_Click(New RibbonControl("Menu_2"))
             Assert.False(s.AddIn.getShtRultCutVisible(Nothing))
             Assert.Equal(Of Object)(False, s.App.StatusBar)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ATotalBelowATableTakesTheRowsInsertedAfterItsLast()
+        Using s = New Session().LogIn()
+            s.NewCase()
+            CType(s.App.ActiveSheet, Excel.Worksheet).Range("B5").Formula = "=SUM(B3:B4)"
+            s.Type("B3", 1) : s.Type("B4", 2)
+            s.AddIn.InsertRow(1, 4, 1)
+            s.Type("B5", 4)
+            Assert.Equal("7", s.Cell("B6"))
         End Using
     End Sub
 
@@ -363,6 +444,38 @@ Public Class EngineTests
             IO.File.Delete(setting)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub EachFieldOfATableByColumnReadsItsOwnRow()
+        Using s = New Session("insert into ESRtTable(Id,RtId,Name,Style,SheetId,Rf,Cf,Rt,Ct,ExtRightward) values(3,'RT1','Months',3,1,8,1,9,2,1)",
+                              "insert into ESRtField(Id,RttId,Name,BaseType,SheetId,Rf,Cf,Rt,Ct) values(8,3,'Month',1,1,8,1,8,2),(9,3,'Sum',2,1,9,1,9,2)").LogIn()
+            Dim kk = s.NewCase()
+            s.Type("A8", "Jan") : s.Type("B8", "Mar") : s.Type("A9", 10) : s.Type("B9", 30)
+            Assert.True(s.AddIn.SaveCase(False, False, False))
+            Assert.Equal(30.0, CDbl(s.Store("select F9 from T3 where F8='Mar' and kk='" & kk & "'")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub IsNotCaseBookAnswersForTheActiveBook()
+        Using s = New Session()
+            Assert.True(s.AddIn.IsNotCaseBook())
+            s.LogIn().NewCase()
+            Assert.False(s.AddIn.IsNotCaseBook())
+            DialogAnswer.Run(Sub() s.App.ActiveWorkbook.Close(), Sub(f) f.DialogResult = System.Windows.Forms.DialogResult.No)
+            Assert.True(s.AddIn.IsNotCaseBook())
+        End Using
+    End Sub
+
+    Private Const PhotoField As String = "insert into ESRtField(Id,RttId,Name,BaseType,SheetId,Rf,Cf,Rt,Ct) values(7,1,'Photo',4,1,2,1,2,1)"
+
+    Private Shared Function Picture(ByVal s As Session) As String
+        Dim file = Path.Combine(s.Dir, "p.png")
+        Using bmp As New System.Drawing.Bitmap(4, 4)
+            bmp.Save(file)
+        End Using
+        Return file
+    End Function
 
     ''' <summary>The text of a message box (Mono's message form keeps it in msgbox_text).</summary>
     Private Shared Function MessageText(ByVal f As System.Windows.Forms.Form) As String
