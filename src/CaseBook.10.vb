@@ -24,9 +24,9 @@ Partial Class CaseBook : Inherits SheetExporterBase
 
         destFields = "" : srcFields = ""
         bindFields = "" : selfFields = ""
-        ' forceUserParam always wins. Otherwise the rule's own user parameter counts only while
-        ' _collectItems is set.
-        hasUserParam = forceUserParam OrElse (_collectItems AndAlso rule.HasCurUserParam)
+        ' The fill is captured for the other editors of the case while _collectItems is set (they
+        ' replay it and run no rules), or when forceUserParam asks for it.
+        hasUserParam = forceUserParam OrElse _collectItems
         extraFields = ""
         GetRuleInfo(rule, destFields, fillOp, srcFields, bindFields, hasPictures, ruleFlag, selfFields, extraFields)
         ' This is a plain string comparison, so the same fields in another order count as
