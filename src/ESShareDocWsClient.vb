@@ -96,9 +96,11 @@ Public Class ESShareDocWsClient
 
             If wsData.Op = OpType.OpXlBookUnlock Then
                 showDebugMsg("可以打开表单")
+                SetBookLocked(False)
                 Return True
             ElseIf wsData.Op = OpType.OpXlBookLock Then
                 showDebugMsg("表单被锁，等一会打开")
+                SetBookLocked(True)
                 Thread.Sleep(1000)
             ElseIf wsData.Op = OpType.OpUnknow OrElse wsData.Op = OpType.OpError Then
                 If retry4ever Then
@@ -109,6 +111,12 @@ Public Class ESShareDocWsClient
             End If
         End While
     End Function
+
+    ''' <summary>The case's book takes the lock state the server answered.</summary>
+    Private Sub SetBookLocked(ByVal locked As Boolean)
+        Dim book As CaseBook = SharedState.XlMain.FindCaseByKey(rcId)
+        If book IsNot Nothing Then book.SetIsLocked(locked)
+    End Sub
 
     Dim rcId As String
     Dim sesId As String
@@ -202,9 +210,11 @@ CHECK_SERVER_STATE:
                 wsWaitEvent.WaitOne()
                 If wsData.Op = OpType.OpXlBookUnlock Then
                     showDebugMsg("可以保存，开始保存{0}")
+                    SetBookLocked(False)
                     Return True
                 ElseIf wsData.Op = OpType.OpXlBookLock Then
                     showDebugMsg("表单被锁，等一会重新请求保存")
+                    SetBookLocked(True)
                     Thread.Sleep(1000)
                     GoTo CHECK_SERVER_STATE
                 ElseIf wsData.Op = OpType.OpError Then

@@ -28,7 +28,7 @@ Partial Public Class ESXlMain
         Return TryCast(ActiveBook(), CaseBook)
     End Function
 
-    Private Function FindCaseByKey(ByVal kk As String) As CaseBook
+    Friend Function FindCaseByKey(ByVal kk As String) As CaseBook
         For Each book As SheetExporterBase In m_books
             If TypeOf book Is CaseBook AndAlso CType(book, CaseBook).CaseKey = kk Then Return CType(book, CaseBook)
         Next

@@ -114,6 +114,27 @@ Friend Class Session
 End Class
 
 ''' <summary>
+''' The share-doc server's stand-in (stubs/ShareDoc) running for a test, at the address its ShareDoc.ini names;
+''' the add-in reads the setting that points at it anew, as a new Excel does.
+''' </summary>
+Friend Class ShareDocRelay
+    Implements IDisposable
+    Friend Const Address As String = "127.0.0.1:8790"
+    Friend Const Setting As String = "insert into ESShareDocSetting(UseShareDoc,ShareDocServerUrl) values(1,'" & Address & "')"
+    Private ReadOnly m_relay As Process = Process.Start(New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "ShareDoc", "bin", "Debug", "net48", "ShareDoc.exe")) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+
+    Friend Sub New()
+        m_relay.StandardOutput.ReadLine()
+        SharedState.ShareDocs = New ESShareDocHelper
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Not m_relay.HasExited Then m_relay.Kill()
+        SharedState.ShareDocs = New ESShareDocHelper
+    End Sub
+End Class
+
+''' <summary>
 ''' ESXlMain, the engine, reached through Connect and ESClient10Operator as Excel, VBA and the main client reach it.
 ''' </summary>
 <Collection("Excel host")>
@@ -476,6 +497,28 @@ Public Class EngineTests
         End Using
         Return file
     End Function
+
+    <Fact>
+    Public Sub ACaseThatAnotherEditorIsSavingIsLockedUntilThatSaveEnds()
+        Using relay As New ShareDocRelay, s = New Session(ShareDocRelay.Setting).LogIn()
+            Dim other As New ESShareDocWsClient
+            Assert.True(other.OnCaseOpen(ShareDocRelay.Address, s.NewCase(), "S2", "", Sub(k, id, updates) Return))
+            Assert.True(other.OnCaseSaveBegin())
+            Dim seen As Boolean
+            Dim watch As New Threading.Thread(Sub()
+                                                  For i = 1 To 100
+                                                      seen = s.AddIn.GetLockState()
+                                                      If seen Then Exit For
+                                                      Threading.Thread.Sleep(100)
+                                                  Next
+                                                  other.OnCaseSaveCancel()
+                                              End Sub)
+            watch.Start()
+            Assert.True(s.AddIn.SaveCase(False, False, False))
+            Assert.True(seen)
+            Assert.False(s.AddIn.GetLockState())
+        End Using
+    End Sub
 
     ''' <summary>The text of a message box (Mono's message form keeps it in msgbox_text).</summary>
     Private Shared Function MessageText(ByVal f As System.Windows.Forms.Form) As String
