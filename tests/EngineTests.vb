@@ -520,6 +520,23 @@ Public Class EngineTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ARulesFillReachesTheCasesOtherEditorsWithTheSave()
+        Using relay As New ShareDocRelay, s = New Session(ShareDocRelay.Setting, "insert into cRule(RuleId,RuleName,RuleKind,RtId,SuperRuleType,Op,AppOrder,Spec,DestTabLocalName,OrientPartn) values(1,'R1','qry','RT1',1,'1,6',1,'select T1.F1*2 as F2 from T1 where T1.kk=@kk','T1','F2')",
+                                                     "insert into ES_RuleRel_Rtfs values(1,1)").LogIn()
+            Dim stack As String = Nothing, received As New Threading.ManualResetEvent(False)
+            Assert.True(New ESShareDocWsClient().OnCaseOpen(ShareDocRelay.Address, s.NewCase(), "S2", "", Sub(k, id, updates)
+                                                                                                          stack = updates
+                                                                                                          received.Set()
+                                                                                                      End Sub))
+            s.Type("A1", 5)
+            Assert.True(s.AddIn.SaveCase(False, False, False))
+            Assert.True(received.WaitOne(10000))
+            Dim total = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of CaseBook.CellItem))(stack).Single(Function(u) u.FieldId = 2)
+            Assert.Equal(10.0, CDbl(total.Val(0, 0)))
+        End Using
+    End Sub
+
     ''' <summary>The text of a message box (Mono's message form keeps it in msgbox_text).</summary>
     Private Shared Function MessageText(ByVal f As System.Windows.Forms.Form) As String
         Return CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f))
