@@ -457,7 +457,7 @@ Public Class Connect
 
             For i = 1 To y
                 For j = 1 To x
-                    Dim _m As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(rng.Cells(i, j).Value, pattern, matchFlag)
+                    Dim _m As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(rng.Cells(i, j).Value & "", pattern, matchFlag)
                     res(i, j) = _m.Success
                 Next
             Next

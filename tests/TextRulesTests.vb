@@ -14,6 +14,14 @@ Public Class TextRulesTests
     End Sub
 
     <Fact>
+    Public Sub RegExpMatchAnswersForEachCellAnEmptyOneAsEmptyText()
+        Dim sheet As Microsoft.Office.Interop.Excel.Worksheet = New Microsoft.Office.Interop.Excel.Application().Workbooks.Add().Worksheets(1)
+        sheet.Range("A1:C2").Value2 = New Object(,) {{"abc", "x", Nothing}, {"a", "ba", "A"}}
+        Dim res(,) As Object = New Connect().RegExpMatch(sheet.Range("A1:C2"), "a")
+        Assert.Equal({True, False, False, True, True, False}, {res(1, 1), res(1, 2), res(1, 3), res(2, 1), res(2, 2), res(2, 3)})
+    End Sub
+
+    <Fact>
     Public Sub PinyinInitialsKeepOtherCharacters()
         Assert.Equal("ZGLa", TextConversionHelper.ToPinyinInitials("中国绿a"))
     End Sub
