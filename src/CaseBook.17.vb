@@ -151,7 +151,7 @@ err:
         Try
             Dim repo = New cRepCaseRepo
             repo.Connect(SharedState.ConnectionState, "", "")
-            If Not repo.setPrintTime(UserName, PrintSeq, PrintUser) Then
+            If Not repo.setPrintTime(_caseKey, PrintSeq, PrintUser) Then
                 Err.Raise(repo.ErrNumber, , repo.ErrDescription)
             End If
             repo = Nothing
@@ -164,7 +164,7 @@ err:
         Try
             Dim repo = New cRepCaseRepo
             repo.Connect(SharedState.ConnectionState, "", "")
-            Return repo.CheckPrintTimes(Path, UserName, PrintSeq)
+            Return repo.CheckPrintTimes(Path, _caseKey, PrintSeq)
         Catch ex As Exception
             ErrorControl.EchoError(AppInstance.ExcelAppHwnd, -1, ex.Message, "", True, False)
             Return False

@@ -238,6 +238,20 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub ThePrintLimitCountsTheCasesPrintsFromEveryWorkFolder()
+        Using s = New Session().LogIn()
+            Dim kk = s.NewCase()
+            Assert.True(s.AddIn.SaveCase(False, False, False))
+            s.AddIn.PrintReport()
+            s.App.ActiveWorkbook.Close()
+            Assert.True(s.AddIn.outerLogin(New LoginProgram(Path.Combine(s.Dir, "other"))))
+            s.Operator.OpenCase(kk, False, False, Nothing, -1)
+            DialogAnswer.Run(Sub() s.AddIn.PrintReport(), Sub(f) Return)
+            Assert.Equal(1, s.App.PrintLog.Count)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AMenuClickReachesItsAction()
         Using s = New Session().LogIn()
             s.AddIn.ShowWorkBench("Order", 2)
