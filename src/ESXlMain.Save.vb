@@ -100,6 +100,15 @@ Partial Public Class ESXlMain
             If done.Add(t.LocalName) Then dba.ExecSql("update " & t.LocalName & " set kk=? where kk=?", keys)
         Next
         book.CaseKey = newKey
+        ' The case's workbook is saved as the new key's, in its folder, as OpenCaseBook names a case's workbook.
+        Dim dir As String = DBHelper.GetKKWkDir(SharedState.ConnectionState, newKey)
+        Directory.CreateDirectory(dir)
+        Dim file As String = Path.Combine(dir, newKey & Path.GetExtension(book.GetFullPath())), fileName As String = ""
+        If Not [Operator].saveBook(dir, file, fileName, "", True) Then Return ""
+        m_books.Remove(book.GetFullPath())
+        book.SetFullPath(file)
+        book.PicFolder = dir
+        m_books.Add(book, file)
         Dim errMsg As String = ""
         If Not SaveCase(False, False, False, False, errMsg, True) Then Return ""
         If Not String.IsNullOrEmpty(filePath) Then [Operator].ActiveWorkbook.SaveCopyAs(filePath)

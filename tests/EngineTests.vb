@@ -186,6 +186,19 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub ACaseSavedAsANewOneLivesUnderItsNewKeyBesideTheOld()
+        Using s = New Session().LogIn()
+            Dim kk = s.NewCase()
+            Assert.True(s.AddIn.SaveCase(False, False, False))
+            Dim newKey = s.Operator.CaseSaveAs("", "RT1", "Order", "")
+            Assert.Equal(newKey & ".xlsx", s.App.ActiveWorkbook.Name)
+            DialogAnswer.Run(Sub() s.Operator.OpenCase(kk, False, False, Nothing, -1), Sub(f) Return)
+            Assert.Equal(kk, s.CaseKey())
+            Assert.Equal(2, s.Operator.EsBookCount)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub RowsInsertedAndDeletedMoveTheFieldsBelow()
         Using s = New Session().LogIn()
             s.NewCase()
