@@ -124,7 +124,8 @@ Partial Public Class ESXlMain
         Dim book As CaseBook = CaseForJob(rcId, opened)
         If book Is Nothing Then Exit Sub
         Dim name As String = If(String.IsNullOrEmpty(caseName), rcId & If(num > 0, "_" & num, ""), caseName)
-        caseName = Path.Combine(Path.GetDirectoryName(book.GetFullPath()), name & If(fileType = CESEnum_ExportFileType.xls, ".xls", ".xlsx"))
+        ' The session's folder keeps the file: a case's own folder goes when the case is closed.
+        caseName = Path.Combine(DBHelper.GetKKWkDir(SharedState.ConnectionState, ""), name & If(fileType = CESEnum_ExportFileType.xls, ".xls", ".xlsx"))
         [Operator].setActivateWorkBook(book.GetFileName())
         [Operator].ActiveWorkbook.SaveCopyAs(caseName)
         If opened Then CloseTrackedBook(book.GetFullPath())

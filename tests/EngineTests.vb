@@ -199,6 +199,21 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub SaveAsRepOfACaseThatIsNotOpenGivesAFileThatStays()
+        Using s = New Session().LogIn()
+            Dim kk = s.NewCase()
+            s.Type("A1", 6)
+            Assert.True(s.AddIn.SaveCase(False, False, False))
+            s.App.ActiveWorkbook.Close()
+            Dim file As String = ""
+            s.Operator.SaveAsRep(kk, "", 0, file)
+            Assert.Equal(0, s.Operator.EsBookCount)
+            Assert.True(IO.File.Exists(file), file)
+            Assert.Equal(6.0, s.App.Workbooks.Open(file).Worksheets(1).Range("A1").Value2)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub RowsInsertedAndDeletedMoveTheFieldsBelow()
         Using s = New Session().LogIn()
             s.NewCase()
