@@ -197,13 +197,14 @@ Partial Public Class ESXlMain
     End Sub
 
     ''' <summary>
-    ''' 同上, 源字段属于模板rtId的已打开案件
+    ''' 同上, 源字段属于模板rtId的已打开案件(当前案件属于它时为当前案件)
     ''' </summary>
     Public Sub AddInitData(ByVal rtId As String, ByVal destFieldName As String, ByVal srcField As Object, ByVal isValue As Boolean)
         If m_initData Is Nothing Then m_initData = New RtDataExporter
         m_initData.InitData(rtId)
         m_initData.AddValue(destFieldName, CStr(srcField), isValue)
-        Dim source As SheetExporterBase = FindBookByRtId(rtId, CESEnum_BookType.BkCase)
+        Dim source As SheetExporterBase = ActiveCase()
+        If source Is Nothing OrElse source.GetPath() <> rtId Then source = FindBookByRtId(rtId, CESEnum_BookType.BkCase)
         m_initSrcKey = If(source Is Nothing, "", CType(source, CaseBook).CaseKey)
     End Sub
 

@@ -154,6 +154,19 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub AddInitDataFromVbaTakesTheFieldOfTheActiveCase()
+        Using s = New Session().LogIn()
+            s.NewCase()
+            s.Type("A1", 1)
+            s.NewCase()
+            s.Type("A1", 2)
+            s.AddIn.AddInitData("Head.Qty", "Head.Qty", False)
+            s.NewCase()
+            Assert.Equal("2", s.Cell("A1"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ACellEditRunsItsRule()
         Using s = New Session("insert into cRule(RuleId,RuleName,RuleKind,RtId,SuperRuleType,Op,AppOrder,Spec,DestTabLocalName,OrientPartn) values(1,'R1','qry','RT1',1,'1,6',1,'select T1.F1*2 as F2 from T1 where T1.kk=@kk','T1','F2')",
                                 "insert into ES_RuleRel_Rtfs values(1,1)").LogIn()
