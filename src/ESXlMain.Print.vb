@@ -43,7 +43,9 @@ Partial Public Class ESXlMain
             If Not CanPrint(book) Then Exit Sub
             If useCustom Then
                 Dim xml As String = "", tsXml As String = "", xl As String = "", shape As String = ""
-                If Not book.PrepareCasePrint("", xml, tsXml, xl, shape) Then
+                ' The print info's third item 1 prints the active sheet only: the sheet asked for.
+                If sheetName <> "" Then [Operator].activeSheetName = sheetName
+                If Not book.PrepareCasePrint(",," & If(sheetName = "", "0", "1"), xml, tsXml, xl, shape) Then
                     ' CaseBook has said what stops the print unless it left its error.
                     If book.GetErrNumber() <> 0 Then Throw BookError(book)
                     Exit Sub
