@@ -203,7 +203,7 @@ Namespace ESIntefaces
         Public Property PropValue2 As String = ""
         Public Property DisplayValue As String = ""
         Public Sub Reset()
-            Sh = 0 : PropType = 0 : PropName = "" : PropValue1 = "" : PropValue2 = "" : DisplayValue = ""
+            PropName = "" : PropValue1 = "" : PropValue2 = "" : DisplayValue = ""
         End Sub
     End Class
 

@@ -49,7 +49,7 @@ Namespace ESIntefaces
                 Dim te = CType(ts.AppendChild(doc.CreateElement("t")), XmlElement)
                 SetAttrs(te, "i", t.Id, "s", t.Style, "sh", t.SheetId, "r1", t.Rf, "c1", t.Cf, "r2", t.Rt, "c2", t.Ct)
                 For Each f As ESRtField In t.Fields
-                    SetAttrs(CType(te.AppendChild(doc.CreateElement("f")), XmlElement), "i", f.Id, "hm", f.HeadMark, "sh", f.SheetId, "r1", f.Rf, "c1", f.Cf, "r2", f.Rt, "c2", f.Ct)
+                    SetAttrs(CType(te.AppendChild(doc.CreateElement("f")), XmlElement), "i", f.Id, "bt", f.BaseType, "hm", f.HeadMark, "sh", f.SheetId, "r1", f.Rf, "c1", f.Cf, "r2", f.Rt, "c2", f.Ct)
                 Next
             Next
             Return doc.OuterXml
