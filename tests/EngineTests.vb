@@ -344,6 +344,11 @@ Public Class EngineTests
                                                                     f.DialogResult = System.Windows.Forms.DialogResult.OK
                                                                 End Sub)
             Assert.Equal("Invoice", s.Store("select Name from cTmp where RtId='RT2'"))
+            ' its workbook is kept as a workbook file, which opens again
+            Assert.EndsWith(".xlsx", CStr(s.Store("select path from es_file where kind='tmp' and kk='RT2'")))
+            s.App.ActiveWorkbook.Close()
+            s.Operator.OpenTmp("RT2", "Invoice")
+            Assert.NotEqual("", s.Operator.TmpIsOpen("RT2"))
         End Using
     End Sub
 

@@ -109,6 +109,8 @@ Namespace Microsoft.Office.Interop.Excel
             Dim f = System.IO.Path.GetFullPath(CStr(Worksheet.Opt(Filename, FullName)))
             Dim fmt = Worksheet.Opt(FileFormat, Nothing)
             IsXls = If(fmt Is Nothing, f.EndsWith(".xls", StringComparison.OrdinalIgnoreCase), CInt(fmt) = XlFileFormat.xlExcel8 OrElse CInt(fmt) = -4143)
+            ' A name without an extension gets the one of the format, as Excel gives it.
+            If System.IO.Path.GetExtension(f) = "" Then f &= If(IsXls, ".xls", ".xlsx")
             Write(f, IsXls)
             FullName = f : Name = System.IO.Path.GetFileName(f) : Window.Caption = Name
             Saved = True
