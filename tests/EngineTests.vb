@@ -114,6 +114,27 @@ Friend Class Session
 End Class
 
 ''' <summary>
+''' The share-doc server's stand-in (stubs/ShareDoc) running for a test, at the address its ShareDoc.ini names;
+''' the add-in reads the setting that points at it anew, as a new Excel does.
+''' </summary>
+Friend Class ShareDocRelay
+    Implements IDisposable
+    Friend Const Address As String = "127.0.0.1:8790"
+    Friend Const Setting As String = "insert into ESShareDocSetting(UseShareDoc,ShareDocServerUrl) values(1,'" & Address & "')"
+    Private ReadOnly m_relay As Process = Process.Start(New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "ShareDoc", "bin", "Debug", "net48", "ShareDoc.exe")) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+
+    Friend Sub New()
+        m_relay.StandardOutput.ReadLine()
+        SharedState.ShareDocs = New ESShareDocHelper
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Not m_relay.HasExited Then m_relay.Kill()
+        SharedState.ShareDocs = New ESShareDocHelper
+    End Sub
+End Class
+
+''' <summary>
 ''' ESXlMain, the engine, reached through Connect and ESClient10Operator as Excel, VBA and the main client reach it.
 ''' </summary>
 <Collection("Excel host")>
@@ -129,6 +150,19 @@ Public Class EngineTests
             s.NewCase()
             Assert.Equal({"7", "seeded"}, {s.Cell("A1"), s.Cell("A6")})
             Assert.Equal(2, s.Operator.EsBookCount)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AddInitDataFromVbaTakesTheFieldOfTheActiveCase()
+        Using s = New Session().LogIn()
+            s.NewCase()
+            s.Type("A1", 1)
+            s.NewCase()
+            s.Type("A1", 2)
+            s.AddIn.AddInitData("Head.Qty", "Head.Qty", False)
+            s.NewCase()
+            Assert.Equal("2", s.Cell("A1"))
         End Using
     End Sub
 
@@ -161,6 +195,34 @@ Public Class EngineTests
             Dim resaved As Boolean
             s.Operator.ResaveCase(kk, resaved)
             Assert.True(resaved)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ACaseSavedAsANewOneLivesUnderItsNewKeyBesideTheOld()
+        Using s = New Session().LogIn()
+            Dim kk = s.NewCase()
+            Assert.True(s.AddIn.SaveCase(False, False, False))
+            Dim newKey = s.Operator.CaseSaveAs("", "RT1", "Order", "")
+            Assert.Equal(newKey & ".xlsx", s.App.ActiveWorkbook.Name)
+            DialogAnswer.Run(Sub() s.Operator.OpenCase(kk, False, False, Nothing, -1), Sub(f) Return)
+            Assert.Equal(kk, s.CaseKey())
+            Assert.Equal(2, s.Operator.EsBookCount)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SaveAsRepOfACaseThatIsNotOpenGivesAFileThatStays()
+        Using s = New Session().LogIn()
+            Dim kk = s.NewCase()
+            s.Type("A1", 6)
+            Assert.True(s.AddIn.SaveCase(False, False, False))
+            s.App.ActiveWorkbook.Close()
+            Dim file As String = ""
+            s.Operator.SaveAsRep(kk, "", 0, file)
+            Assert.Equal(0, s.Operator.EsBookCount)
+            Assert.True(IO.File.Exists(file), file)
+            Assert.Equal(6.0, s.App.Workbooks.Open(file).Worksheets(1).Range("A1").Value2)
         End Using
     End Sub
 
@@ -217,6 +279,20 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub ThePrintLimitCountsTheCasesPrintsFromEveryWorkFolder()
+        Using s = New Session().LogIn()
+            Dim kk = s.NewCase()
+            Assert.True(s.AddIn.SaveCase(False, False, False))
+            s.AddIn.PrintReport()
+            s.App.ActiveWorkbook.Close()
+            Assert.True(s.AddIn.outerLogin(New LoginProgram(Path.Combine(s.Dir, "other"))))
+            s.Operator.OpenCase(kk, False, False, Nothing, -1)
+            DialogAnswer.Run(Sub() s.AddIn.PrintReport(), Sub(f) Return)
+            Assert.Equal(1, s.App.PrintLog.Count)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AMenuClickReachesItsAction()
         Using s = New Session().LogIn()
             s.AddIn.ShowWorkBench("Order", 2)
@@ -268,6 +344,11 @@ Public Class EngineTests
                                                                     f.DialogResult = System.Windows.Forms.DialogResult.OK
                                                                 End Sub)
             Assert.Equal("Invoice", s.Store("select Name from cTmp where RtId='RT2'"))
+            ' its workbook is kept as a workbook file, which opens again
+            Assert.EndsWith(".xlsx", CStr(s.Store("select path from es_file where kind='tmp' and kk='RT2'")))
+            s.App.ActiveWorkbook.Close()
+            s.Operator.OpenTmp("RT2", "Invoice")
+            Assert.NotEqual("", s.Operator.TmpIsOpen("RT2"))
         End Using
     End Sub
 
@@ -476,6 +557,45 @@ Public Class EngineTests
         End Using
         Return file
     End Function
+
+    <Fact>
+    Public Sub ACaseThatAnotherEditorIsSavingIsLockedUntilThatSaveEnds()
+        Using relay As New ShareDocRelay, s = New Session(ShareDocRelay.Setting).LogIn()
+            Dim other As New ESShareDocWsClient
+            Assert.True(other.OnCaseOpen(ShareDocRelay.Address, s.NewCase(), "S2", "", Sub(k, id, updates) Return))
+            Assert.True(other.OnCaseSaveBegin())
+            Dim seen As Boolean
+            Dim watch As New Threading.Thread(Sub()
+                                                  For i = 1 To 100
+                                                      seen = s.AddIn.GetLockState()
+                                                      If seen Then Exit For
+                                                      Threading.Thread.Sleep(100)
+                                                  Next
+                                                  other.OnCaseSaveCancel()
+                                              End Sub)
+            watch.Start()
+            Assert.True(s.AddIn.SaveCase(False, False, False))
+            Assert.True(seen)
+            Assert.False(s.AddIn.GetLockState())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ARulesFillReachesTheCasesOtherEditorsWithTheSave()
+        Using relay As New ShareDocRelay, s = New Session(ShareDocRelay.Setting, "insert into cRule(RuleId,RuleName,RuleKind,RtId,SuperRuleType,Op,AppOrder,Spec,DestTabLocalName,OrientPartn) values(1,'R1','qry','RT1',1,'1,6',1,'select T1.F1*2 as F2 from T1 where T1.kk=@kk','T1','F2')",
+                                                     "insert into ES_RuleRel_Rtfs values(1,1)").LogIn()
+            Dim stack As String = Nothing, received As New Threading.ManualResetEvent(False)
+            Assert.True(New ESShareDocWsClient().OnCaseOpen(ShareDocRelay.Address, s.NewCase(), "S2", "", Sub(k, id, updates)
+                                                                                                          stack = updates
+                                                                                                          received.Set()
+                                                                                                      End Sub))
+            s.Type("A1", 5)
+            Assert.True(s.AddIn.SaveCase(False, False, False))
+            Assert.True(received.WaitOne(10000))
+            Dim total = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of CaseBook.CellItem))(stack).Single(Function(u) u.FieldId = 2)
+            Assert.Equal(10.0, CDbl(total.Val(0, 0)))
+        End Using
+    End Sub
 
     ''' <summary>The text of a message box (Mono's message form keeps it in msgbox_text).</summary>
     Private Shared Function MessageText(ByVal f As System.Windows.Forms.Form) As String
