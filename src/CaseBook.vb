@@ -352,13 +352,13 @@ Partial Friend Class CaseBook
         End Get
     End Property
 
-    Friend ReadOnly Property CanSaveLocal() As Boolean
+    Friend ReadOnly Property IsNewCase() As Boolean
         Get
             Return _canSaveLocal
         End Get
     End Property
 
-    Friend ReadOnly Property CanCreate() As Boolean
+    Friend ReadOnly Property HasChanges() As Boolean
         Get
             Return _canCreate
         End Get
@@ -382,25 +382,25 @@ Partial Friend Class CaseBook
         End Set
     End Property
 
-    Friend ReadOnly Property CanPrint() As Boolean
+    Friend ReadOnly Property IsCaseOpened() As Boolean
         Get
             Return _canPrint
         End Get
     End Property
 
-    Friend ReadOnly Property IsQueryOnly() As Boolean
+    Friend ReadOnly Property IsMultiSheet() As Boolean
         Get
             Return QueryOnly
         End Get
     End Property
 
-    Friend ReadOnly Property CanExport() As Boolean
+    Friend ReadOnly Property IsImportMode() As Boolean
         Get
             Return _canExport
         End Get
     End Property
 
-    Friend ReadOnly Property CanDeleteDetail() As Boolean
+    Friend ReadOnly Property IsExportMode() As Boolean
         Get
             Return _canDeleteDetail
         End Get
@@ -500,7 +500,7 @@ Partial Friend Class CaseBook
         End Get
     End Property
 
-    Friend ReadOnly Property HasNoClearField() As Boolean
+    Friend ReadOnly Property IsRuleReady() As Boolean
         Get
             Return _hasNoClearField
         End Get

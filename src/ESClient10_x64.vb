@@ -177,8 +177,8 @@ Public Class ESClient10Operator
     End Sub
 
     ''' <summary>
-    ''' The result travels through the captured local succeed into async.Result. saveSucceed is
-    ''' never assigned here, so it keeps whatever value the caller passed.
+    ''' The result travels through the captured local succeed into async.Result, and into
+    ''' saveSucceed, which holds it when the call is not deferred (no async given).
     ''' </summary>
     Public Sub ResaveCase(rcId As String, ByRef saveSucceed As Boolean, Optional [async] As Object = Nothing) Implements IESClient10Operator.ResaveCase
         Dim succeed As Boolean

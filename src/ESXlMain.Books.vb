@@ -459,7 +459,7 @@ Partial Public Class ESXlMain
         CustomUIState.Visible(CESEnum_MenuPara.FillInsColumn) = editable AndAlso hasCols
         CustomUIState.Visible(CESEnum_MenuPara.FillDelColumn) = editable AndAlso hasCols
         CustomUIState.Visible(CESEnum_MenuPara.CaseEdit) = book.IsReadOnlyCase
-        CustomUIState.Visible(CESEnum_MenuPara.FillPrint) = book.CanPrint
+        CustomUIState.Visible(CESEnum_MenuPara.FillPrint) = book.IsCaseOpened
         CustomUIState.Visible(CESEnum_MenuPara.FillUntreadWI) = book.TempTag <> ""
         CustomUIState.Visible(CESEnum_MenuPara.CaseRedo) = book.IsUndoable
         CustomUIState.Visible(CESEnum_MenuPara.FillPrevPage) = [Operator].sheetCount > 1

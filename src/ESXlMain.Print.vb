@@ -20,7 +20,7 @@ Partial Public Class ESXlMain
     End Sub
 
     Private Function CanPrint(ByVal book As CaseBook) As Boolean
-        If Not book.CanPrint Then
+        If Not book.IsCaseOpened Then
             [Operator].EchoMsg(ResourceExternal.LoadResString("R24549"), MessageBoxIcon.Exclamation)
             Return False
         End If
