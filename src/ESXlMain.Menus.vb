@@ -7,7 +7,7 @@ Imports System.Windows.Forms
 Partial Public Class ESXlMain
 
     ''' <summary>
-    ''' 执行菜单命令menuPara(CESEnum_MenuPara); op和n是命令的参数(我的工作: 模板名称和节点类型; 新建案件: 模板编号; 另存本地: 路径)
+    ''' 执行菜单命令menuPara(CESEnum_MenuPara); op和n是命令的参数(我的工作: 模板名称和节点类型; 打开模板: 模板编号; 删除图片: 图片名)
     ''' </summary>
     Public Sub ButonClick(ByVal menuPara As Integer, ByVal op As String, ByVal n As Integer)
         Dim errMsg As String = ""
@@ -27,15 +27,6 @@ Partial Public Class ESXlMain
             Case CESEnum_MenuPara.TmpOpen, CESEnum_MenuPara.TmpOpenPop
                 Dim rtId As String = If(op <> "", op, CStr(m_connectBase.SelectTemplate(True)))
                 If rtId <> "" Then OpenTmp(rtId, "")
-            Case CESEnum_MenuPara.TmpSave, CESEnum_MenuPara.TmpSaveAs
-                If tmpBook IsNot Nothing Then SaveTmp(tmpBook, menuPara = CESEnum_MenuPara.TmpSaveAs)
-            Case CESEnum_MenuPara.TmpClose, CESEnum_MenuPara.CaseClose
-                If book IsNot Nothing Then
-                    If [Operator].changed Then OnClose(book.GetFullPath()) Else CloseTrackedBook(book.GetFullPath())
-                End If
-            Case CESEnum_MenuPara.CaseNew
-                Dim rtId As String = If(op <> "", op, CStr(m_connectBase.SelectTemplate(False)))
-                If rtId <> "" Then NewCase(rtId, "", False)
             Case CESEnum_MenuPara.FillSelect
                 Dim rcId As String = CStr(m_connectBase.SelectCase())
                 If rcId <> "" Then OpenCase(rcId, False, "", "", False, True, Nothing, False, False, -1, False, "", True, True, False, True, False, False)
@@ -55,8 +46,6 @@ Partial Public Class ESXlMain
                     CloseTrackedBook(caseBook.GetFullPath())
                     OpenCase(kk, readOnlyCase, caseBook.TempTag, "", False, False, Nothing, True, False, -1, False, "", True, True, True, True, True, False)
                 End If
-            Case CESEnum_MenuPara.SaveLocal
-                SaveLocal(op)
             Case CESEnum_MenuPara.ApplyRule
                 If caseBook IsNot Nothing AndAlso caseBook.RuleQueries IsNot Nothing Then
                     RunQueryRules(caseBook, String.Join(",", caseBook.RuleQueries.ToArray().Select(Function(q) q.RuleName)))
@@ -109,35 +98,20 @@ Partial Public Class ESXlMain
                 PrintReport(False)
             Case CESEnum_MenuPara.Unprotect
                 UnProtectBook("", False)
-            Case CESEnum_MenuPara.NFSUI
-                Dim folder As String = ""
-                NFS_OpenDisk(folder, errMsg, op)
-                If folder <> "" Then [Operator].shellDoc(folder)
             Case CESEnum_MenuPara.FillUntreadWI
                 If caseBook IsNot Nothing Then m_connectBase.UntreadWorkItem(caseBook.CaseKey, caseBook.TempTag)
             Case CESEnum_MenuPara.FillRelatedDocs
                 If caseBook IsNot Nothing Then m_connectBase.ShowRelatedDocs(caseBook.CaseKey)
-            Case CESEnum_MenuPara.FillSign
-                If caseBook IsNot Nothing Then m_connectBase.SignCase(caseBook.CaseKey)
             Case CESEnum_MenuPara.GatherFingerprint
                 m_connectBase.GatherFingerprint()
             Case CESEnum_MenuPara.MyWork
                 m_connectBase.ShowWorkBench(op, n)
-            Case CESEnum_MenuPara.Setting, CESEnum_MenuPara.SettingAgent, CESEnum_MenuPara.SettingAutoTask
-                m_connectBase.ShowSetting(menuPara)
-                UpdateGlobalVariable()
             Case CESEnum_MenuPara.ChgPwd
                 m_connectBase.ChangePassword()
-            Case CESEnum_MenuPara.Bulletin, CESEnum_MenuPara.TmpNotice
-                m_connectBase.ShowBulletin(menuPara)
-            Case CESEnum_MenuPara.Esadmin
-                m_connectBase.ShowAdmin()
-            Case CESEnum_MenuPara.Std, CESEnum_MenuPara.Qry, CESEnum_MenuPara.SmsQry, CESEnum_MenuPara.Log
-                m_connectBase.ShowScreen(menuPara)
             Case CESEnum_MenuPara.ShowAi
                 m_connectBase.ShowAssistant()
-            Case CESEnum_MenuPara.TmpProp, CESEnum_MenuPara.TmpAuth, CESEnum_MenuPara.Fld, CESEnum_MenuPara.FldSingle, CESEnum_MenuPara.FldMulti,
-                 CESEnum_MenuPara.Table, CESEnum_MenuPara.Rule, CESEnum_MenuPara.SmsFill, CESEnum_MenuPara.Workflow, CESEnum_MenuPara.WorkflowRemove,
+            Case CESEnum_MenuPara.TmpProp, CESEnum_MenuPara.TmpAuth, CESEnum_MenuPara.FldSingle, CESEnum_MenuPara.FldMulti,
+                 CESEnum_MenuPara.Table, CESEnum_MenuPara.Rule, CESEnum_MenuPara.Workflow, CESEnum_MenuPara.WorkflowRemove,
                  CESEnum_MenuPara.PrtProp, CESEnum_MenuPara.OperationGroup, CESEnum_MenuPara.AttachAction, CESEnum_MenuPara.AllActions,
                  CESEnum_MenuPara.FldProp, CESEnum_MenuPara.AttachActionFld, CESEnum_MenuPara.BkGrpAdd_t, CESEnum_MenuPara.FillRtDDic
                 ' 模板设计对话框: 给出模板、工作簿和选中的单元格, 返回后重读模板的表

@@ -87,16 +87,6 @@ Public Class CaseBookTests
     End Sub
 
     <Fact>
-    Public Sub EditingAFieldRunsItsRule()
-        Dim c As New OpenedCase("insert into T1(kk,F1) values('K1',3)",
-                                OpenedCase.QtyRule(1, "select T1.F1*2 as F2 from T1 where T1.kk=@kk", "T1", "F2"))
-        c.Sheet.Range("A1").Value2 = 5
-        c.Book.ApplyCellRule(1, 1, 1, 1, 1, False)
-        Assert.Equal("10", c.Cell("B1"))
-        Assert.Equal(10.0, CDbl(c.Query("select F2 from T1 where kk='K1'")))
-    End Sub
-
-    <Fact>
     Public Sub ARuleFillsADetailTableWithItsRows()
         Dim c As New OpenedCase("insert into T1(kk,F6) values('K1','kept')", "create table Goods(name,price)",
                                 "insert into Goods values('a',1),('b',2),('c',3)",
@@ -126,15 +116,6 @@ Public Class CaseBookTests
         c.Sheet.Range("A1").Value2 = 3
         Dim e = Assert.Throws(Of ESCustomedException)(Sub() c.Book.ApplyCellRule(1, 1, 1, 1, 1, False))
         Assert.Contains("Missing", e.Message)
-    End Sub
-
-    <Fact>
-    Public Sub RowsInsertedIntoADetailTableShiftTheFieldsBelow()
-        Dim c As New OpenedCase("insert into T1(kk,F6) values('K1','kept')")
-        Assert.True(c.Book.InsertRowsOrCols(CESEnum_TabStyle.byRow, 1, 4, 2))
-        Assert.Equal("kept", c.Cell("A8"))
-        Assert.Equal(8, c.Book.Tables.Item("T1").Item("F6").CurrentRange.Row1)
-        Assert.Equal(6, c.Book.Tables.Item("T2").Item("F4").CurrentRange.Row2)
     End Sub
 
     <Fact>

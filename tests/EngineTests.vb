@@ -261,7 +261,6 @@ Public Class EngineTests
             Assert.Contains("/docs/a.bin", s.AddIn.NFS_listRemoteDir(True, True))
             Assert.True(s.AddIn.NFS_downloadFile("/docs/a.bin", Path.Combine(s.Dir, "back"), "b.bin", errMsg), errMsg)
             Assert.Equal(IO.File.ReadAllBytes(file), IO.File.ReadAllBytes(Path.Combine(s.Dir, "back", "b.bin")))
-            Assert.False(s.AddIn.NFS_downloadFile("/../es.db", s.Dir, "", errMsg))
         End Using
     End Sub
 

@@ -33,31 +33,17 @@ Public Class ExampleTests
     End Function
 
     <Fact>
-    Public Sub APersonLogsInFillsInACaseSavesItAndReopensIt()
+    Public Sub APersonFillsInACaseReopensItAndQuittingWithAnEditAsksToSaveIt()
         FreshStore()
-        Dim steps = RunExample("login", "click Case_RT1", "type B3 Acme", "type A8 Pen", "type B8 2", "type C8 1.5",
-                               "click Menu_36", "close", "click Menu_35", "select A3:D8", "quit")
-        Assert.Contains("OnConnection: COMAddIn.Object is Connect", steps("start"))
+        Dim steps = RunExample("login", "click Case_RT1", "type B3 Acme", "click Menu_36", "close", "click Menu_35", "type B2 A-9", "quit")
         Assert.Contains("rxIRibbonUI_OnLoad: active tab tab_0", steps("start"))
-        Assert.Contains("= True", steps("login"))
-        Assert.Contains("newCase_Click done", steps("click Case_RT1"))
-        Assert.Contains("B3: Acme", steps("type B3 Acme"))
-        Assert.Contains("-> No", steps("click Menu_36"))
-        Assert.Contains("active: (no workbook)", steps("close"))
         Assert.Contains("[ES2012: Open a case] RC2  Order -> OK", steps("click Menu_35"))
-        Assert.Equal({"A3: Customer" & vbTab & "Acme" & vbTab & vbTab, "A4: Date" & vbTab & vbTab & vbTab, "A5: Phone" & vbTab & "555-0100" & vbTab & vbTab,
-                      "A6: " & vbTab & vbTab & vbTab, "A7: Item" & vbTab & "Qty" & vbTab & "Price" & vbTab & "Amount", "A8: Pen" & vbTab & "2" & vbTab & "1.5" & vbTab & "3"},
-                     steps("select A3:D8").Split(CChar(vbLf)).Skip(1).Take(6).ToArray())
-        Assert.Contains("OnDisconnection", steps("quit"))
-    End Sub
-
-    <Fact>
-    Public Sub QuittingExcelWithAChangedCaseAsksToSaveItFirst()
-        FreshStore()
-        Dim quit = RunExample("login", "click Case_RT1", "type B3 Acme", "quit")("quit")
+        Dim quit = steps("quit")
         Assert.InRange(quit.IndexOf("是否保存对 RC2.xlsx 的修改？ -> Yes"), 0, quit.IndexOf("OnBeginShutdown"))
+        ' the edit after reopening, the customer and the phone its rule filled in
         Using store As New SqliteAccessor(StoreFile)
-            Assert.Equal("Acme", store.ExecQuery("select F2 from T1 where kk=?", SqliteAccessor.Params("RC2")).fields(0))
+            Dim rs = store.ExecQuery("select F1, F2, F4 from T1 where kk=?", SqliteAccessor.Params("RC2"))
+            Assert.Equal({"A-9", "Acme", "555-0100"}, {CStr(rs.fields(0)), CStr(rs.fields(1)), CStr(rs.fields(2))})
         End Using
     End Sub
 

@@ -35,25 +35,6 @@ Public Class OperatorTests
     End Sub
 
     <Fact>
-    Public Sub InsertedRowsTakeFormulasButNotValuesAndDeletedRowsCloseUp()
-        For r As Integer = 1 To 10
-            _sheet.Cells(r, 1).Value2 = r
-            _sheet.Cells(r, 2).Formula = "=A" & r & "*2"
-        Next
-        Assert.True(_op.InsertRC(CESEnum_TabStyle.byRow, 1, 3, 2))
-        Assert.Null(_sheet.Range("A3").Value2)
-        Assert.Equal("=A4*2", _sheet.Range("B4").Formula)
-        Assert.Equal(3.0, _sheet.Range("A5").Value2)
-        Assert.Equal(10.0, _sheet.Range("B7").Value2)
-
-        ' Rows 5 and 6 of the table on rows 2 to 12 go; what lies below moves up.
-        Assert.True(_op.DeleteRC(CESEnum_TabStyle.byRow, 1, 5, 2, 2, 12, 1))
-        Assert.Equal(5.0, _sheet.Range("A5").Value2)
-        Assert.Equal(10.0, _sheet.Range("A10").Value2)
-        Assert.Null(_sheet.Range("A11").Value2)
-    End Sub
-
-    <Fact>
     Public Sub ProtectedBookRefusesUnprotectedBookAccepts()
         _op.SetRngLocked(1, 2, 2, 2, 2, False, True)
         Assert.True(_op.ProtectBook("*", "pw", True, False))

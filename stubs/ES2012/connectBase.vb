@@ -105,10 +105,6 @@ Public Class connectBase
         Say("asked to show the documents related to case " & kk)
     End Sub
 
-    Public Sub SignCase(ByVal kk As String)
-        Say("asked to sign case " & kk)
-    End Sub
-
     Public Sub GatherFingerprint()
         Say("asked to take a fingerprint")
     End Sub
@@ -117,24 +113,8 @@ Public Class connectBase
         Say("asked to show the workbench (" & tmpName & ", node type " & nodeType & ")")
     End Sub
 
-    Public Sub ShowSetting(ByVal menuPara As Integer)
-        Say("asked to show the settings (" & menuPara & ")")
-    End Sub
-
     Public Sub ChangePassword()
         Say("asked to change the password")
-    End Sub
-
-    Public Sub ShowBulletin(ByVal menuPara As Integer)
-        Say("asked to show the bulletins (" & menuPara & ")")
-    End Sub
-
-    Public Sub ShowAdmin()
-        Say("asked to show the administration")
-    End Sub
-
-    Public Sub ShowScreen(ByVal menuPara As Integer)
-        Say("asked to show its screen " & menuPara)
     End Sub
 
     Public Sub ShowAssistant()

@@ -285,8 +285,6 @@ Namespace ESIntefaces
         Public Property DesignAllUserIds As String = ""
     End Class
     Public Class CESType_LoginRule
-        Public Property MaxTryTimes As Integer
-        Public Property LockMinutes As Integer
     End Class
     ''' <summary>A user's options: ribbon tab and security mode, Enter direction (0 right, 1 down), status bar
     ''' text, formula bar, and the templates of the shortcut bar (comma list of RtId).</summary>

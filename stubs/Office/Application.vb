@@ -40,7 +40,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public Property StatusBar As Object = False
         Public Property Caption As Object = "Microsoft Excel"
         Public Property StandardFont As String = "Calibri"
-        Public Property StandardFontSize As Double = 11
         Public ReadOnly Property Version As String = "16.0"
         Public ReadOnly Property Build As Integer = 4266
         ''' <summary>Excel's main window: a hidden window of this process, so that the add-in's dialogs can have it as owner.</summary>
@@ -51,7 +50,6 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
         Private m_window As System.Windows.Forms.Form
-        Public ReadOnly Property OperatingSystem As String = Environment.OSVersion.ToString()
         ''' <summary>Keys assigned through OnKey, with the macro each runs.</summary>
         Public ReadOnly Property KeyAssignments As New Dictionary(Of String, Object)
         ''' <summary>What was printed, one "book!sheet" entry a sheet: the printer.</summary>
@@ -152,9 +150,6 @@ Namespace Microsoft.Office.Interop.Excel
             For Each b In Workbooks.List
                 b.Recalculate(True)
             Next
-        End Sub
-        Public Sub Calculate()
-            CalculateFull()
         End Sub
 
         Public Function International(Index As XlApplicationInternational) As Object
@@ -296,7 +291,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public Property DisplayGridlines As Boolean = True
         Public Property DisplayHeadings As Boolean = True
         Public Property DisplayZeros As Boolean = True
-        Public Property DisplayWorkbookTabs As Boolean = True
         Public Property FreezePanes As Boolean
         Public Property SplitRow As Integer
         Public Property SplitColumn As Integer

@@ -112,7 +112,6 @@ Namespace Microsoft.Office.Core
         Public Property Style As MsoButtonStyle
         Public Property FaceId As Integer
         Public Property OnAction As String = ""
-        Public Property TooltipText As String = ""
         Public Property Picture As stdole.IPictureDisp
         Public Property Parent As Object
         Public Sub Delete()

@@ -588,11 +588,6 @@ Namespace Microsoft.Office.Interop.Excel
                 Return If(Sheet.Cell(R.R1, R.C1)?.Note Is Nothing, Nothing, New Comment With {.Cell = Sub1(R.R1, R.C1, R.R1, R.C1)})
             End Get
         End Property
-        Public Sub ClearComments()
-            For Each rc In Rects
-                For Each k In Sheet.CellsIn(rc) : Sheet.Store(k).Note = Nothing : Next
-            Next
-        End Sub
 
         ' ---- rows, columns and sizes ----
         Private ReadOnly Property WholeRows As Boolean
@@ -629,15 +624,6 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
             Set(v As Object)
                 For i = R.R1 To R.R2 : Sheet.RowHeights(i) = CDbl(v) : Next
-            End Set
-        End Property
-        Public Property ColumnWidth As Object
-            Get
-                Dim ws = Enumerable.Range(R.C1, R.Cols).Select(AddressOf Sheet.ColWidth).Distinct().ToList()
-                Return If(ws.Count = 1, CObj(ws(0)), DBNull.Value)
-            End Get
-            Set(v As Object)
-                For i = R.C1 To R.C2 : Sheet.ColWidths(i) = CDbl(v) : Next
             End Set
         End Property
         Public ReadOnly Property UseStandardHeight As Object
@@ -775,11 +761,6 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
         Public Function FindNext(Optional After As Object = Nothing) As Range
             Return FindFrom(TryCast(Worksheet.Opt(After, Nothing), Range), Sheet.Book.App.LastFind)
-        End Function
-        Public Function FindPrevious(Optional After As Object = Nothing) As Range
-            Dim a = CType(Sheet.Book.App.LastFind.Clone(), Object())
-            a(4) = XlSearchDirection.xlPrevious
-            Return FindFrom(TryCast(Worksheet.Opt(After, Nothing), Range), a)
         End Function
         Private Function FindFrom(after As Range, a As Object()) As Range
             Dim what = CStr(If(Worksheet.Opt(a(0), ""), "")), formulas = CInt(Worksheet.Opt(a(1), XlFindLookIn.xlFormulas)) = XlFindLookIn.xlFormulas

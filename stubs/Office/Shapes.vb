@@ -6,7 +6,6 @@ Namespace Microsoft.Office.Interop.Excel
     Public Class ControlFormat
         Public Property Enabled As Boolean = True
         Public Property Value As Integer = -4146
-        Public Property LinkedCell As String = ""
     End Class
 
     Public Class TextFrame
@@ -33,7 +32,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public Property Visible As MsoTriState = MsoTriState.msoTrue
         Public Property Locked As Boolean = True
         Public Property OnAction As String = ""
-        Public Property AlternativeText As String = ""
         Public ReadOnly Property ControlFormat As New ControlFormat
         Public ReadOnly Property TextFrame As TextFrame
             Get
@@ -266,12 +264,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public Sub New()
             MyBase.New(Function(s) s.Name)
         End Sub
-        ''' <summary>Adds an empty series.</summary>
-        Public Function NewSeries() As Series
-            Dim s As New Series
-            List.Add(s)
-            Return s
-        End Function
     End Class
 
     ''' <summary>A chart's model: type, titles, legend, axes, groups and series, as set by code.</summary>

@@ -72,7 +72,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public Property StandardWidth As Double = 8.43
         Public Property ProtectContents As Boolean
         Public ReadOnly Property ProtectDrawingObjects As Boolean
-        Public ReadOnly Property ProtectScenarios As Boolean
         Public ReadOnly Property Shapes As Shapes
         Public ReadOnly Property Hyperlinks As Hyperlinks
         Public ReadOnly Property PageSetup As New PageSetup
@@ -82,12 +81,6 @@ Namespace Microsoft.Office.Interop.Excel
         ''' <summary>The picture file set as the sheet's background.</summary>
         Public Property BackgroundPicture As String
         Friend ReadOnly Charts As ChartObjects
-        ''' <summary>The cell comments of the sheet, in row order.</summary>
-        Public ReadOnly Property Comments As IEnumerable(Of Comment)
-            Get
-                Return Store.Where(Function(p) p.Value.Note IsNot Nothing).OrderBy(Function(p) p.Key).Select(Function(p) New Comment With {.Cell = Cells(RowOf(p.Key), ColOf(p.Key))}).ToList()
-            End Get
-        End Property
 
         Friend Sub New(book As Workbook, name As String)
             Me.Book = book : _name = name : CodeName = name
@@ -224,14 +217,13 @@ Namespace Microsoft.Office.Interop.Excel
             Me.Password = If(Opt(Password, Nothing) Is Nothing, "", CStr(Password))
             _ProtectContents = CBool(Opt(Contents, True))
             _ProtectDrawingObjects = CBool(Opt(DrawingObjects, True))
-            _ProtectScenarios = CBool(Opt(Scenarios, True))
             Me.UserInterfaceOnly = CBool(Opt(UserInterfaceOnly, False))
             AllowFormatting = CBool(Opt(AllowFormattingCells, False))
         End Sub
         Public Sub Unprotect(Optional Password As Object = Nothing)
             If Not ProtectContents Then Return
             If Me.Password IsNot Nothing AndAlso Me.Password <> CStr(If(Opt(Password, Nothing), "")) Then Throw Application.Err1004("The password you supplied is not correct.")
-            _ProtectContents = False : _ProtectDrawingObjects = False : _ProtectScenarios = False
+            _ProtectContents = False : _ProtectDrawingObjects = False
         End Sub
         ''' <summary>Excel refuses to change a locked cell of a protected sheet (code may when protected with UserInterfaceOnly).</summary>
         Friend Sub CheckEdit(r As Range)
@@ -555,16 +547,11 @@ Namespace Microsoft.Office.Interop.Excel
         Public Property RightMargin As Object = 51.0
         Public Property TopMargin As Object = 54.0
         Public Property BottomMargin As Object = 54.0
-        Public Property HeaderMargin As Object = 21.6
-        Public Property FooterMargin As Object = 21.6
         Public Property BlackAndWhite As Object = False
         Public Property PrintArea As Object = ""
-        Public Property PrintTitleRows As Object = ""
         Public Property Zoom As Object = 100
         Public Property FitToPagesWide As Object = 1
         Public Property FitToPagesTall As Object = 1
-        Public Property CenterHorizontally As Object = False
-        Public Property CenterVertically As Object = False
     End Class
 
     Public Class HPageBreak
