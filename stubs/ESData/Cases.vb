@@ -214,10 +214,61 @@ Namespace ESIntefaces
                 Return False
             End Try
         End Function
-        ''' <summary>Barcode pictures are drawn by the product's server, which is not part of this store.</summary>
+        ''' <summary>
+        ''' Draws the barcode pictures of the fields sExpr names ("T(id)[_hm]:F(id)|width\height,...;..."), one per
+        ''' record of case kk's local table: the values of the field's bound fields (ESRtFldStdBind, in order, each from
+        ''' its table's record of that number, else its first) joined with its standard's SplitChars, coded as the
+        ''' standard's CodeType (ESStd2dBarCode: 0 Code 128, 1 QR, 2 PDF417, 3 Data Matrix). Each picture is kept in
+        ''' the server's files (es_file kind "barcode") and, copied to the case's folder, is the case's picture
+        ''' (case_pic, state 1) at the record's cell, in place of the one drawn before.
+        ''' </summary>
         Public Function CreBarcode(ByVal kk As String, ByVal rtId As String, ByVal printSeq As Integer, ByVal userName As String, ByVal sExpr As String) As Boolean
-            SetError(-1, "CreBarcode: no barcode service in the store")
-            Return False
+            Try
+                Reset()
+                Dim dir = DBHelper.GetKKWkDir(ConnState, kk)
+                Directory.CreateDirectory(Path.Combine(DBHelper.FileStore, "barcode"))
+                Using local = DBHelper.CreateDba2Local(CaseStore.LocalDbPath(ConnState))
+                    For Each t As Match In Regex.Matches(sExpr, "(T(\d+)\w*):([^;]*)")
+                        For Each m As Match In Regex.Matches(t.Groups(3).Value, "F(\d+)\|(\d+)\\(\d+)")
+                            Dim fld = CInt(m.Groups(1).Value), binds As New List(Of String)
+                            Dim sh, rf, cf, style, headMark, codeType As Integer, sep As String
+                            Using rs = local.ExecQuery("select f.SheetId, f.Rf, f.Cf, t.Style, ifnull(f.HeadMark,0), ifnull(s.CodeType,0), ifnull(s.SplitChars,'') from es.ESRtField f join es.ESRtTable t on t.Id=f.RttId left join es.ESStd2dBarCode s on s.Id=f.StdId where f.Id=?", SqliteAccessor.Params(fld))
+                                If rs.eof Then Throw New ESCustomedException("CreBarcode: no field " & fld, -1)
+                                sh = CInt(rs(0)) : rf = CInt(rs(1)) : cf = CInt(rs(2)) : style = CInt(rs(3)) : headMark = CInt(rs(4)) : codeType = CInt(rs(5)) : sep = CStr(rs(6))
+                            End Using
+                            Using rs = local.ExecQuery("select b.BindRtfId, f.RttId from es.ESRtFldStdBind b join es.ESRtField f on f.Id=b.BindRtfId where b.RtfId=? order by b.no", SqliteAccessor.Params(fld))
+                                While Not rs.eof
+                                    binds.Add("F" & CStr(rs(0)) & " from main." & If(CStr(rs(1)) = t.Groups(2).Value, t.Groups(1).Value, "T" & CStr(rs(1))))
+                                    rs.MoveNext()
+                                End While
+                            End Using
+                            Dim records = local.ExecQuery("select ifnull(rn,1) from main." & t.Groups(1).Value & " where kk=? order by rn", SqliteAccessor.Params(kk)).GetRows()
+                            For i As Integer = 0 To records.GetUpperBound(1)
+                                Dim rn = CInt(records(0, i))
+                                Dim text = String.Join(sep, binds.Select(Function(b) CStr(local.ExecQuery("select " & b & " where kk=? order by ifnull(rn,1)=? desc, rn limit 1", SqliteAccessor.Params(kk, rn)).fields(0, ""))))
+                                ' records go down the rows of a by-row table (or a cross table's row head), across the columns of a by-column one
+                                Dim r = rf + If(style = 2 OrElse (style = 4 AndAlso headMark = 1), rn - 1, 0), c = cf + If(style = 3 OrElse (style = 4 AndAlso headMark = 2), rn - 1, 0)
+                                Dim no = "barcode_" & kk & "_" & fld & "_" & r & "_" & c
+                                Dim writer As New ZXing.BarcodeWriter With {
+                                    .Format = {ZXing.BarcodeFormat.CODE_128, ZXing.BarcodeFormat.QR_CODE, ZXing.BarcodeFormat.PDF_417, ZXing.BarcodeFormat.DATA_MATRIX}(codeType),
+                                    .Options = New ZXing.Common.EncodingOptions With {.Width = CInt(m.Groups(2).Value), .Height = CInt(m.Groups(3).Value), .Margin = 1}}
+                                writer.Options.Hints(ZXing.EncodeHintType.CHARACTER_SET) = "UTF-8"
+                                Using bmp = writer.Write(text)
+                                    bmp.Save(Path.Combine(DBHelper.FileStore, "barcode", no & ".png"), System.Drawing.Imaging.ImageFormat.Png)
+                                End Using
+                                local.ExecSql("insert or replace into es.es_file(no, kk, kind, name, path) values(?, ?, 'barcode', ?, ?)", SqliteAccessor.Params(no, kk, no & ".png", Path.Combine("barcode", no & ".png")))
+                                local.ExecSql("delete from main.case_pic where kk=? and rtfId=? and r=? and c=?", SqliteAccessor.Params(kk, fld, r, c))
+                                local.ExecSql("insert into main.case_pic(kk,no,state,name,type,path,rtfId,sh,r,c,haveThumbnail,thumbnailName,thumbnailPath) values(?, ?, 1, ?, '.png', ?, ?, ?, ?, ?, 0, '', '')",
+                                    SqliteAccessor.Params(kk, no, no & ".png", ESCasePic.FileToLocal(local, no, dir), fld, sh, r, c))
+                            Next
+                        Next
+                    Next
+                End Using
+                Return True
+            Catch ex As Exception
+                SetError(ex)
+                Return False
+            End Try
         End Function
         ''' <summary>The fields whose actors the workflow step after field fldId names (store table es_wftactor).</summary>
         Public Function GetFldIdNextWftActor(ByVal fldId As Integer, ByRef fldIds As String) As Boolean

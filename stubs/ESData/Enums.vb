@@ -134,9 +134,11 @@ Namespace ESIntefaces
         None = 0
         fldGenResult = 1
     End Enum
+    ''' <summary>ESRtFldStd.UseTypeOf2dBarcode of a barcode drawn from its bound fields; apart from
+    ''' CesEnum_UseTypeOf2dBarcode's values, which that column also holds.</summary>
     Public Enum CESEnum_BarcodeTypeOfFld
         None = 0
-        jsonParseRt = 1
+        jsonParseRt = 2
     End Enum
     Public Enum CesEnum_UseTypeOf2dBarcode
         eStd = 0
