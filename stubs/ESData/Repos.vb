@@ -298,10 +298,35 @@ Namespace ESIntefaces
             Return Rules(Of cRuleQrys)(filter)
         End Function
         ''' <summary>
-        ''' The server turns attachment fields into check rules; this store keeps such rules as ordinary
-        ''' query rows of cRule, so there is nothing left to convert.
+        ''' Makes each attachment field (BaseType Attachment) of the tables, whose stored value the sheet does not
+        ''' give, a check rule of its template, once (named "T(id).F(id)"): a query rule that, when the field
+        ''' changes (Op updAstPar, DinReturnValByCheck; ES_RuleRel_Rtfs and its StartCondSpec name the field), writes
+        ''' into each record's field the stored name of the case's attachment (case_link) at the record's cell
+        ''' (by its place in the template). With printSeq the rule belongs to that workflow step (ES_WftRules).
+        ''' Cross tables' fields are left as they are.
         ''' </summary>
         Public Sub ConvertAttchFldToRule(ByVal tables As ESRtTables, ByVal printSeq As Integer, ByVal p3 As Boolean, ByVal dbmsType As Object)
+            Try
+                Reset()
+                For Each t As ESRtTable In tables
+                    For Each f As ESRtField In t.Fields
+                        If f.BaseType <> CESEnum_BaseType.Attachment OrElse t.Style = 4 Then Continue For
+                        Dim tab = "T" & t.Id, name = "T" & t.Id & ".F" & f.Id
+                        Dim stored = "(select l.name from case_link l where l.kk=" & tab & ".kk and l.rtfId=" & f.Id &
+                            If(t.Style = 2, " and l.r-" & f.Rf & "+1=" & tab & ".rn", If(t.Style = 3, " and l.c-" & f.Cf & "+1=" & tab & ".rn", "")) & " order by l.r, l.c limit 1) as F" & f.Id
+                        Dim cols = If(t.Style = 1, stored, String.Join(",", t.Fields.ToArray().Select(Function(g) If(g Is f, stored, tab & ".F" & g.Id & " as F" & g.Id))))
+                        Dba.ExecSql("insert into cRule(RuleName,RuleKind,RtId,RuleType,SuperRuleType,Op,Spec,StartCondSpec,DestTabLocalName,OrientPartn) select ?,'qry',?,?,1,?,?,?,?,? where not exists(select 1 from cRule where RuleKind='qry' and RtId=? and RuleName=?)",
+                            SqliteAccessor.Params(name, t.RtId, CInt(CESEnum_RuleType.evalueExp), CInt(CESEnum_EvalEvent.updAstPar) & "," & CInt(CESEnum_EvalEvent.DinReturnValByCheck),
+                                                  "select " & cols & " from " & tab & " where " & tab & ".kk=@kk order by " & tab & ".rn",
+                                                  "select l.name as F" & f.Id & " from case_link l where l.kk=@kk and l.rtfId=" & f.Id, tab, "F" & f.Id, t.RtId, name))
+                        Dim ruleId = Dba.ExecQuery("select RuleId from cRule where RuleKind='qry' and RtId=? and RuleName=?", SqliteAccessor.Params(t.RtId, name)).fields(0)
+                        Dba.ExecSql("insert into ES_RuleRel_Rtfs(ruleId,rtfId) select ?,? where not exists(select 1 from ES_RuleRel_Rtfs where ruleId=? and rtfId=?)", SqliteAccessor.Params(ruleId, f.Id, ruleId, f.Id))
+                        If printSeq > 0 Then Dba.ExecSql("insert into ES_WftRules(tid,ruleId) select ?,? where not exists(select 1 from ES_WftRules where tid=? and ruleId=?)", SqliteAccessor.Params(printSeq, ruleId, printSeq, ruleId))
+                    Next
+                Next
+            Catch ex As Exception
+                SetError(ex)
+            End Try
         End Sub
     End Class
     Public Class cRuleInsDTRepo
