@@ -1,8 +1,9 @@
 ' Stands in for the connectBase object of ES2012.exe, the product's main client: the session it hands to the add-in
 ' through Connect.outerLogin. The add-in reads InitParams and hands over its operator (SetExcelOpt); the engine
 ' (ESXlMain) asks it for the main client's own screens. This stand-in's session comes from a settings file holding
-' InitParams' JSON; it says what it is asked, and its two pickers (a template, a case) list the store's rows in a
-' plain dialog.
+' InitParams' JSON; it says what it is asked, and its pickers (a template, a case, a standard tree's item) list the
+' store's rows in a plain dialog. It submits the work items the store holds (es_case.wiId), and makes no Word file:
+' a Word report the store defines (ESTmpWord) is answered as made, with the parameters given for it.
 Imports System.IO
 Imports System.Windows.Forms
 Imports ESIntefaces
@@ -13,6 +14,7 @@ Public Class connectBase
     Public ReadOnly Property InitParams As String
     ''' <summary>The add-in's operator (ESClient10Operator), through which the main client drives Excel.</summary>
     Public ReadOnly Property ExcelOpt As Object
+    Private ReadOnly m_wordParams As New List(Of String)
 
     ''' <summary>Logs in with the settings file: a relative work folder is taken beside it, and the session gets a new id.</summary>
     Public Sub New(ByVal settingsFile As String)
@@ -41,11 +43,11 @@ Public Class connectBase
     End Function
 
     ''' <summary>The main client's picker: the rows' key and name, the first one selected.</summary>
-    Private Function Pick(ByVal caption As String, ByVal sql As String) As String
+    Private Function Pick(ByVal caption As String, ByVal sql As String, ByVal ParamArray args() As Object) As String
         Say("asked: " & caption)
         Dim list As New ListBox With {.Dock = DockStyle.Fill}
         Using dba = DBHelper.CreateDba(Nothing)
-            Using rs = dba.ExecQuery(sql, Nothing)
+            Using rs = dba.ExecQuery(sql, SqliteAccessor.Params(args))
                 While Not rs.eof
                     list.Items.Add(CStr(rs(0)) & "  " & CStr(rs(1)))
                     rs.MoveNext()
@@ -61,14 +63,24 @@ Public Class connectBase
         End Using
     End Function
 
+    ''' <summary>The item picked from the standard tree (store table ESStdTreeItem): its name, Nothing when cancelled.</summary>
     Public Function ShowStdTree(ByVal treeId As Object, ByVal treeName As String) As Object
-        Say("asked to pick from the standard tree " & treeName & " (" & CStr(treeId) & "): nothing picked")
-        Return Nothing
+        Dim id = Pick("Pick from the tree " & treeName, "select Id, Name from ESStdTreeItem where TreeId=? order by Id", treeId)
+        If id = "" Then Return Nothing
+        Using dba = DBHelper.CreateDba(Nothing)
+            Return dba.ExecQuery("select Name from ESStdTreeItem where TreeId=? and Id=?", SqliteAccessor.Params(treeId, id)).fields(0)
+        End Using
     End Function
 
+    ''' <summary>Submits the case's work item, which the store's case then no longer holds (es_case.wiId); refused when it holds no such one.</summary>
     Public Function ReturnWorkItem(ByVal kk As String, ByVal wiId As String, ByRef errMsg As String) As Boolean
         Say("asked to submit the work item " & wiId & " of case " & kk)
-        errMsg = "no workflow in this login program"
+        Using dba = DBHelper.CreateDba(Nothing)
+            dba.ExecSql("update es_case set wiId='' where kk=? and wiId=? and wiId<>''", SqliteAccessor.Params(kk, wiId))
+            If CInt(dba.affectedRows) > 0 Then Return True
+        End Using
+        errMsg = "no work item '" & wiId & "' of case " & kk
+        Say("refused: " & errMsg)
         Return False
     End Function
 
@@ -76,13 +88,24 @@ Public Class connectBase
         Say("asked to send back the work item " & wiId & " of case " & kk)
     End Sub
 
+    ''' <summary>
+    ''' The Word report the store defines (ESTmpWord by Name, key type 2, or by Id, 3) for the case, with the parameters
+    ''' AddWordParam gave since the last report: True when the store defines it. Word is not here: no file is made.
+    ''' </summary>
     Public Function NewWordReport(ByVal rtKey As String, ByVal keyType As Integer, ByVal kk As String) As Boolean
-        Say("asked for the Word report " & rtKey & " (key type " & keyType & ") of case " & kk & ": no Word here")
-        Return False
+        Say("asked for the Word report " & rtKey & " (key type " & keyType & ") of case " & kk)
+        Dim name As Object
+        Using dba = DBHelper.CreateDba(Nothing)
+            name = dba.ExecQuery("select Name from ESTmpWord where " & If(keyType = 3, "Id", "Name") & "=?", SqliteAccessor.Params(rtKey)).fields(0)
+        End Using
+        Say(If(name Is Nothing, "no Word report " & rtKey & " in the store", "the Word report " & CStr(name) & " with " & If(m_wordParams.Count = 0, "no parameters", String.Join(", ", m_wordParams))))
+        m_wordParams.Clear()
+        Return name IsNot Nothing
     End Function
 
     Public Sub AddWordParam(ByVal name As String, ByVal value As Object)
         Say("asked to set the Word report parameter " & name & " = " & CStr(value))
+        m_wordParams.Add(name & " = " & CStr(value))
     End Sub
 
     Public Sub PrintCustom(ByVal rcId As String, ByVal xml As String, ByVal tsXml As String, ByVal shape As Object, ByVal printerName As String)

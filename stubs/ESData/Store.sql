@@ -13,6 +13,7 @@ create table if not exists ESStdFormControl(Id integer,Name default '',ParentId 
 create table if not exists ESStdList(Id integer,Name default '',ParentId default 0,ClassId default 0,DesignerId default 0,Kind default '');
 create table if not exists ESWebApi(Id integer,Name default '',ParentId default 0,ClassId default 0,DesignerId default 0,Kind default '');
 create table if not exists ESStdTree(Id integer,Name default '',ParentId default 0,ClassId default 0,DesignerId default 0,Kind default '');
+create table if not exists ESStdTreeItem(TreeId integer,Id integer,Name);
 create table if not exists ESFillStd(Id integer,Name default '',ParentId default 0,ClassId default 0,DesignerId default 0,Kind default '');
 create table if not exists ESStdClass(Id integer,Name default '',ParentId default 0,ClassId default 0,DesignerId default 0,Kind default '');
 create table if not exists ESTmpWord(Id integer,Name default '',ParentId default 0,ClassId default 0,DesignerId default 0,Kind default '');
