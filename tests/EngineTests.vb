@@ -27,8 +27,8 @@ End Class
 
 ''' <summary>
 ''' Excel with the add-in connected, and a store the test fills: user 1 (alice), template RT1 "Order" whose
-''' workbook names its fields: T1 Head (simple): Qty A1, Total B1, Remark A6; T2 Lines (by row, rows 3-4):
-''' Item A, Amount B.
+''' workbook names its fields: T1 Head (simple): Qty A1, Total B1, Remark A6 (and B6 for a field id 3 a test
+''' adds); T2 Lines (by row, rows 3-4): Item A, Amount B.
 ''' </summary>
 Friend Class Session
     Implements IDisposable
@@ -52,7 +52,7 @@ Friend Class Session
             Next
         End Using
         Dim sheet As Excel.Worksheet = CType(App.Workbooks.Add().Worksheets(1), Excel.Worksheet)
-        For Each fld In {"1 A1", "2 B1", "6 A6", "4 A3:A4", "5 B3:B4"}
+        For Each fld In {"1 A1", "2 B1", "6 A6", "3 B6", "4 A3:A4", "5 B3:B4"}
             sheet.Names.Add("_ESF" & fld.Split(" "c)(0), sheet.Range(fld.Split(" "c)(1)))
         Next
         Dim file = Path.Combine(Dir, "order.xlsx")
@@ -255,6 +255,88 @@ Public Class EngineTests
             Assert.Equal(0L, s.Store("select count(*) from ESSheetPropXml"))
             DialogAnswer.Run(Sub() s.App.ActiveWorkbook.Save(), Sub(f) f.DialogResult = System.Windows.Forms.DialogResult.Yes)
             Assert.Equal(1L, s.Store("select count(*) from ESSheetPropXml where RtId='RT1'"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ATypedValueDrawsTheBarcodeOfItsFieldWhichReadsBack()
+        Using s = New Session("insert into ESRtField(Id,RttId,Name,BaseType,SheetId,Rf,Cf,Rt,Ct,StdType,StdId,Is2dBarcode) values(3,1,'Code',4,1,6,2,6,2,11,1,1)",
+                              "insert into ESStd2dBarCode(Id,Name,CodeType,SplitChars) values(1,'Code',1,'|')",
+                              "insert into ESRtFldStd(RtfId,StdId,UseTypeOf2dBarcode) values(3,1,2)",
+                              "insert into ESRtFldStdBind(RtfId,BindRtfId,no) values(3,1,1),(3,6,2)").LogIn()
+            s.NewCase()
+            Dim sheet = CType(s.App.ActiveSheet, Excel.Worksheet)
+            sheet.Range("B6").RowHeight = 80
+            sheet.Range("B6").ColumnWidth = 16
+            Dim shown As String = Nothing
+            DialogAnswer.Run(Sub() s.Type("A1", 7), Sub(f) shown = f.Text)
+            Assert.Null(shown)
+            Dim pic = sheet.Shapes.Cast(Of Excel.Shape).Single()
+            Assert.Equal(pic.Name, s.Cell("B6"))
+            Dim file = Path.Combine(s.Dir, "code.png")
+            IO.File.WriteAllBytes(file, pic.PictureData)
+            Assert.Equal("7|", New BarcodeHelper().DecodeFile(file))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnAttachmentFieldsCheckRuleGivesItTheStoredNameOfItsFile()
+        Using s = New Session("insert into ESRtField(Id,RttId,Name,BaseType,SheetId,Rf,Cf,Rt,Ct) values(3,1,'Doc',5,1,6,2,6,2)").LogIn()
+            Dim kk = s.NewCase()
+            Using db = DBHelper.CreateDba2Local(Path.Combine(s.Dir, "S1", "case.db"))
+                db.ExecSql("insert into case_link(kk,state,rtfId,sh,r,c,name,display) values(?,1,3,1,6,2,'F77.pdf','Report')", CLDBCommon.SqliteAccessor.Params(kk))
+            End Using
+            s.Type("B6", "Report")
+            Assert.True(s.AddIn.SaveCase(False, False, False))
+            Assert.Equal("F77.pdf", s.Store("select F3 from T1 where kk='" & kk & "'"))
+        End Using
+    End Sub
+
+    ''' <summary>The login program (stubs/ES2012) hands its session to the add-in, as at the user's login.</summary>
+    Private Shared Sub LogInThroughES2012(ByVal s As Session)
+        Dim file = Path.Combine(s.Dir, "login.json")
+        IO.File.WriteAllText(file, New LoginProgram(s.Dir).InitParams)
+        Assert.True(s.AddIn.outerLogin(New connectBase(file)))
+    End Sub
+
+    <Fact>
+    Public Sub PopTreeFillsTheCellWithTheItemPickedFromTheStandardTree()
+        Using s = New Session("insert into ESStdTree(Id,Name) values(1,'Regions')", "insert into ESStdTreeItem(TreeId,Id,Name) values(1,1,'North'),(1,2,'South')")
+            LogInThroughES2012(s)
+            s.NewCase()
+            s.App.Range("A6").Select()
+            DialogAnswer.Run(Sub() s.AddIn.PopTree("Regions"), Sub(f)
+                                                                    f.Controls.OfType(Of System.Windows.Forms.ListBox)().Single().SelectedIndex = 1
+                                                                    f.DialogResult = System.Windows.Forms.DialogResult.OK
+                                                                End Sub)
+            Assert.Equal("South", s.Cell("A6"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReturnWiSubmitsTheWorkItemTheStoreHoldsForTheCaseOnce()
+        Using s = New Session("insert into es_case(kk,rtId,userId,wiId) values('RC9','RT1',1,'W1')")
+            LogInThroughES2012(s)
+            s.AddIn.dealWi("RC9", "W1")
+            Dim errMsg As String = ""
+            Assert.True(s.AddIn.ReturnWi(errMsg), errMsg)
+            Assert.False(s.AddIn.ReturnWi(errMsg))
+            Assert.Contains("W1", errMsg)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AWordReportTheStoreDefinesIsMadeWithItsParameters()
+        Using s = New Session("insert into ESTmpWord(Id,Name) values(4,'Letter')"), said As New StringWriter
+            LogInThroughES2012(s)
+            s.NewCase()
+            Dim out = Console.Out
+            Console.SetOut(said)
+            s.AddIn.AddWordParam("to", "Acme")
+            Assert.True(s.AddIn.NewWordReport("Letter"))
+            Assert.False(s.AddIn.NewWordReport("Invoice"))
+            Console.SetOut(out)
+            Assert.Contains("Letter with to = Acme", said.ToString())
         End Using
     End Sub
 
