@@ -626,6 +626,15 @@ Namespace Microsoft.Office.Interop.Excel
                 For i = R.R1 To R.R2 : Sheet.RowHeights(i) = CDbl(v) : Next
             End Set
         End Property
+        Public Property ColumnWidth As Object
+            Get
+                Dim ws = Enumerable.Range(R.C1, R.Cols).Select(AddressOf Sheet.ColWidth).Distinct().ToList()
+                Return If(ws.Count = 1, CObj(ws(0)), DBNull.Value)
+            End Get
+            Set(v As Object)
+                For i = R.C1 To R.C2 : Sheet.ColWidths(i) = CDbl(v) : Next
+            End Set
+        End Property
         Public ReadOnly Property UseStandardHeight As Object
             Get
                 Return Not Enumerable.Range(R.R1, Math.Min(R.Rows, 65536)).Any(AddressOf Sheet.RowHeights.ContainsKey)
