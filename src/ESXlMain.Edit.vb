@@ -360,6 +360,8 @@ Partial Public Class ESXlMain
     Private Sub SetActiveCellValue(ByVal book As CaseBook, ByVal value As Object)
         Dim sh As Integer, r1 As Integer, c1 As Integer, r2 As Integer, c2 As Integer
         [Operator].activeSelection(sh, r1, c1, r2, c2)
+        ' The value is picked, not typed: a field that takes no typed value keeps it.
+        book.CurrentValue = value
         [Operator].setValue2(sh, r1, c1, value)
         SheetChange(sh, r1, c1, r1, c1, True)
     End Sub

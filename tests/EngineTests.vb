@@ -639,7 +639,9 @@ Public Class EngineTests
 
     <Fact>
     Public Sub PopTreeFillsTheCellWithTheItemPickedFromTheStandardTree()
-        Using s = New Session("insert into ESStdTree(Id,Name) values(1,'Regions')", "insert into ESStdTreeItem(TreeId,Id,Name) values(1,1,'North'),(1,2,'South')")
+        ' the remark takes no typed value (a tree select): the picked one stays
+        Using s = New Session("insert into ESStdTree(Id,Name) values(1,'Regions')", "insert into ESStdTreeItem(TreeId,Id,Name) values(1,1,'North'),(1,2,'South')",
+                              "update ESRtField set StdType=3 where Id=6")
             LogInThroughES2012(s)
             s.NewCase()
             s.App.Range("A6").Select()
