@@ -32,8 +32,8 @@ Namespace ESIntefaces
             Return file
         End Function
 
-        ''' <summary>Writes the case's rows from its local database back to the store, replacing the saved ones; its saved
-        ''' pictures and links are marked so (state 1), to be placed again by the case (ReloadPictures, ApplyLinks).</summary>
+        ''' <summary>Writes the case's rows from its local database back to the store, replacing the saved ones; the stored
+        ''' pictures and links are marked to be placed (state 1) when the case is opened again (ReloadPictures, ApplyLinks).</summary>
         Public Sub SaveCaseDb(ByVal cs As CESTypeConnState, ByVal kk As String, ByVal rtId As String)
             Dim repo As New ESRtTableRepo
             repo.Connect(cs)
@@ -45,8 +45,8 @@ Namespace ESIntefaces
                     Dim name = ddl.Substring(0, ddl.IndexOf("("c))
                     dba.ExecSql("create table if not exists es." & ddl, Nothing)
                     dba.ExecSql("delete from es." & name & " where kk=?", SqliteAccessor.Params(kk))
-                    If name = "case_pic" OrElse name = "case_link" Then dba.ExecSql("update main." & name & " set state=1 where kk=?", SqliteAccessor.Params(kk))
                     dba.ExecSql("insert into es." & name & " select * from main." & name & " where kk=?", SqliteAccessor.Params(kk))
+                    If name = "case_pic" OrElse name = "case_link" Then dba.ExecSql("update es." & name & " set state=1 where kk=?", SqliteAccessor.Params(kk))
                 Next
                 dba.CommitTrans()
             End Using
