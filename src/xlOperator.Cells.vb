@@ -365,7 +365,8 @@ Partial Public Class xlOperator
 #Region "图片"
     ''' <summary>
     ''' Places the picture file on the cell, fitted inside its merge area, and writes the picture's name
-    ''' into the cell. w and h give its size in pixels. doUnlock lets the user select it on a protected
+    ''' into the cell: a name of the add-in's own, not Excel's "Picture n", which deletePics leaves to the
+    ''' person who placed it. w and h give its size in pixels. doUnlock lets the user select it on a protected
     ''' sheet; a signature stays locked.
     ''' </summary>
     Public Function AddPicture(ByVal shIdx As Integer, ByVal r As Integer, ByVal c As Integer, ByVal path As String, ByRef picName As String,
@@ -380,6 +381,7 @@ Partial Public Class xlOperator
             ResizeShape(shp)
             shp.Locked = Not doUnlock
             shp.Visible = If(visible, MsoTriState.msoTrue, MsoTriState.msoFalse)
+            shp.Name = "ESPic " & shp.ID
             picName = shp.Name
             cell.Value2 = picName
             w = CInt(shp.Width / DefaultRatio)

@@ -308,7 +308,8 @@ Namespace Microsoft.Office.Interop.Excel
                     Dim kind = If(p.PictureData(0) = &H89, PictureType.PNG, If(p.PictureData(0) = &HFF, PictureType.JPEG, If(p.PictureData(0) = AscW("B"c), PictureType.BMP, PictureType.PNG)))
                     Dim a = wb.GetCreationHelper().CreateClientAnchor(), tl = p.TopLeftCell, br = p.BottomRightCell
                     a.Col1 = tl.Column - 1 : a.Row1 = tl.Row - 1 : a.Col2 = br.Column : a.Row2 = br.Row
-                    dp.CreatePicture(a, wb.AddPicture(p.PictureData, kind))
+                    Dim pic = dp.CreatePicture(a, wb.AddPicture(p.PictureData, kind))
+                    If TypeOf pic Is NPOI.XSSF.UserModel.XSSFPicture Then DirectCast(pic, NPOI.XSSF.UserModel.XSSFPicture).Name = p.Name
                 Next
                 If s.ProtectContents Then ns.ProtectSheet(If(s.Password, ""))
             Next
