@@ -255,10 +255,11 @@ Namespace CLDBCommon
                 Return New ESRecordset(cmd.ExecuteReader())
             End Using
         End Function
-        ''' <summary>Runs the statement once for each parameter record (once when there is none).</summary>
+        ''' <summary>Runs the statement once for each parameter record (once when there is none); a statement that takes values
+        ''' ("?") given a batch of no records runs not at all.</summary>
         Public Sub ExecSql(ByVal sql As String, ByVal params As cESParams, Optional ByVal p3 As Object = Nothing, Optional ByVal p4 As Boolean = False, Optional ByVal p5 As Object = Nothing) Implements IDBAccessor.ExecSql
             m_affected = 0
-            For i As Integer = 0 To Math.Max(0, If(params Is Nothing, 0, params.count) - 1)
+            For i As Integer = 0 To If(params IsNot Nothing AndAlso params.count = 0 AndAlso sql.Contains("?"), -1, Math.Max(0, If(params Is Nothing, 0, params.count) - 1))
                 Using cmd = Command(sql, Rec(params, i))
                     m_affected += cmd.ExecuteNonQuery()
                 End Using
