@@ -370,15 +370,21 @@ Public Class EngineTests
     End Sub
 
     <Fact>
-    Public Sub ShowPicturePutsBackASavedPictureTakenOffTheSheet()
-        Using s = New Session(PhotoField).LogIn()
-            s.NewCase()
+    Public Sub SavedPicturesArePlacedOnceWhenShownAndWhenTheCaseIsReopenedAndGoWhenTakenOff()
+        Using s = New Session("update cTmpProp set SaveFile=1", PhotoField, "insert into ESRtField(Id,RttId,Name,BaseType,SheetId,Rf,Cf,Rt,Ct) values(8,1,'Photo2',4,1,2,2,2,2)").LogIn()
+            Dim kk = s.NewCase()
             s.AddIn.AddPicture(Picture(s), 1, 2, 1)
+            s.AddIn.AddPicture(Picture(s), 1, 2, 2)
             Assert.True(s.AddIn.SaveCase(False, False, False))
-            Dim shapes = CType(s.App.ActiveSheet, Excel.Worksheet).Shapes
-            shapes.Item(1).Delete()
             s.AddIn.Button_Click(New Microsoft.Office.Core.RibbonControl("Menu_59"))
-            Assert.Equal(1, shapes.Count)
+            Assert.Equal(2, CType(s.App.ActiveSheet, Excel.Worksheet).Shapes.Count)
+            s.App.ActiveWorkbook.Close()
+            s.Operator.OpenCase(kk, False, False, Nothing, -1)
+            Dim shapes = CType(s.App.ActiveSheet, Excel.Worksheet).Shapes
+            Assert.Equal(2, shapes.Count)
+            shapes.Item(2).Delete() : shapes.Item(1).Delete()
+            Assert.True(s.AddIn.SaveCase(False, False, False))
+            Assert.Null(s.Store("select name from case_pic"))
         End Using
     End Sub
 
