@@ -291,7 +291,9 @@ Namespace Microsoft.Office.Interop.Excel
                     Dim h = s.Hyperlinks.List.FirstOrDefault(Function(l) l.Shape Is Nothing AndAlso Worksheet.Key(l.Row, l.Col) = p.Key)
                     If styles AndAlso h IsNot Nothing Then
                         Dim link = wb.GetCreationHelper().CreateHyperlink(If(h.Address = "", HyperlinkType.Document, If(h.Address Like "*://*" OrElse h.Address Like "mailto:*", HyperlinkType.Url, HyperlinkType.File)))
-                        link.Address = If(h.Address = "", h.SubAddress, h.Address)
+                        ' The file holds an address as a URI reference; one that is none (an http address with no host) is kept escaped.
+                        Dim addr = If(h.Address = "", h.SubAddress, h.Address), u As Uri = Nothing
+                        link.Address = If(h.Address = "" OrElse Uri.TryCreate(addr, UriKind.RelativeOrAbsolute, u), addr, Uri.EscapeDataString(addr))
                         c.Hyperlink = link
                     End If
                 Next
@@ -387,7 +389,7 @@ Namespace Microsoft.Office.Interop.Excel
                         ReadStyle(wb, s, r, col, c.CellStyle)
                         If c.Hyperlink IsNot Nothing Then
                             Dim doc = c.Hyperlink.Type = HyperlinkType.Document
-                            s.Hyperlinks.List.Add(New Hyperlink With {.Sheet = s, .Row = r, .Col = col, .Address = If(doc, "", c.Hyperlink.Address), .SubAddress = If(doc, c.Hyperlink.Address, "")})
+                            s.Hyperlinks.List.Add(New Hyperlink With {.Sheet = s, .Row = r, .Col = col, .Address = If(doc, "", Uri.UnescapeDataString(c.Hyperlink.Address)), .SubAddress = If(doc, c.Hyperlink.Address, "")})
                         End If
                     Next
                 Next
