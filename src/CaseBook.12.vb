@@ -271,7 +271,7 @@ l1:
             For c = 1 To xlTbl.FieldNum()
                 If (xlTbl.Item(c).BaseType = CESEnum_BaseType.tLink) Then
                     Dim rng As ESClient10.XlRange = xlTbl.Item(c).CurrentRange
-                    Call [Operator].deleteLinks(d, rng.Row1, rng.Column1, rng.Row2, rng.Column2)
+                    Call [Operator].deleteLinks(d, rng.Row1, rng.Row2, rng.Column1, rng.Column2)
                 End If
             Next
         Next

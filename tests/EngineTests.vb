@@ -389,6 +389,20 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub ALinkToAFilePathIsSavedAndShowsAloneInItsCellWhenTheCaseIsReopened()
+        Using s = New Session("update cTmpProp set SaveFile=1", "insert into ESRtField(Id,RttId,Name,BaseType,SheetId,Rf,Cf,Rt,Ct) values(7,1,'Note',5,1,2,1,2,1)").LogIn()
+            Dim kk = s.NewCase()
+            Dim file = Path.Combine(s.Dir, "note.txt")
+            s.Type("A1", 3)
+            s.AddIn.AddLink(file, 1, 2, 1)
+            Assert.True(s.AddIn.SaveCase(False, True, False))
+            s.App.ActiveWorkbook.Close()
+            s.Operator.OpenCase(kk, False, False, Nothing, -1)
+            Assert.Equal({"3", file}, {s.Cell("A1"), s.Cell("A2")})
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ATemporarilySavedCaseComesBackWhenReopened()
         Using s = New Session().LogIn()
             Dim kk = s.NewCase()
