@@ -150,8 +150,8 @@ Partial Public Class ESXlMain
     ''' 打开案件工作簿并由CaseBook填写: 新案件先在本地库中建立其简单表的记录, 已有案件先把其数据读入本地库
     ''' </summary>
     ''' <remarks>
-    ''' The case's saved workbook is opened when the store has one, else the template's. A failure closes
-    ''' the workbook again.
+    ''' The case's saved workbook is opened when its template keeps it (SaveFile) and the store has one, else
+    ''' the template's, on which the case places its data, pictures and links. A failure closes the workbook again.
     ''' </remarks>
     Private Function OpenCaseBook(ByVal tmp As cTmp, ByVal kk As String, ByVal isNew As Boolean, ByVal isReadonly As Boolean, ByVal wiId As String, ByVal hideSpec As String, ByVal externalRules As String, ByVal isPreview As Boolean, ByVal forceRefresh As Boolean, ByVal copyFrom As CaseBook) As CaseBook
         Dim cs As CESTypeConnState = SharedState.ConnectionState
@@ -161,7 +161,7 @@ Partial Public Class ESXlMain
         Dim dir As String = DBHelper.GetKKWkDir(cs, kk)
         Directory.CreateDirectory(dir)
         Dim file As String = ""
-        If Not isNew Then file = CaseStore.BookToLocal(cs, "case", kk, dir)
+        If Not isNew AndAlso tmp.Prop.SaveFile Then file = CaseStore.BookToLocal(cs, "case", kk, dir)
         If file = "" Then file = CaseStore.BookToLocal(cs, "tmp", tmp.RtId, dir)
         If file = "" Then Throw New ESCustomedException(tmp.Name & ": no workbook in the store", -1)
         ' Excel keeps one book of a name open: a case's workbook is named by its key.

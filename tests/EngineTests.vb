@@ -389,6 +389,18 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub ACaseWhoseTemplateKeepsNoWorkbookShowsItsPictureOnceWhenReopened()
+        Using s = New Session(PhotoField).LogIn()
+            Dim kk = s.NewCase()
+            s.AddIn.AddPicture(Picture(s), 1, 2, 1)
+            Assert.True(s.AddIn.SaveCase(False, False, False))
+            s.App.ActiveWorkbook.Close()
+            s.Operator.OpenCase(kk, False, False, Nothing, -1)
+            Assert.Equal(1, CType(s.App.ActiveSheet, Excel.Worksheet).Shapes.Count)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ALinkToAFilePathIsSavedAndShowsAloneInItsCellWhenTheCaseIsReopened()
         Using s = New Session("update cTmpProp set SaveFile=1", "insert into ESRtField(Id,RttId,Name,BaseType,SheetId,Rf,Cf,Rt,Ct) values(7,1,'Note',5,1,2,1,2,1)").LogIn()
             Dim kk = s.NewCase()
