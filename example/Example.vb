@@ -11,6 +11,7 @@
 '   open <file> | save | close | print        the active workbook
 '   select <range> | type <cell> <value>      on the active sheet
 '   copy <range>                    Ctrl+C on the range: Excel keeps it for pasting and puts its text on the clipboard
+'   clip <text>                     another program puts the text on the clipboard (\t: a tab between cells)
 '   doubleclick <cell> | rightclick <range> | follow <cell>   double-clicks the cell, right-clicks the range (printing
 '                                   the ribbon controls that the right-click shows or hides), follows the cell's link
 '   answer <text>                   what the person types into the next box that asks for text, before its Enter
@@ -132,6 +133,9 @@ Module Example
             Case "copy"
                 m_app.Range(rest).Copy()
                 Say("copied: " & m_app.CutCopyMode.ToString())
+            Case "clip"
+                Clipboard.SetText(rest.Replace("\t", vbTab))
+                Say("clipboard: " & rest)
             Case "doubleclick"
                 Dim r = m_app.Range(rest)
                 r.Select()

@@ -7,8 +7,8 @@
 --      Salesman J4 (kept by "copy as new case"), Photo J5 (a picture), Barcode J6 (a QR code of OrderNo|Customer)
 -- a query rule (typing a customer fills in the phone), an update rule (records the order's sale), a procedure
 -- (a customer's sales), the product's own tables Customers and Sales, one saved case (RC1, its rows in the store's
--- T1 to T4, with the work item WI1), the template id counter, RT1's print limit (2), alice's shortcut to RT1, RT1's
--- operation group Phone, the Word report OrderLetter, and the share-doc server's address (stubs/ShareDoc/ShareDoc.ini).
+-- T1 to T4, with the work item WI1), the template id counter, RT1's print limit (2), alice's shortcut to RT1, bob's
+-- values-only paste, RT1's operation group Phone, the Word report OrderLetter, and the share-doc server's address (stubs/ShareDoc/ShareDoc.ini).
 insert into ESUser(Id,Name,LoginName,IsDesigner) values(1,'Alice','alice',1),(2,'Bob','bob',0);
 insert into cTmp(RtId,Name,RtName) values('RT1','Order','Order');
 insert into cTmpProp(RtId,ProtectPwd,ProtectType,MaxPrintTimes) values('RT1','',0,2);
@@ -54,6 +54,7 @@ insert into T4 values('RC1',null,null,null,'North','','Dana',null,null);
 insert into Sales values('A-000','Globex',5);
 
 insert into CESType_UserOption(UserId,ShortCuts) values(1,'RT1');
+insert into CESType_UserOption(UserId,Security) values(2,1);
 insert into cTmpOpGroup(Id,RtId,TId,Name,Ops) values(1,'RT1',0,'Phone','CustomerPhone');
 insert into ESTmpWord(Id,Name) values(1,'OrderLetter');
 
