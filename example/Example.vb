@@ -14,7 +14,8 @@
 '   clip <text>                     another program puts the text on the clipboard (\t: a tab between cells)
 '   doubleclick <cell> | rightclick <range> | follow <cell>   double-clicks the cell, right-clicks the range (printing
 '                                   the ribbon controls that the right-click shows or hides), follows the cell's link
-'   answer <text>                   what the person types into the next box that asks for text, before its Enter
+'   answer <text>                   what the person types into the next box that asks for text, before its Enter, or the
+'                                   button of that name pressed on the next dialog
 '   state [control id]              a ribbon control shown or hidden, enabled or not; no id: the windows left open, the status bar
 '   quit
 Imports System.IO
@@ -309,11 +310,23 @@ Module Example
             Dim text = TryCast(f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)?.GetValue(f), String)
             If text Is Nothing Then text = String.Join(" | ", Texts(f))
             Dim b = If(f Is m_answered, Nothing, If(TryCast(f.ActiveControl, IButtonControl), f.AcceptButton))
+            ' an answer given for a dialog with no text box: the button of that name is pressed
+            Dim named = If(m_typed Is Nothing, Nothing, Buttons(f).FirstOrDefault(Function(x) x.Text.Replace("&", "") = m_typed))
+            If named IsNot Nothing Then b = named : m_typed = Nothing
             m_answered = f
             Say("[" & f.Text & "] " & text & " -> " & If(b Is Nothing, "closed", CType(b, Control).Text))
             If b IsNot Nothing Then b.PerformClick() Else f.Close()
         Next
     End Sub
+
+    Private Iterator Function Buttons(ByVal c As Control) As IEnumerable(Of Button)
+        For Each child As Control In c.Controls
+            If TypeOf child Is Button Then Yield CType(child, Button)
+            For Each x In Buttons(child)
+                Yield x
+            Next
+        Next
+    End Function
 
     Private Iterator Function Texts(ByVal c As Control) As IEnumerable(Of String)
         For Each child As Control In c.Controls
