@@ -377,9 +377,9 @@ hErr:
             displayName = linkDisplay
         Else
             displayName = srcFile
-            ' InStrRev gives 0 when there is no backslash, so Mid returns the whole string, e.g.
-            ' "C:\docs\a.pdf" shows "a.pdf". A path ending in "\" keeps the full path.
-            splitIndex = InStrRev(srcFile, "\")
+            ' InStrRev gives 0 when there is no backslash or slash, so Mid returns the whole string,
+            ' e.g. "C:\docs\a.pdf" or "/docs/a.pdf" shows "a.pdf". A path ending in one keeps the full path.
+            splitIndex = Math.Max(InStrRev(srcFile, "\"), InStrRev(srcFile, "/"))
             If (splitIndex >= 0 And splitIndex < Len(srcFile)) Then
                 displayName = Mid(srcFile, splitIndex + 1)
             End If
