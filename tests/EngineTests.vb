@@ -154,6 +154,16 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub NewReportStartsACaseOfTheNamedTemplateInPlaceOfTheActiveOne()
+        Using s = New Session().LogIn()
+            Dim first = s.NewCase()
+            Assert.True(s.AddIn.NewReport("Order", True))
+            Assert.NotEqual(first, s.CaseKey())
+            Assert.Equal(1, s.Operator.EsBookCount)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AddInitDataFromVbaTakesTheFieldOfTheActiveCase()
         Using s = New Session().LogIn()
             s.NewCase()
@@ -166,13 +176,68 @@ Public Class EngineTests
         End Using
     End Sub
 
+    ''' <summary>The query rule R1: Total is twice Qty; an edit of Qty runs it with OnQty.</summary>
+    Private Const TwiceRule As String = "insert into cRule(RuleId,RuleName,RuleKind,RtId,SuperRuleType,Op,AppOrder,Spec,DestTabLocalName,OrientPartn) values(1,'R1','qry','RT1',1,'1,6',1,'select T1.F1*2 as F2 from T1 where T1.kk=@kk','T1','F2')"
+    Private Const OnQty As String = "insert into ES_RuleRel_Rtfs values(1,1)"
+
     <Fact>
     Public Sub ACellEditRunsItsRule()
-        Using s = New Session("insert into cRule(RuleId,RuleName,RuleKind,RtId,SuperRuleType,Op,AppOrder,Spec,DestTabLocalName,OrientPartn) values(1,'R1','qry','RT1',1,'1,6',1,'select T1.F1*2 as F2 from T1 where T1.kk=@kk','T1','F2')",
-                                "insert into ES_RuleRel_Rtfs values(1,1)").LogIn()
+        Using s = New Session(TwiceRule, OnQty).LogIn()
             s.NewCase()
             s.Type("A1", 5)
             Assert.Equal("10", s.Cell("B1"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ExecQueryRunsTheNamedRuleOfTheCase()
+        Using s = New Session(TwiceRule).LogIn()
+            s.NewCase()
+            s.Type("A1", 5)
+            Assert.Null(s.Cell("B1"))
+            s.AddIn.ExecQuery("R1")
+            Assert.Equal("10", s.Cell("B1"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ExecUpdateRunsTheUpdateRuleOnTheCasesValues()
+        Using s = New Session("create table Sales(kk,qty)", "insert into cRule(RuleId,RuleName,RuleKind,RtId,Spec) values(1,'Record','upd','RT1','insert into Sales select kk,F1 from T1 where kk=@kk')").LogIn()
+            Dim kk = s.NewCase()
+            s.Type("A1", 4)
+            Assert.True(s.AddIn.ExecUpdate("Record"))
+            Assert.Equal(4.0, CDbl(s.Store("select qty from Sales where kk='" & kk & "'")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheRuleAndGroupButtonsAndAShapeNamedAfterTheGroupRunTheirRules()
+        Using s = New Session(TwiceRule, "insert into cTmpOpGroup(Id,RtId,TId,Name,Ops) values(1,'RT1',0,'Twice','R1')").LogIn()
+            s.NewCase()
+            Dim rule As New RibbonControl("RuleCut_0"), group As New RibbonControl("GrpCut_0")
+            Assert.Equal({"R1", "Twice"}, {s.AddIn.getShtRuleLabel(rule), s.AddIn.getShtGrpLabel(group)})
+            s.Type("A1", 5)
+            s.AddIn.ruleCut_Click(rule)
+            Assert.Equal("10", s.Cell("B1"))
+            s.Type("A1", 6)
+            s.AddIn.grpCut_Click(group)
+            Assert.Equal("12", s.Cell("B1"))
+            s.Type("A1", 7)
+            s.AddIn.ShapeAction(1, "Twice")
+            Assert.Equal("14", s.Cell("B1"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ACheckBoxClickPutsItsCaptionIntoItsCellAndRunsTheCellsRule()
+        Using s = New Session(TwiceRule, OnQty).LogIn()
+            s.NewCase()
+            Dim sheet = CType(s.App.ActiveSheet, Excel.Worksheet)
+            Dim box = sheet.Shapes.AddFormControl(Excel.XlFormControl.xlCheckBox, CInt(sheet.Range("A1").Left), CInt(sheet.Range("A1").Top), 10, 10)
+            box.TextFrame.Characters().Text = "3"
+            box.ControlFormat.Value = 1
+            s.AddIn.FormControlEvent(1, box.Name)
+            Assert.Equal({"3", "6"}, {s.Cell("A1"), s.Cell("B1")})
         End Using
     End Sub
 
@@ -227,6 +292,41 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub SaveLocalPutsACopyOfTheActiveCaseIntoTheFolderGiven()
+        Using s = New Session().LogIn()
+            Dim kk = s.NewCase()
+            s.Type("A1", 4)
+            s.AddIn.SaveLocal(s.Dir)
+            Assert.Equal(4.0, s.App.Workbooks.Open(Path.Combine(s.Dir, kk & ".xlsx")).Worksheets(1).Range("A1").Value2)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CopyNewCaseStartsACaseWithTheKeptFieldsOfASavedOne()
+        Using s = New Session("update ESRtField set NoClear=1 where Id=6").LogIn()
+            Dim kk = s.NewCase()
+            s.Type("A1", 3) : s.Type("A6", "kept")
+            Assert.True(s.AddIn.SaveCase(False, False, False))
+            s.App.ActiveWorkbook.Close()
+            s.Operator.CopyNewCase(kk)
+            Assert.NotEqual(kk, s.CaseKey())
+            Assert.Equal({Nothing, "kept"}, {s.Cell("A1"), s.Cell("A6")})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GetStateAnswersWhetherTheActiveBookIsACaseAndReadOnly()
+        Using s = New Session().LogIn()
+            s.NewCase()
+            Dim type As Integer, isReadOnly As Boolean = True
+            Assert.True(s.AddIn.GetState(type, isReadOnly))
+            Assert.Equal({CInt(CESEnum_BookType.BkCase), 0}, {type, CInt(isReadOnly)})
+            s.App.Workbooks.Add()
+            Assert.False(s.AddIn.GetState(type, isReadOnly))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub RowsInsertedAndDeletedMoveTheFieldsBelow()
         Using s = New Session().LogIn()
             s.NewCase()
@@ -239,6 +339,17 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub GetFieldAddressGivesTheCellsOfTheFieldAsTheyStand()
+        Using s = New Session().LogIn()
+            s.NewCase()
+            s.AddIn.InsertRow(1, 4, 1)
+            Dim address As String = "", r1, c1, rows, cols As Integer
+            Assert.True(s.AddIn.GetFieldAddress("Lines.Amount", address, r1, c1, rows, cols))
+            Assert.Equal("$B$3:$B$5 3 2 3 1", String.Join(" ", address, r1, c1, rows, cols))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AProceduresRowsComeBackThroughExecQryProc()
         Using s = New Session("insert into es_proc values('double','select ?*2 as v')").LogIn()
             s.NewCase()
@@ -247,6 +358,17 @@ Public Class EngineTests
             Assert.Equal(42L, rs.fields(0))
             Assert.False(s.AddIn.ExecQryProc("missing", rs, errMsg))
             Assert.Contains("missing", errMsg)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AProcedureWritesTheStoreAndAFunctionAnswersFromIt()
+        Using s = New Session("create table Log(v)", "insert into es_proc values('log','insert into Log values(?)'),('count','select count(*) from Log where v=?')").LogIn()
+            s.NewCase()
+            Dim errMsg As String = "", r As Object = Nothing
+            Assert.True(s.AddIn.ExecProc("log", errMsg, "a"), errMsg)
+            Assert.True(s.AddIn.GetByDBFunction("count", r, errMsg, "a"), errMsg)
+            Assert.Equal(1L, r)
         End Using
     End Sub
 
@@ -292,10 +414,54 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub ExcelsPrintOfACaseIsCountedAndStoppedPastTheLimit()
+        Using s = New Session().LogIn()
+            s.NewCase()
+            s.App.ActiveWorkbook.PrintOut()
+            Dim message As String = Nothing
+            DialogAnswer.Run(Sub() s.App.ActiveWorkbook.PrintOut(), Sub(f) message = MessageText(f))
+            Assert.Equal(1, s.App.PrintLog.Count)
+            Assert.Contains("打印次数", message)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PrintRepPrintsASavedCaseThatIsNotOpen()
+        Using s = New Session().LogIn()
+            Dim kk = s.NewCase()
+            Assert.True(s.AddIn.SaveCase(False, False, False))
+            s.App.ActiveWorkbook.Close()
+            s.Operator.PrintRep(kk, "", False, "")
+            Assert.Equal(1, s.App.PrintLog.Count)
+            Assert.Equal(0, s.Operator.EsBookCount)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AMenuClickReachesItsAction()
         Using s = New Session().LogIn()
             s.AddIn.ShowWorkBench("Order", 2)
             Assert.Equal({"ShowWorkBench Order 2"}, s.Program.Asked)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AShortcutButtonShowsItsTemplateAndStartsACaseOfIt()
+        Using s = New Session("insert into CESType_UserOption(UserId,ShortCuts) values(1,'RT1')").LogIn()
+            Dim button As New RibbonControl("ShortCut_0")
+            Assert.Equal({True, True, False}, {s.AddIn.getShtVisible(Nothing), s.AddIn.getVisible(button), s.AddIn.getVisible(New RibbonControl("ShortCut_1"))})
+            Assert.Equal("Order", s.AddIn.getShtLabel(button))
+            s.AddIn.shortCut_Click(button)
+            Assert.False(s.AddIn.IsNotCaseBook())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ADesignersRecentTemplateOpensForDesign()
+        Using s = New Session().LogIn()
+            Assert.Contains("id=""Tmp_RT1""", s.AddIn.getTmpContent(Nothing))
+            s.AddIn.openTmp_Click(New RibbonControl("Tmp_RT1"))
+            Assert.NotEqual("", s.Operator.TmpIsOpen("RT1"))
         End Using
     End Sub
 
@@ -307,6 +473,33 @@ Public Class EngineTests
             s.LogIn()
             Assert.True(s.AddIn.checkUserLogin("elsewhere", 8080, "ES", "Alice"))
             Assert.False(s.AddIn.checkUserLogin("localhost", 8080, "es", "bob"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LoginStartsTheLoginProgramWithABookWhichTheLoginClosesAgain()
+        ' the login program beside the add-in, also where the test runner copied the add-in to
+        Dim program = Path.Combine(Path.GetDirectoryName(GetType(Connect).Assembly.Location), "ES2012.exe")
+        If Not IO.File.Exists(program) Then IO.File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ES2012.exe"), program)
+        Using s = New Session()
+            Dim started As Boolean, shown As String = Nothing
+            DialogAnswer.Run(Sub() started = s.AddIn.login("localhost", 8080, "es", "alice", "pw"), Sub(f) shown = MessageText(f))
+            Assert.Equal({True, Nothing}, {started, shown})
+            Assert.Equal(1, s.App.Workbooks.Count)
+            s.LogIn()
+            Assert.Equal(0, s.App.Workbooks.Count)
+            Assert.False(s.AddIn.login("localhost", 8080, "es", "alice", "pw"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ALoginOfAUserTheStoreDoesNotKnowIsRefused()
+        Using s = New Session()
+            Dim file = Path.Combine(s.Dir, "login.json")
+            IO.File.WriteAllText(file, New LoginProgram(s.Dir).InitParams.Replace("""userId"":1", """userId"":9"))
+            Assert.Contains("ESUser: 9 not found", Assert.ThrowsAny(Of Exception)(Function() s.AddIn.outerLogin(New connectBase(file))).Message)
+            Assert.True(s.AddIn.getVisible(New RibbonControl("Menu_1")))
+            Assert.False(s.AddIn.NewReport("Order"))
         End Using
     End Sub
 
@@ -387,6 +580,20 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub ExcelsPasteInAValuesOnlyCaseIsCancelledForAPasteOfValues()
+        Using s = New Session("insert into CESType_UserOption(UserId,Security) values(1,1)").LogIn()
+            s.NewCase()
+            s.Type("A3", "pen")
+            s.App.Range("A3").Copy()
+            s.App.Range("A4").Select()
+            Dim cancel As Boolean
+            s.AddIn.onClickPaste(New RibbonControl("Paste"), cancel)
+            Assert.True(cancel)
+            Assert.Equal("pen", s.Cell("A4"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ACaseShowsTheItemsItsConditionsAllowAndNextPageTurnsTheSheet()
         Using s = New Session("insert into es_case(kk,rtId,userId) values('RC9','RT1',1)", "insert into ESHome(UseFingerPrint) values(1)")
             Dim file = Path.Combine(s.Dir, "order.xlsx")
@@ -424,6 +631,18 @@ Public Class EngineTests
             s.Type("A1", 3) : s.Type("A3", "pen")
             DialogAnswer.Run(Sub() s.AddIn.Button_Click(New Microsoft.Office.Core.RibbonControl("Menu_76")), Sub(f) f.DialogResult = System.Windows.Forms.DialogResult.Yes)
             Assert.Equal({Nothing, Nothing}, {s.Cell("A1"), s.Cell("A3")})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub VbaTakesTheTemplatesProtectionOffACaseAndPutsItBack()
+        Using s = New Session("update cTmpProp set ProtectPwd='pw',ProtectType=1 where RtId='RT1'").LogIn()
+            s.NewCase()
+            Dim sheet = CType(s.App.ActiveSheet, Excel.Worksheet)
+            Assert.True(s.AddIn.UnProtectBook())
+            Assert.False(sheet.ProtectContents)
+            Assert.True(s.AddIn.ProtectBook())
+            Assert.True(sheet.ProtectContents)
         End Using
     End Sub
 
@@ -482,6 +701,17 @@ Public Class EngineTests
             s.AddIn.Button_Click(New RibbonControl("Menu_2"))
             Assert.False(s.AddIn.getShtRultCutVisible(Nothing))
             Assert.Equal(Of Object)(False, s.App.StatusBar)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheLoginProgramsLogoutLeavesExcelWaitingForTheNextLogin()
+        Using s = New Session().LogIn()
+            s.NewCase()
+            Assert.True(s.Operator.logout())
+            Assert.True(s.AddIn.getVisible(New RibbonControl("Menu_1")))
+            Assert.False(s.AddIn.checkUserLogin("localhost", 8080, "es", "alice"))
+            Assert.True(s.AddIn.IsNotCaseBook())
         End Using
     End Sub
 
@@ -581,8 +811,7 @@ Public Class EngineTests
 
     <Fact>
     Public Sub ARulesFillReachesTheCasesOtherEditorsWithTheSave()
-        Using relay As New ShareDocRelay, s = New Session(ShareDocRelay.Setting, "insert into cRule(RuleId,RuleName,RuleKind,RtId,SuperRuleType,Op,AppOrder,Spec,DestTabLocalName,OrientPartn) values(1,'R1','qry','RT1',1,'1,6',1,'select T1.F1*2 as F2 from T1 where T1.kk=@kk','T1','F2')",
-                                                     "insert into ES_RuleRel_Rtfs values(1,1)").LogIn()
+        Using relay As New ShareDocRelay, s = New Session(ShareDocRelay.Setting, TwiceRule, OnQty).LogIn()
             Dim stack As String = Nothing, received As New Threading.ManualResetEvent(False)
             Assert.True(New ESShareDocWsClient().OnCaseOpen(ShareDocRelay.Address, s.NewCase(), "S2", "", Sub(k, id, updates)
                                                                                                           stack = updates
@@ -630,6 +859,17 @@ Public Class EngineTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AddLinkPutsTheFileIntoTheAttachmentField()
+        Using s = New Session("insert into ESRtField(Id,RttId,Name,BaseType,SheetId,Rf,Cf,Rt,Ct) values(3,1,'Doc',5,1,6,2,6,2)").LogIn()
+            s.NewCase()
+            Dim file = Path.Combine(s.Dir, "a.pdf")
+            IO.File.WriteAllText(file, "pdf")
+            s.AddIn.AddLink(file, 1, 6, 2)
+            Assert.Equal({"a.pdf", "1"}, {s.Cell("B6"), CStr(s.App.Range("B6").Hyperlinks.Count)})
+        End Using
+    End Sub
+
     ''' <summary>The login program (stubs/ES2012) hands its session to the add-in, as at the user's login.</summary>
     Private Shared Sub LogInThroughES2012(ByVal s As Session)
         Dim file = Path.Combine(s.Dir, "login.json")
@@ -666,6 +906,15 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub OpenWiOpensTheWorkItemsCaseToSendBackOrRedo()
+        Using s = New Session("insert into es_case(kk,rtId,userId,wiId) values('RC9','RT1',1,'W1')").LogIn()
+            s.Operator.OpenWi("RC9", "W1", True)
+            Assert.Equal("RC9", s.CaseKey())
+            Assert.Equal({True, True}, {s.AddIn.getVisible(New RibbonControl("Menu_52")), s.AddIn.getVisible(New RibbonControl("Menu_64"))})
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AWordReportTheStoreDefinesIsMadeWithItsParameters()
         Using s = New Session("insert into ESTmpWord(Id,Name) values(4,'Letter')"), said As New StringWriter
             LogInThroughES2012(s)
@@ -677,6 +926,28 @@ Public Class EngineTests
             Assert.False(s.AddIn.NewWordReport("Invoice"))
             Console.SetOut(out)
             Assert.Contains("Letter with to = Acme", said.ToString())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheLoginProgramExportsABookReadsItBackInBatchesAndImportsItsCases()
+        Using s = New Session().LogIn()
+            Dim file = Path.Combine(s.Dir, "orders.xlsx")
+            Dim rows = Array.CreateInstance(GetType(Object), {3, 3}, {1, 1})
+            Dim cells() As Object = {"kk", "Item", "Qty", "RC1", "Pen", 3, "RC2", "Ink", 5}
+            For i = 0 To 8
+                rows.SetValue(cells(i), i \ 3 + 1, i Mod 3 + 1)
+            Next
+            s.Operator.ExportExl(file, New List(Of String) From {"Orders"}, New Object() {rows, Array.CreateInstance(GetType(String), {3}, {1}), Nothing})
+            Dim toTheEnd As Boolean
+            Dim first As Object(,) = s.Operator.readXlsData(file, 1, 2, toTheEnd)
+            Assert.Equal(New Object() {"RC1", False}, {first(2, 1), toTheEnd})
+            Dim rest As Object(,) = s.Operator.readXlsData(file, 3, 2, toTheEnd)
+            Assert.Equal(New Object() {"Ink", 5.0, True}, {rest(1, 2), CDbl(rest(1, 3)), toTheEnd})
+            Dim names As List(Of String) = Nothing, data As Object = Nothing
+            s.Operator.ImportData(file, "", names, data)
+            Assert.Equal({"Orders", "ES"}, names)
+            Assert.Equal("RC2", data(1)(3, 1))
         End Using
     End Sub
 

@@ -1,4 +1,3 @@
-Imports System.IO
 Imports Xunit
 Imports ESClient10
 Imports Excel = Microsoft.Office.Interop.Excel
@@ -45,28 +44,6 @@ Public Class OperatorTests
         Assert.True(_op.UnProtectBook("*", "pw"))
         Assert.True(CBool(_sheet.Range("A1").AllowEdit))
         Assert.False(ExcelHost.ExcelApplication.ActiveWorkbook.ProtectStructure)
-    End Sub
-
-    <Fact>
-    Public Sub ExportedBookReadsBack()
-        Dim file As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".xlsx")
-        Dim rows As Array = Array.CreateInstance(GetType(Object), {3, 2}, {1, 1})
-        rows.SetValue("Item", 1, 1) : rows.SetValue("Qty", 1, 2)
-        rows.SetValue("Pen", 2, 1) : rows.SetValue(3, 2, 2)
-        rows.SetValue("Ink", 3, 1) : rows.SetValue(5, 3, 2)
-        Dim textColumns As Array = Array.CreateInstance(GetType(String), {2}, {1})
-        _op.ExportExl(file, New String() {"Orders"}, New Object() {rows, textColumns, Nothing})
-        Assert.True(IO.File.Exists(file))
-
-        Dim toTheEnd As Boolean
-        Dim first As Object(,) = _op.readXlsData(file, 1, 2, toTheEnd)
-        Assert.False(toTheEnd)
-        Assert.Equal("Pen", first(2, 1))
-        Dim rest As Object(,) = _op.readXlsData(file, 3, 2, toTheEnd)
-        Assert.True(toTheEnd)
-        Assert.Equal("Ink", rest(1, 1))
-        Assert.Equal(5.0, CDbl(rest(1, 2)))
-        IO.File.Delete(file)
     End Sub
 
     <Fact>

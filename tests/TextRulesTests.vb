@@ -2,15 +2,16 @@ Imports Xunit
 Imports ESClient10
 
 ''' <summary>
-''' The rules behind Connect's worksheet functions and the add-in's list and address helpers.
+''' Connect's worksheet functions, as a worksheet calls them, and the add-in's list and address helpers.
 ''' </summary>
 Public Class TextRulesTests
 
     <Fact>
     Public Sub AmountsInChineseCapitalsAndEnglishWords()
-        Assert.Equal("壹仟零伍元叁角整", TextConversionHelper.ToChineseCapitalAmount(1005.3D))
-        Assert.Equal("负伍分", TextConversionHelper.ToChineseCapitalAmount(-0.05D))
-        Assert.Equal("ONE THOUSAND TWO HUNDRED AND THIRTY FOUR AND CENTS FIFTY SIX ONLY", TextConversionHelper.ToEnglishCurrencyWords(1234.56D))
+        Dim es As New Connect
+        Assert.Equal("壹仟零伍元叁角整", es.ESF_mnyToCap(1005.3D))
+        Assert.Equal("负伍分", es.ESF_mnyToCap(-0.05D))
+        Assert.Equal("ONE THOUSAND TWO HUNDRED AND THIRTY FOUR AND CENTS FIFTY SIX ONLY", es.ESF_mnyToUSCap(1234.56D))
     End Sub
 
     <Fact>
@@ -23,7 +24,15 @@ Public Class TextRulesTests
 
     <Fact>
     Public Sub PinyinInitialsKeepOtherCharacters()
-        Assert.Equal("ZGLa", TextConversionHelper.ToPinyinInitials("中国绿a"))
+        Assert.Equal("ZGLa", New Connect().ESF_pinyin("中国绿a"))
+    End Sub
+
+    <Fact>
+    Public Sub CombineJoinsTheCellsValuesTakingAMergedAreaOnceAndSkippingEmptyCells()
+        Dim sheet As Microsoft.Office.Interop.Excel.Worksheet = New Microsoft.Office.Interop.Excel.Application().Workbooks.Add().Worksheets(1)
+        sheet.Range("A1:D2").Value2 = New Object(,) {{"a", Nothing, "b", Nothing}, {"a", "c", Nothing, Nothing}}
+        sheet.Range("C1:D2").Merge()
+        Assert.Equal("a;b;a;c", New Connect().ESF_combine(sheet.Range("A1:D2"), ";"))
     End Sub
 
     <Fact>
