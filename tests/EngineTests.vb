@@ -438,6 +438,23 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub PrintRepInTheTemplatesOwnFormatHandsTheCaseToTheLoginProgram()
+        ' It needs a printer: .ci/run makes one (CUPS) that prints to nothing.
+        Using s = New Session("update cTmp set Css='<WebContent/>' where RtId='RT1'"), said As New StringWriter
+            LogInThroughES2012(s)
+            Dim kk = s.NewCase()
+            Assert.True(s.AddIn.SaveCase(False, False, False))
+            s.App.ActiveWorkbook.Close()
+            Dim out = Console.Out, shown As String = Nothing
+            Console.SetOut(said)
+            DialogAnswer.Run(Sub() s.Operator.PrintRep(kk, "", True, "ESNull"), Sub(f) shown = MessageText(f))
+            Console.SetOut(out)
+            Assert.True(shown Is Nothing, shown)
+            Assert.Contains("asked to print case " & kk & " its own way on ""ESNull""", said.ToString())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AMenuClickReachesItsAction()
         Using s = New Session().LogIn()
             s.AddIn.ShowWorkBench("Order", 2)
