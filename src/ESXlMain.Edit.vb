@@ -272,7 +272,7 @@ Partial Public Class ESXlMain
             c1 = .Column1
             rowCount = .Row2 - .Row1 + 1
             colCount = .Column2 - .Column1 + 1
-            address = CellAddress.FormatAbsoluteRange(.Row1, .Column1, .Row2, .Column2)
+            address = If(rowCount = 1 AndAlso colCount = 1, CellAddress.FormatAbsoluteCell(.Row1, .Column1), CellAddress.FormatAbsoluteRange(.Row1, .Column1, .Row2, .Column2))
         End With
         sheetId = fld.sheetId
         Return True

@@ -346,6 +346,8 @@ Public Class EngineTests
             Dim address As String = "", r1, c1, rows, cols As Integer
             Assert.True(s.AddIn.GetFieldAddress("Lines.Amount", address, r1, c1, rows, cols))
             Assert.Equal("$B$3:$B$5 3 2 3 1", String.Join(" ", address, r1, c1, rows, cols))
+            Assert.True(s.AddIn.GetFieldAddress("Head.Total", address, r1, c1, rows, cols))
+            Assert.Equal("$B$1", address)
         End Using
     End Sub
 
@@ -726,7 +728,7 @@ Public Class EngineTests
             Assert.True(s.AddIn.SaveCase(False, True, False))
             s.App.ActiveWorkbook.Close()
             s.Operator.OpenCase(kk, False, False, Nothing, -1)
-            Assert.Equal({"3", file}, {s.Cell("A1"), s.Cell("A2")})
+            Assert.Equal({"3", "note.txt"}, {s.Cell("A1"), s.Cell("A2")})
         End Using
     End Sub
 
