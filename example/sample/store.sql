@@ -7,10 +7,11 @@
 --      Salesman J4 (kept by "copy as new case"), Photo J5 (a picture), Barcode J6 (a QR code of OrderNo|Customer)
 -- a query rule (typing a customer fills in the phone), an update rule (records the order's sale), a procedure
 -- (a customer's sales), the product's own tables Customers and Sales, one saved case (RC1, its rows in the store's
--- T1 to T4, with the work item WI1), the template id counter, RT1's print limit (2), alice's shortcut to RT1, bob's
--- values-only paste, RT1's operation group Phone, the Word report OrderLetter, and the share-doc server's address (stubs/ShareDoc/ShareDoc.ini).
+-- T1 to T4, with the work item WI1), the template id counter, RT1's print format (empty) and print limit (2),
+-- alice's shortcut to RT1, bob's values-only paste, RT1's operation group Phone, the Word report OrderLetter, and the
+-- share-doc server's address (stubs/ShareDoc/ShareDoc.ini).
 insert into ESUser(Id,Name,LoginName,IsDesigner) values(1,'Alice','alice',1),(2,'Bob','bob',0);
-insert into cTmp(RtId,Name,RtName) values('RT1','Order','Order');
+insert into cTmp(RtId,Name,RtName,Css) values('RT1','Order','Order','<WebContent/>');
 insert into cTmpProp(RtId,ProtectPwd,ProtectType,MaxPrintTimes) values('RT1','',0,2);
 insert into cUserTmpAcl(UserId,RtId,[create],export,print,saveLocal,deleteDetail) values(1,'RT1',1,1,1,1,1),(2,'RT1',1,1,1,1,1);
 insert into ESRtTable(Id,RtId,Name,Style,SheetId,Rf,Cf,Rt,Ct,ExtDownward,ExtRightward) values
