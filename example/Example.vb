@@ -247,7 +247,7 @@ Module Example
 
     ''' <summary>The labels of the ribbon's controls that show now (their getVisible callback), by id.</summary>
     Private Function VisibleControls() As List(Of String)
-        Return m_ribbonXml.SelectNodes("//*[@getVisible and @id]").Cast(Of XmlElement)().Where(Function(e) CBool(NewLateBinding.LateGet(m_addIn, Nothing, e.GetAttribute("getVisible"), {New RibbonControl(e.GetAttribute("id"), e.GetAttribute("tag"))}, Nothing, Nothing, Nothing))) _
+        Return m_ribbonXml.SelectNodes("//*[@getVisible and @id]").Cast(Of XmlElement)().Where(Function(e) Ask(e, "getVisible")) _
             .Select(Function(e) e.GetAttribute("id") & If(e.HasAttribute("getLabel"), " " & CStr(NewLateBinding.LateGet(m_addIn, Nothing, e.GetAttribute("getLabel"), {New RibbonControl(e.GetAttribute("id"), e.GetAttribute("tag"))}, Nothing, Nothing, Nothing)), "")).ToList()
     End Function
 

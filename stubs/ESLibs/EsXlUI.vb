@@ -21,13 +21,8 @@ Namespace EsXlUI
         ''' The Language element of the settings file, or "default" when the file or the element is missing.
         ''' </summary>
         Public Shared Function GetLanguage() As String
-            Dim file As String = Path.Combine(s_appPath, FileName)
-            If Not IO.File.Exists(file) Then Return "default"
-            Dim doc As New XmlDocument()
-            doc.Load(file)
-            Dim node As XmlNode = doc.SelectSingleNode("/Setting/Language")
-            If node Is Nothing OrElse node.InnerText.Trim() = "" Then Return "default"
-            Return node.InnerText.Trim()
+            Dim language As String = ReadSetting("Language")
+            Return If(language = "", "default", language)
         End Function
 
         ''' <summary>
@@ -35,12 +30,20 @@ Namespace EsXlUI
         ''' an Excel started hidden is readied for it. False when the file or the element is missing.
         ''' </summary>
         Public Shared Function GetAutoLogin() As Boolean
+            Dim autoLogin As String = ReadSetting("AutoLogin")
+            Return autoLogin = "1" OrElse autoLogin.ToLower() = "true"
+        End Function
+
+        ''' <summary>
+        ''' The text of the settings file's element, trimmed; "" when the file or the element is missing.
+        ''' </summary>
+        Private Shared Function ReadSetting(ByVal name As String) As String
             Dim file As String = Path.Combine(s_appPath, FileName)
-            If Not IO.File.Exists(file) Then Return False
+            If Not IO.File.Exists(file) Then Return ""
             Dim doc As New XmlDocument()
             doc.Load(file)
-            Dim node As XmlNode = doc.SelectSingleNode("/Setting/AutoLogin")
-            Return node IsNot Nothing AndAlso (node.InnerText.Trim() = "1" OrElse node.InnerText.Trim().ToLower() = "true")
+            Dim node As XmlNode = doc.SelectSingleNode("/Setting/" & name)
+            Return If(node Is Nothing, "", node.InnerText.Trim())
         End Function
     End Class
 
