@@ -15,7 +15,7 @@
 '   doubleclick <cell> | rightclick <range> | follow <cell>   double-clicks the cell, right-clicks the range (printing
 '                                   the ribbon controls that the right-click shows or hides), follows the cell's link
 '   answer <text>                   what the person types into the next box that asks for text, before its Enter, or the
-'                                   button of that name pressed on the next dialog
+'                                   button of that name pressed on the next dialog (answer Cancel cancels a box that asks for text)
 '   state [control id]              a ribbon control shown or hidden, enabled or not; no id: the windows left open, the status bar
 '   quit
 Imports System.IO
@@ -300,18 +300,18 @@ Module Example
 
     ''' <summary>Answers the modal dialog on top (the one a person can reach): types the answer given (answer) into its text box that has the
     ''' focus, prints caption and text (a list: its selected item), then presses Enter's button, or closes it; a dialog that Enter leaves open
-    ''' (a file dialog with no name typed) is closed.</summary>
+    ''' (a file dialog with no name typed) is closed. An answer that names a button of the dialog presses that button instead.</summary>
     Private Sub AnswerDialogs(ByVal sender As Object, ByVal e As EventArgs)
         For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Visible AndAlso x.Modal).Reverse().Take(1).ToList()
-            If m_typed IsNot Nothing AndAlso TypeOf f.ActiveControl Is TextBoxBase Then
+            ' an answer that names a button of the dialog presses it (Cancel on a box that asks for text too)
+            Dim named = If(m_typed Is Nothing, Nothing, Buttons(f).FirstOrDefault(Function(x) x.Text.Replace("&", "") = m_typed))
+            If named Is Nothing AndAlso m_typed IsNot Nothing AndAlso TypeOf f.ActiveControl Is TextBoxBase Then
                 f.ActiveControl.Text = m_typed
                 m_typed = Nothing
             End If
             Dim text = TryCast(f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)?.GetValue(f), String)
             If text Is Nothing Then text = String.Join(" | ", Texts(f))
             Dim b = If(f Is m_answered, Nothing, If(TryCast(f.ActiveControl, IButtonControl), f.AcceptButton))
-            ' an answer given for a dialog with no text box: the button of that name is pressed
-            Dim named = If(m_typed Is Nothing, Nothing, Buttons(f).FirstOrDefault(Function(x) x.Text.Replace("&", "") = m_typed))
             If named IsNot Nothing Then b = named : m_typed = Nothing
             m_answered = f
             Say("[" & f.Text & "] " & text & " -> " & If(b Is Nothing, "closed", CType(b, Control).Text))

@@ -877,20 +877,26 @@ Public Class EngineTests
     End Sub
 
     <Fact>
-    Public Sub ATypedValueDrawsTheBarcodeOfItsFieldWhichReadsBack()
+    Public Sub ATypedValueDrawsTheBarcodeOfItsFieldWhichReadsBackWhenTheCaseIsReopened()
         Using s = New Session("insert into ESRtField(Id,RttId,Name,BaseType,SheetId,Rf,Cf,Rt,Ct,StdType,StdId,Is2dBarcode) values(3,1,'Code',4,1,6,2,6,2,11,1,1)",
                               "insert into ESStd2dBarCode(Id,Name,CodeType,SplitChars) values(1,'Code',1,'|')",
                               "insert into ESRtFldStd(RtfId,StdId,UseTypeOf2dBarcode) values(3,1,2)",
                               "insert into ESRtFldStdBind(RtfId,BindRtfId,no) values(3,1,1),(3,6,2)").LogIn()
-            s.NewCase()
+            Dim kk = s.NewCase()
             Dim sheet = CType(s.App.ActiveSheet, Excel.Worksheet)
             sheet.Range("B6").RowHeight = 80
             sheet.Range("B6").ColumnWidth = 16
             Dim shown As String = Nothing
             DialogAnswer.Run(Sub() s.Type("A1", 7), Sub(f) shown = f.Text)
             Assert.Null(shown)
+            Assert.Equal(sheet.Shapes.Cast(Of Excel.Shape).Single().Name, s.Cell("B6"))
+            ' the saved case, reopened, shows its barcode once at its field
+            Assert.True(s.AddIn.SaveCase(False, False, False))
+            s.App.ActiveWorkbook.Close()
+            s.Operator.OpenCase(kk, False, False, Nothing, -1)
+            sheet = CType(s.App.ActiveSheet, Excel.Worksheet)
             Dim pic = sheet.Shapes.Cast(Of Excel.Shape).Single()
-            Assert.Equal(pic.Name, s.Cell("B6"))
+            Assert.Equal("$B$6", pic.TopLeftCell.Address)
             Dim file = Path.Combine(s.Dir, "code.png")
             IO.File.WriteAllBytes(file, pic.PictureData)
             Assert.Equal("7|", New BarcodeHelper().DecodeFile(file))

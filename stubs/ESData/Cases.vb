@@ -12,7 +12,7 @@ Namespace ESIntefaces
         ''' Readies case kk of template rtId in the session's local database and returns its path (the
         ''' ConnectionString of the case): the case tables (case_pic, case_link, case_dd ...), one data table
         ''' per template table (T(id), or T(id)_0.._2 for a cross table: kk, rn, cn, mark, F(field id)...), and
-        ''' the case's saved rows copied from the store.
+        ''' the case's saved rows copied from the store, with the stored files of its pictures and links copied to its folder.
         ''' </summary>
         Public Function OpenCaseDb(ByVal cs As CESTypeConnState, ByVal kk As String, ByVal rtId As String) As String
             Dim file = LocalDbPath(cs)
@@ -27,6 +27,13 @@ Namespace ESIntefaces
                     Dim name = ddl.Substring(0, ddl.IndexOf("("c))
                     dba.ExecSql("delete from main." & name & " where kk=?", SqliteAccessor.Params(kk))
                     dba.ExecSql("insert into main." & name & " select * from es." & name & " where kk=?", SqliteAccessor.Params(kk))
+                Next
+                ' the stored files of its pictures and links come to the case's folder
+                Dim dir = DBHelper.GetKKWkDir(cs, kk)
+                For Each name In {"case_pic", "case_link"}
+                    For Each no In dba.ExecQuery("select no from main." & name & " where kk=? and no in (select no from es.es_file)", SqliteAccessor.Params(kk)).GetRows().Cast(Of Object)()
+                        dba.ExecSql("update main." & name & " set path=? where kk=? and no=?", SqliteAccessor.Params(ESCasePic.FileToLocal(dba, CStr(no), dir), kk, no))
+                    Next
                 Next
             End Using
             Return file
