@@ -37,6 +37,12 @@ Public Class ArrayInstance
     ''' Both arguments must hold Integer(), or the casts throw.
     ''' </summary>
     Private Shared Function CreateWithBounds(ByVal aryLowerBounds As Array, ByVal aryUpperBounds As Array) As Array
-        Return Array.CreateInstance(GetType(System.Object), CType(aryUpperBounds, Integer()), CType(aryLowerBounds, Integer()))
+        Dim aryLower As Integer() = CType(aryLowerBounds, Integer())
+        Dim aryUpper As Integer() = CType(aryUpperBounds, Integer())
+        Dim aryLengths(aryUpper.Length - 1) As Integer
+        For i As Integer = 0 To aryUpper.Length - 1
+            aryLengths(i) = aryUpper(i) - aryLower(i) + 1
+        Next
+        Return Array.CreateInstance(GetType(System.Object), aryLengths, aryLower)
     End Function
 End Class
