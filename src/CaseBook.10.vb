@@ -49,7 +49,7 @@ Partial Class CaseBook : Inherits SheetExporterBase
             Else   ''非写入模式，清除所有行，但是为了减轻清除的压力，先判断一下，看看行数与当前行的记录是否相等
                 If (table.Style = CESEnum_TabStyle.byRow Or table.Style = CESEnum_TabStyle.byCol) And Not rule.FillManner.HasMatchOp And rule.FillManner.IfDelRow Then
                     recNum = table.RecNum
-                    If rowCount < recNum Then
+                    If rowCount <= recNum Then
                         ' Example: rowCount 3, first data row 10 and recNum 5 give startRow 12 and
                         ' a count of 3, so rows 12 to 14 are removed. For byCol the same
                         ' arithmetic runs on columns.
@@ -227,9 +227,8 @@ Partial Class CaseBook : Inherits SheetExporterBase
                 lineCount = lineCount + spanCount
             Next
             insertedCount = lineCount
-            ' Links and form controls are refreshed only when there are at least two span items. A
-            ' single item skips this step.
-            If lastIndex > 0 Then
+            ' Links and form controls are refreshed only when rows were inserted.
+            If lineCount > 0 Then
                 ApplyLinksToSheet(table.Style, table.SheetId, IIf(table.Style = CESEnum_TabStyle.byRow, table.CurrentRange.Row1, table.CurrentRange.Column1), lineCount)
                 RefreshFormControls(table.Style, table.SheetId, IIf(table.Style = CESEnum_TabStyle.byRow, table.CurrentRange.Row1, table.CurrentRange.Column1), lineCount)
             End If
