@@ -652,6 +652,14 @@ Partial Friend Class CaseBook
             End If
 
         Catch ex As Exception
+            [Error].SetError(ex, -1)
+            If Len(f.notNullPrompt) > 0 Then
+                If Len(s) > 0 Then s = s & vbCrLf
+                s = s & f.notNullPrompt
+            Else
+                If Len(sFldNames) > 0 Then sFldNames = sFldNames & ","
+                sFldNames = sFldNames & f.FldName & "(" & CellAddress.FormatRange(f.CurrentRange.Row1, f.CurrentRange.Column1, f.CurrentRange.Row2, f.CurrentRange.Column2) & ")"
+            End If
         Finally
             If rs IsNot Nothing Then
                 rs.Dispose()
