@@ -384,6 +384,7 @@ l1:
             _signInfos.Remove("F" + aLogInfo.RtfId.ToString())
         End If
         _signInfos.Add("F" + aLogInfo.RtfId.ToString(), aLogInfo, 0)
+        AddSignInfo = True
     End Function
     Private Function GetCachedBarCode(ByVal b2DBarcode As Integer, ByRef d2DBarCodes As Dictionary(Of String, ESStd2dBarCode)) As ESStd2dBarCode
         Dim notCached As Boolean
