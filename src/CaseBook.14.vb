@@ -43,7 +43,7 @@ Partial Friend Class CaseBook
                 val = fi.Length
             ElseIf pb.Type = FldPropType.文件创建时间 Then
                 Dim fi As New IO.FileInfo(fullFileName)
-                val = fi.LastWriteTime
+                val = fi.CreationTime
             ElseIf pb.Type = FldPropType.文件 Then
                 val = ComputeFileHash(fullFileName, fld.IsMulti)
             ElseIf pb.Type = FldPropType.base64编码 Then
@@ -180,15 +180,13 @@ Partial Friend Class CaseBook
 
             Dim i As Integer
             Dim updPara As New cESParams()
-            Dim sql As String = "update case_pic set state=1,r=?,c=? where kk=? and sh=? and name=? and r = ? and c = ?"
+            Dim sql As String = "update case_pic set state=1,r=?,c=? where kk=? and sh=? and name=?"
             For i = 0 To picCount - 1
                 updPara.SetInt(0, "r", vas(2, i), False)
                 updPara.SetInt(1, "c", vas(3, i), False)
                 updPara.SetText(2, "kk", Me._caseKey, False, False)
                 updPara.SetInt(3, "sh", vas(0, i), False)
                 updPara.SetText(4, "name", vas(1, i), False, False)
-                updPara.SetInt(5, "r", vas(2, i), False)
-                updPara.SetInt(6, "c", vas(3, i), False)
             Next
 
             Me.Dba.ExecSql(sql, updPara)
@@ -389,6 +387,7 @@ Partial Friend Class CaseBook
                 End If
                 If xlfld.BaseType = CESEnum_BaseType.图片 Then
                     If Not String.IsNullOrEmpty(value) Then
+                        pic_dir = ""
                         picPath = SharedState.ServerManager.picToLocal(value, 1)
                         If picPath <> "" Then
                             ' The type is the extension with its dot, so "C:\t\a.png" gives
@@ -416,6 +415,7 @@ Partial Friend Class CaseBook
                 End If
                 If xlfld.BaseType = CESEnum_BaseType.附件 Then
                     If Not String.IsNullOrEmpty(value) Then
+                        pic_dir = ""
                         picPath = SharedState.ServerManager.picToLocal(value, 2)
                         Dim dispName As String = "", attName As String = picPath, a As Integer = InStrRev(picPath, "\")
                         If a >= 0 And a < Len(picPath) Then
