@@ -131,20 +131,24 @@ lErr:
             ErrorControl.EchoError(AppInstance.ExcelAppHwnd, cRuleRepo.ErrNumber, cRuleRepo.ErrDescription, "Get Rules", True, False)
         End If
         ReportRules = New cRules
-        For Each cR As cRuleBase In BaseRules
-            ' ReportRules are the event rules whose comma-separated Op includes updAstRow.
-            If PubFunc.ItemExists(CESEnum_EvalEvent.updAstRow, cR.Op, ",") Then ReportRules.Add(cR.RuleId, cR, 0)
-        Next
+        If BaseRules IsNot Nothing Then
+            For Each cR As cRuleBase In BaseRules
+                ' ReportRules are the event rules whose comma-separated Op includes updAstRow.
+                If PubFunc.ItemExists(CESEnum_EvalEvent.updAstRow, cR.Op, ",") Then ReportRules.Add(cR.RuleId, cR, 0)
+            Next
+        End If
 
         HasUpdateRules = False
         ' One DinExp or DinExpCheck event rule is enough to set the flag.
-        For Each cR As cRuleBase In BaseRules
-            If PubFunc.ItemExists(CESEnum_EvalEvent.DinExp, cR.Op, ",") OrElse
-                PubFunc.ItemExists(CESEnum_EvalEvent.DinExpCheck, cR.Op, ",") Then
-                HasUpdateRules = True
-                Exit For
-            End If
-        Next
+        If BaseRules IsNot Nothing Then
+            For Each cR As cRuleBase In BaseRules
+                If PubFunc.ItemExists(CESEnum_EvalEvent.DinExp, cR.Op, ",") OrElse
+                    PubFunc.ItemExists(CESEnum_EvalEvent.DinExpCheck, cR.Op, ",") Then
+                    HasUpdateRules = True
+                    Exit For
+                End If
+            Next
+        End If
 
         ' A fresh filter, so RuleType and SuperRuleType values from the earlier queries do not
         ' carry over.
@@ -192,7 +196,7 @@ lErr:
         '将所有类型的规则全集连接起来
         rules.AddRange(QueryRules.ToArray)
         rules.AddRange(InsertRules.ToArray)
-        rules.AddRange(BaseRules.ToArray)
+        If BaseRules IsNot Nothing Then rules.AddRange(BaseRules.ToArray)
         ' All rule kinds are merged and sorted by CompareAppOrder so the agent receives one
         ' ordered set.
         rules.Sort(AddressOf CompareAppOrder)
