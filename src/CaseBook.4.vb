@@ -365,9 +365,9 @@ Err:
                     If tab.Style <> ESClient10.CESEnum_TabStyle.cross Then
                         If tab.Style = ESClient10.CESEnum_TabStyle.simple Then
                             If Not SaveTableRows(tab, "", isForceSync) Then
-                                ' Returning here leaves the function with False and does not pass
-                                ' L0.
-                                Exit Function
+                                ' Jumping to Fail rolls back a transaction opened here and passes
+                                ' L0 with False.
+                                GoTo Fail
                             End If
                         Else
                             If Not ignoreFldSpecial Then
@@ -377,7 +377,7 @@ Err:
                                 End If
                                 rng = Nothing
                                 If Not WriteTableData(tab, "", False, rng, False, isForceSync) Then '只有读取单元格时出错才会false
-                                    Exit Function
+                                    GoTo Fail
                                 End If
                             End If
                         End If
@@ -396,7 +396,7 @@ Err:
                             If tab.Style = ESClient10.CESEnum_TabStyle.cross Then
                                 rng = Nothing
                                 If Not WriteTableData(tab, "", False, rng, False, False) Then '只有读取单元格时出错才会false
-                                    Exit Function
+                                    GoTo Fail
                                 End If
                             End If
                         End If
@@ -417,6 +417,13 @@ L0:
         ' restores the fill-prompt styles cleared at the start.
         [Operator].SetStyleOfFillPromptCell_All()
         Exit Function
+Fail:
+        If Not hasTrans Then
+            If Dba.inTrans Then
+                Dba.RollbackTrans()
+            End If
+        End If
+        GoTo L0
 Err:
         ExportToLocalDb = False
         ESClient10.ErrorControl.AssignErr([Error], CInt(Err.Number), Err.Description, "xl_2_localDb")
