@@ -124,7 +124,7 @@ Partial Friend Class CaseBook
                         NormalizeValue(cellValue, field.BaseType, isNull, False, field.TimeFmt, "")
                         ' The message shows originalValue because normalization may have replaced
                         ' cellValue with Nothing.
-                        If originalValue IsNot Nothing AndAlso Not String.IsNullOrEmpty(CStr(cellValue)) AndAlso Not IsDate(cellValue) Then
+                        If IsInvalidDate(originalValue, cellValue) Then
                             Err.Raise(-1, , Localizer.FormatText(Localizer.GetText("R54955", "@ 列是时间类型，值 @ 无效。"), field.FldName, originalValue))
                         End If
                     ElseIf field.BaseType = CESEnum_BaseType.Text Then
@@ -251,7 +251,7 @@ Partial Friend Class CaseBook
                                 If value IsNot Nothing AndAlso Not String.IsNullOrEmpty(CStr(value)) AndAlso Not IsNumeric(value) Then
                                     Err.Raise(-1, , Localizer.FormatText(Localizer.GetText("R54954", "@ 列是数字类型，值 @ 无效。"), fld.FldName, value))
                                 End If
-                            ElseIf .BaseType = CESEnum_BaseType.DateTime AndAlso rawValue IsNot Nothing AndAlso Not String.IsNullOrEmpty(CStr(value)) AndAlso Not IsDate(value) Then
+                            ElseIf .BaseType = CESEnum_BaseType.DateTime AndAlso IsInvalidDate(rawValue, value) Then
                                 Err.Raise(-1, , Localizer.FormatText(Localizer.GetText("R54955", "@ 列是时间类型，值 @ 无效。"), fld.FldName, rawValue))
                             End If
                         End If
@@ -493,6 +493,20 @@ Partial Friend Class CaseBook
             End If
         End If
         Return result
+    End Function
+
+    ''' <summary>
+    ''' True when NormalizeValue turned a non-empty value that is not a date into Nothing.
+    ''' </summary>
+    Private Function IsInvalidDate(ByVal original As Object, ByVal normalized As Object) As Boolean
+        If normalized IsNot Nothing OrElse original Is Nothing OrElse IsDBNull(original) OrElse IsError(original) Then
+            Return False
+        End If
+        Dim text As String = Trim(CStr(original))
+        If text = "" OrElse text = ChrW(160) OrElse text = "0" Then
+            Return False
+        End If
+        Return Not IsDate(original)
     End Function
 
     ''' <summary>
