@@ -71,7 +71,10 @@ Friend Partial Class CaseBook
         rsFs = Dba.ExecQuery(sSql, ep)
 
         Using rsFs
-            If rsFs.eof Then Return
+            If rsFs.eof Then
+                Dba.ExecSql("update case_dd set waiting=0 where kk=? and waiting=1", ep)
+                Return
+            End If
             While Not rsFs.eof
                 ' A list whose nameOnSheet came out empty, or a locked binding row, is skipped and
                 ' gets no validation.
