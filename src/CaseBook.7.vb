@@ -108,6 +108,7 @@ Partial Friend Class CaseBook
                     Optional ByVal w As Boolean = False)
         Dim rs As IESRecordset = Nothing
         Dim orgIsCache As Boolean = False
+        Dim ownTrans As Boolean = False
 
         Try
             '查询符合条件的数据
@@ -217,6 +218,7 @@ Partial Friend Class CaseBook
                     ' saved, so a caller's own transaction is never committed here.
                     Dim ts As Boolean = Dba.inTrans
                     If Not ts Then
+                        ownTrans = isPic
                         If isPic Then Dba.BeginTrans()
                     End If
                     If baseType = CESEnum_BaseType.ftPic1 OrElse baseType = CESEnum_BaseType.ftPic2 Then
@@ -268,6 +270,7 @@ Partial Friend Class CaseBook
                     End If
                     If Not ts Then
                         If isPic Then Dba.CommitTrans()
+                        ownTrans = False
                     End If
                 End If
 
@@ -302,6 +305,7 @@ Partial Friend Class CaseBook
             '调整当前行号
             g += k
         Catch ex As Exception
+            If ownTrans Then Dba.RollbackTrans()
             ErrorControl.EchoError(ex, -3905, "", AppInstance.ExcelAppHwnd)
         Finally
             If rs IsNot Nothing Then rs.Dispose()
