@@ -233,12 +233,13 @@ Partial Friend Class CaseBook
             DeleteTables(tableList)
             If wasInTrans = False AndAlso Dba.inTrans Then Dba.CommitTrans()
         Catch ex As Exception
-            ' Any failure rolls back, including a transaction the caller opened, and the error is
-            ' not rethrown.
+            ' A transaction the caller opened is left to the caller and the error is rethrown.
+            ' Otherwise the failure rolls back and the error is not rethrown.
+            If wasInTrans Then Throw
             Dba.RollbackTrans()
         End Try
-        ' The working directory is removed whether or not the database delete succeeded, and
-        ' errors while removing it are ignored.
+        ' Unless the error was rethrown, the working directory is removed whether or not the
+        ' database delete succeeded, and errors while removing it are ignored.
         If My.Computer.FileSystem.DirectoryExists(DBHelper.GetKKWkDir(SharedState.ConnectionState, _caseKey)) Then
             Try
                 My.Computer.FileSystem.DeleteDirectory(DBHelper.GetKKWkDir(SharedState.ConnectionState, _caseKey), Microsoft.VisualBasic.FileIO.DeleteDirectoryOption.DeleteAllContents)
