@@ -30,7 +30,7 @@ Partial Friend Class CaseBook
 
         ' These are the field kinds that may not keep a typed value, or that need work whenever
         ' they change.
-        If ((oFld.StdType = CESEnum_StdType.ListSelect OrElse oFld.StdType = CESEnum_StdType.TreeSelect OrElse oFld.StdType = CESEnum_StdType.MultiSelect) AndAlso Not oFld.StdMia) OrElse
+        If ((oFld.StdType = CESEnum_StdType.ListSelect OrElse oFld.StdType = CESEnum_StdType.TreeSelect OrElse oFld.StdType = CESEnum_StdType.MultiSelect OrElse oFld.StdType = CESEnum_StdType.CascadeSelect) AndAlso Not oFld.StdMia) OrElse
             (oFld.LinkType <> Enum_LinkType.None AndAlso oFld.CtlType = CESxlEnum_ctlType.eXlReadOnly) OrElse
             oFld.CtlType = CESxlEnum_ctlType.eXlHidden OrElse
             oFld.triggerAutoId <> "" OrElse
@@ -110,6 +110,7 @@ Partial Friend Class CaseBook
 
         CollectTriggers(oTab.LocalName, oFld, dicAutoId, sAutoIdNames, dicBarcode, sBarcodeNames, "")
 
+        Dim oAnchorFld As XlField = oFld
         oColNums = New HashSet(Of Integer)
         ' With bOnlyRange the range is taken as given and no neighbouring cells are searched for
         ' triggers.
@@ -174,7 +175,7 @@ Partial Friend Class CaseBook
         FlushPending(dicAutoId, sAutoIdNames, dicBarcode, sBarcodeNames, True, oRng, True)
 
         ' Form controls are updated only when the cell value differs from the stored one.
-        If oFld.StdType = CESEnum_StdType.FormControl AndAlso Not Object.Equals([Operator].getValue2(nSheetId, nRow1, nCol1), _currentValue) Then
+        If oAnchorFld.StdType = CESEnum_StdType.FormControl AndAlso Not Object.Equals([Operator].getValue2(nSheetId, nRow1, nCol1), _currentValue) Then
             [Operator].SetFormControlValue(nSheetId, nRow1, nCol1)
         End If
         [Operator].SetStyleOfFillPromptCell(nSheetId, nRow1, nCol1, nRow2, nCol2, False)
@@ -227,6 +228,7 @@ Partial Friend Class CaseBook
 
         Dim asIgnors() As String
         Dim oCurVal As Object = [Operator].getValue2(nSheetId, nRow, nCol)
+        If oCurVal Is Nothing Then Exit Sub
         Dim oPreVal As Object = oCurVal
         Dim sOneIgnor As String
         Dim nIdx As Integer
@@ -384,7 +386,7 @@ Partial Friend Class CaseBook
             oTab = _tables.Item(nIdx)
             If oTab.Style = CESEnum_TabStyle.simple Then
                 SaveTableRows(oTab, "", False)
-            ElseIf InStr(1, sTabNames, oTab.LocalName) > 0 Then
+            ElseIf InStr(1, "," & sTabNames & ",", "," & oTab.LocalName & ",") > 0 Then
                 bCover = False
                 If bIsQueryRule Then
                     ' For query rules, tables with fields inside oRng are written in cover mode.
@@ -610,7 +612,7 @@ Partial Friend Class CaseBook
             oTab = _tables.Item(nIdx)
             If oTab.Style = CESEnum_TabStyle.simple Then
                 SaveTableRows(oTab, "", False)
-            ElseIf InStr(1, sTabNames, oTab.LocalName) > 0 Then
+            ElseIf InStr(1, "," & sTabNames & ",", "," & oTab.LocalName & ",") > 0 Then
                 bCover = False
                 If bIsQueryRule Then
                     bCover = HasTableField(oRng, oTab)
