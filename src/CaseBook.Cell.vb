@@ -9,14 +9,13 @@ Partial Friend Class CaseBook
     Private Sub SaveFieldValues(ByRef fld As XlField,
                                    ByVal ESDb As CLDBCommon.IDBAccessor,
                                    Optional ByVal isPartUpd As Boolean = False, Optional ByRef csblk As XlRange = Nothing, Optional ByVal tabStyle As CESEnum_TabStyle = CESEnum_TabStyle.byRow)
-        ' Partial updates still delete every stored cell of this field, not just the cells of
-        ' csblk.
+        ' Partial updates delete only the stored cells inside the narrowed range of csblk.
         Const sql_delCellVal As String = "delete from xlCell where kk=? and fldId=?"
         Dim sql As String
         Dim pms As CLDBCommon.cESParams = New CLDBCommon.cESParams
         pms.SetText(0, "kk", _caseKey)
         pms.SetText(1, "fldId", CStr(fld.fldId))
-        ESDb.ExecSql(sql_delCellVal, pms)
+        If Not isPartUpd Then ESDb.ExecSql(sql_delCellVal, pms)
 
         Dim vrng As Object(,)
         Dim rr1 As Integer = fld.CurrentRange.Row1
@@ -43,6 +42,11 @@ Partial Friend Class CaseBook
 
             rr0 = fld.CurrentRange.Clone
             rr0.SetRng(rr1, cc1, rr2, cc2)
+            pms.SetInt(2, "r1", rr1)
+            pms.SetInt(3, "r2", rr2)
+            pms.SetInt(4, "c1", cc1)
+            pms.SetInt(5, "c2", cc2)
+            ESDb.ExecSql(sql_delCellVal & " and r between ? and ? and c between ? and ?", pms)
         Else
             rr0 = fld.CurrentRange
         End If
@@ -70,10 +74,10 @@ Partial Friend Class CaseBook
                     pms.SetInt(3, "r", i + rr1 - 1)
                     pms.SetInt(4, "c", j + cc1 - 1)
                     pms.SetText(5, "vx", vrng(i, j))
+                    ESDb.ExecSql(sql, pms)
                 End If
             Next
         Next
-        ESDb.ExecSql(sql, pms)
     End Sub
 #End Region
 
@@ -426,7 +430,9 @@ L1:
                         End If
                         ' r = 0 and c = 0 make SaveLinkOrPicture use the field's own top-left
                         ' cell.
-                        SaveLinkOrPicture(objSheet, fld, CStr(vovle), 0, 0, "")
+                        Dim strVal As String = CStr(vovle)
+                        SaveLinkOrPicture(objSheet, fld, strVal, 0, 0, "")
+                        If strVal <> CStr(vovle) Then vovle = strVal
                     End If
 
                     If fld.FldSpecial Then
@@ -543,14 +549,16 @@ L1:
         Dim rels As String = "select  _ROWID_ as rowId,r,c,path from  " & tablename & " where kk = ? and rtfId = " & CStr(fld.fldId) & " "
         Dim rst As CLDBCommon.IESRecordset = Dba.ExecQuery(rels, pms)
         Dim rowNo As Dictionary(Of String, String) = New Dictionary(Of String, String)
+        Try
         While Not rst.eof
             ' Keys are "r_c" of the stored positions. Two entries at the same position make Add
             ' throw.
             rowNo.Add(rst.fields("r") & "_" & rst.fields("c"), rst.fields("rowId"))
             rst.MoveNext()
         End While
-
-        rst.Close() '关闭连接
+        Finally
+            rst.Close() '关闭连接
+        End Try
         Dim i, r, selectRowNo, selectColNo As Integer
         Dim oldPos As String
         ' The position map is built once before any update, so each move uses the original
