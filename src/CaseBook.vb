@@ -189,7 +189,7 @@ Partial Friend Class CaseBook
             Dim fld As XlField
             Dim table As XlTable
             For Each item As CellItem In items
-                ' A failing item is skipped silently and the remaining items are still applied.
+                ' A failing item is logged and skipped, and the remaining items are still applied.
                 Try
                     Select Case item.UpdateOp
                         Case UpdateKind.UpdVal
@@ -229,6 +229,7 @@ Partial Friend Class CaseBook
                             DeleteRange(item.TabStyle, CInt(IIf(item.TabStyle = CESEnum_TabStyle.byRow, item.Range.Row1, item.Range.Column1)), item.NofInsOrDel, Nothing, item.Range.sheetIdx, False, True)
                     End Select
                 Catch ex As Exception
+                    CesDebug.UnitTest_DEBUG("ApplyUpdStack item error: " & ex.Message, "ces_cax_log.txt", True, "")
                 End Try
             Next
             ' CurrentValue is refreshed from the sheet because the replay may have overwritten the
@@ -727,6 +728,7 @@ Partial Friend Class CaseBook
         Dim wasProtected As Boolean = False
         Dim refreshWasOn As Boolean = False
         Dim unmerged As Boolean = False
+        Dim queuedItem As CellItem = Nothing
         Try
             If table Is Nothing Then
                 table = FindTableAt(sheetId, tabStyle, pos)
@@ -737,14 +739,13 @@ Partial Friend Class CaseBook
             End If
             excelWasOn = [Operator].EnableExcel(False)
             eventsWereOn = DisableEvents()
-            ' The insert is queued for other sessions before any adjustment, so it carries the
-            ' requested pos. Replay passes fromReplay=True and goes through the same header shift
+            ' The queued item is built before any adjustment, so it carries the requested pos, and
+            ' is queued only once the sheet insert succeeds. Replay passes fromReplay=True and goes through the same header shift
             ' below, so the position ends up the same on both sides. Replayed and noTail inserts
             ' are never queued.
             If _collectItems AndAlso Not noTail AndAlso Not fromReplay Then
                 Dim rng As XlRange = New XlRange With {.sheetIdx = sheetId, .Row1 = CInt(IIf(tabStyle = CESEnum_TabStyle.byRow, pos, table.CurrentRange.Row1)), .Column1 = CInt(IIf(tabStyle = CESEnum_TabStyle.byRow, table.CurrentRange.Column1, pos))}
-                Dim item As CellItem = New CellItem With {.UpdateOp = UpdateKind.InsertRC, .Range = rng, .TabStyle = tabStyle, .NofInsOrDel = count}
-                Snapshots.Add(item)
+                queuedItem = New CellItem With {.UpdateOp = UpdateKind.InsertRC, .Range = rng, .TabStyle = tabStyle, .NofInsOrDel = count}
             End If
             refreshWasOn = DisableScreenRefresh()
             wasProtected = UnprotectWorkbook(False)
@@ -777,6 +778,9 @@ Partial Friend Class CaseBook
             ' Returning here still runs Finally, so merges and workbook state are restored.
             If Not [Operator].InsertRC(tabStyle, sheetId, pos, count, atEnd, insertFlag, keepMerge) Then
                 Return False
+            End If
+            If queuedItem IsNot Nothing Then
+                Snapshots.Add(queuedItem)
             End If
             ShiftTablesOnSheet(tabStyle, sheetId, pos, count, noTail)
             ' New lines are pos..pos+count-1, or pos+1..pos+count when inserting after the last
