@@ -475,21 +475,17 @@ LineNumErr:
                 S2 = Mid(sAddr, i + 1)
             End If
             If S1 <> "" Then
-                ' Only an upper-case leading "R" selects R1C1 parsing.
-                If Left(S1, 1) = "R" Then
-                    If Not TryParseRcCell(S1, iCurRow, iCurCol, oCell1, n_ErrMsg) Then
-                        Return False
-                    End If
+                ' Only an upper-case leading "R" tries R1C1 parsing; if that fails, A1 parsing is used.
+                If Left(S1, 1) = "R" AndAlso TryParseRcCell(S1, iCurRow, iCurCol, oCell1, n_ErrMsg) Then
+                    ' R1C1形式
                 ElseIf Not TryParseA1Cell(S1, iCurRow, iCurCol, oCell1, n_ErrMsg, iOffsetRow, iOffsetCol) Then
                     Return False
                 End If
             End If
             If S2 <> "" Then
-                If Left(S2, 1) = "R" Then
-                    If Not TryParseRcCell(S2, iCurRow, iCurCol, oCell2, n_ErrMsg) Then
-                        Return False
-                    End If
-                ElseIf Not TryParseA1Cell(S2, iCurRow, iCurCol, oCell2, n_ErrMsg, 0, 0) Then
+                If Left(S2, 1) = "R" AndAlso TryParseRcCell(S2, iCurRow, iCurCol, oCell2, n_ErrMsg) Then
+                    ' R1C1形式
+                ElseIf Not TryParseA1Cell(S2, iCurRow, iCurCol, oCell2, n_ErrMsg, iOffsetRow, iOffsetCol) Then
                     Return False
                 End If
             End If
@@ -683,7 +679,10 @@ LineNumErr:
     End Function
 
     Public Shared Function FormatAbsoluteRange(ByVal r1_ As Integer, ByVal c1_ As Integer, Optional ByVal r2_ As Integer = 0, Optional ByVal c2_ As Integer = 0) As String
-        ' Always writes two cells, so pass the end explicitly.
+        ' An end of 0 in either coordinate yields one cell.
+        If r2_ = 0 Or c2_ = 0 Then
+            Return FormatAbsoluteCell(r1_, c1_)
+        End If
         Return FormatAbsoluteCell(r1_, c1_) & ":" & FormatAbsoluteCell(r2_, c2_)
     End Function
 
