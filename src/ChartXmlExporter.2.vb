@@ -45,7 +45,7 @@ Partial Module ChartXmlExporter
 
             ' Only sheets that already have an sh node in the config are updated; other sheets are
             ' left out.
-            sheetNode = root.SelectSingleNode("sh[@n='" & sheetName & "']")
+            sheetNode = root.SelectSingleNode("sh[@n=" & ToXPathLiteral(sheetName) & "]")
             If Not sheetNode Is Nothing Then
                 If sheet.Visible <> Excel.XlSheetVisibility.xlSheetVisible Then
                     sheetNode.SetAttribute("hide", 1)
@@ -80,7 +80,7 @@ L0:
         ' Errors are ignored here so that restoring the active sheet cannot send control back to
         ' L1.
         If TryCast(ExcelHost.ExcelApplication.ActiveSheet, Excel.Worksheet).Index <> activeIndex Then
-            TryCast(ExcelHost.ExcelApplication.Worksheets(activeIndex), Excel.Worksheet).Activate()
+            TryCast(ExcelHost.ExcelApplication.Sheets(activeIndex), Excel.Worksheet).Activate()
         End If
         Exit Sub
 L1:
@@ -88,6 +88,11 @@ L1:
         errorLog = errorLog & "save " & sheet.Name & " error :" & Err.Description & vbCrLf
         Resume L0
     End Sub
+
+    Private Function ToXPathLiteral(ByVal value As String) As String
+        If value.IndexOf("'"c) < 0 Then Return "'" & value & "'"
+        Return "concat('" & value.Replace("'", "',""'"",'") & "')"
+    End Function
 
     '*得到一个区域的样式描述，及将样式添加到xml
     Private Sub ExportCellStyle(ByRef cellRange As Excel.Range, ByRef styleId As String, ByRef root As XmlElement, ByRef errorLog As String, Optional ByVal fieldIndex As Integer = 0, Optional ByRef styleMode As Integer = 0, Optional ByRef condition As Excel.FormatCondition = Nothing)
@@ -256,7 +261,7 @@ L1:
         If CInt(cellRange.Orientation) = -4166 Then iAlign = iAlign & "1"
         iAlign = iAlign & ","
         If IsNumeric(cellRange.Orientation) Then
-            If CInt(cellRange.Orientation) <> -4128 Then
+            If CInt(cellRange.Orientation) <> -4128 AndAlso CInt(cellRange.Orientation) <> -4166 Then
                 iAlign = iAlign & CInt(cellRange.Orientation).ToString
             End If
         End If
@@ -360,6 +365,7 @@ L1:
             If Not IsDBNull(defaultFont.Color) Then fontColor = BgrToHexColor(CInt(defaultFont.Color))
             If fontColor = "#000000" Then fontColor = ""
             ' Italic or underline without bold starts with a space, e.g. " italic".
+            fontStyle = ""
             If Not IsDBNull(defaultFont.Bold) Then If CBool(defaultFont.Bold) Then fontStyle = "bold"
             If Not IsDBNull(defaultFont.Italic) Then If CBool(defaultFont.Italic) Then fontStyle = fontStyle & " italic"
             If Not IsDBNull(defaultFont.Underline) Then If CInt(defaultFont.Underline) <> -4142 Then fontStyle = fontStyle & " underline"
