@@ -71,7 +71,7 @@ L1:
         ' Mode 1 skips the empty check above, so it always yields six ids.
         If (mode = 1) Then
 
-            If Not IsDBNull(outerBorders(-4107).LineStyle) Then
+            If Not IsDBNull(outerBorders(-4160).LineStyle) Then
                 If CInt(outerBorders(-4160).LineStyle) <> XlLineStyle.xlLineStyleNone Then
                     topBorder = outerBorders(-4160)
                 End If
@@ -95,7 +95,7 @@ L1:
 
         If (mode = 1) Then
 
-            If Not IsDBNull(outerBorders(-4107).LineStyle) Then
+            If Not IsDBNull(outerBorders(-4131).LineStyle) Then
                 If CInt(outerBorders(-4131).LineStyle) <> XlLineStyle.xlLineStyleNone Then
                     leftBorder = outerBorders(-4131)
                 End If
@@ -106,7 +106,7 @@ L1:
         rightBorder = cellBorders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeRight)
 
         If (mode = 1) Then
-            If Not IsDBNull(outerBorders(-4107).LineStyle) Then
+            If Not IsDBNull(outerBorders(-4152).LineStyle) Then
                 If CInt(outerBorders(-4152).LineStyle) <> XlLineStyle.xlLineStyleNone Then
                     rightBorder = outerBorders(-4152)
                 End If
