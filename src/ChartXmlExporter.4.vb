@@ -83,10 +83,10 @@ Partial Module ChartXmlExporter
         ' scientific formats is untouched.
         nf = Replace(nf, "ggge", "yyyy")
         nf = Replace(nf, "gge", "yyyy")
-        nf = Replace(nf, "e", "yyyy")
+        nf = ReplaceEraYear(nf)
         ' Styles are shared by the exact pair of invariant and local format strings. A repeat adds
         ' the field number to the existing entry instead of creating a new style.
-        styleNode = styleRoot.SelectSingleNode("st[@nf='" & nf & "' and @nfl='" & nfL & "']")
+        styleNode = styleRoot.SelectSingleNode("st[@nf=" & ToXPathLiteral(nf) & " and @nfl=" & ToXPathLiteral(nfL) & "]")
 
         If Not (styleNode Is Nothing) Then
             ' flds is a comma list in order of arrival, e.g. field 3 then field 7 gives "3,7".
@@ -293,8 +293,9 @@ Partial Module ChartXmlExporter
                     nft = 0
             End Select
 
-            ' In date formats the local string gets upper-case M.
-            If Left(fmtTag, 1) = "d" Then nfL = Replace(nfL, "m", "M")
+            ' In date formats the local string gets upper-case M for months; minutes after a colon
+            ' stay lower-case.
+            If Left(fmtTag, 1) = "d" Then nfL = Replace(Replace(nfL, "m", "M"), ":MM", ":mm")
         End If
 
         With styleNode
@@ -319,6 +320,33 @@ ErrorHandler:
         On Error Resume Next
         styleRoot.RemoveChild(styleNode)
 ExitPoint:
+    End Function
+
+    Private Function ReplaceEraYear(nf As String) As String
+        Dim sb As New System.Text.StringBuilder()
+        Dim inQuote As Boolean, inBracket As Boolean
+        Dim ch As String
+        Dim i As Integer = 1
+        Do While i <= Len(nf)
+            ch = Mid(nf, i, 1)
+            If ch = "\" AndAlso Not inQuote AndAlso i < Len(nf) Then
+                sb.Append(Mid(nf, i, 2))
+                i += 2
+                Continue Do
+            End If
+            If ch = """" AndAlso Not inBracket Then inQuote = Not inQuote
+            If Not inQuote Then
+                If ch = "[" Then inBracket = True
+                If ch = "]" Then inBracket = False
+            End If
+            If ch = "e" AndAlso Not inQuote AndAlso Not inBracket Then
+                sb.Append("yyyy")
+            Else
+                sb.Append(ch)
+            End If
+            i += 1
+        Loop
+        Return sb.ToString()
     End Function
 
     ''' <summary>
@@ -405,7 +433,7 @@ SkipCheck:
             If inf > 0 Then
 
                 ' This finds the field's style entry by its flds list.
-                xlNode = styleRoot.SelectSingleNode("xl[contains(@flds,'" & inf & "')]")
+                xlNode = styleRoot.SelectSingleNode("xl[contains(concat(',',@flds,','),'," & inf & ",')]")
 
                 If Not xlNode Is Nothing Then
 
