@@ -105,9 +105,9 @@ Partial Module ChartXmlExporter
         For bi As Integer = l To m
             For bh As Integer = k To bn
                 h = CType(b.Cells(bh, bi), Excel.Range).MergeArea
-                ' Only the first row of a merge area is taken, so a merged block is not written
-                ' once per row.
-                If IsDBNull(h.MergeCells) OrElse CBool(h.MergeCells) = False OrElse bh <= h.Row Then
+                ' Only the top-left cell of a merge area is taken, so a merged block is not
+                ' written once per row or column.
+                If IsDBNull(h.MergeCells) OrElse CBool(h.MergeCells) = False OrElse (bh <= h.Row AndAlso bi <= h.Column) Then
                     If CBool(CType(h.Cells(1, 1), Excel.Range).HasFormula) Then
                         '如果存在公式则需要处理
                         bt = CType(h.Cells(1, 1), Excel.Range).FormulaR1C1
@@ -419,8 +419,6 @@ err:
             k.SetAttribute("splitcolumn", b.Application.ActiveWindow.SplitColumn)
         End If
 
-        g.Activate()
-
         k.SetAttribute("height", i)
         k.SetAttribute("width", j)
         k.SetAttribute("fontname", StandardFontName)
@@ -432,6 +430,8 @@ err:
             k.SetAttribute("gridline", IIf(b.Application.ActiveWindow.DisplayGridlines, 1, 0))
             k.SetAttribute("header", IIf(b.Application.ActiveWindow.DisplayHeadings, 1, 0))
         End If
+
+        g.Activate()
 
         WriteRowHeights(e, b, i, _xmlDocument)
         WriteColumnWidths(e, b, j, _xmlDocument)
