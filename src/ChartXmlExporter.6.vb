@@ -81,6 +81,7 @@ Partial Module ChartXmlExporter
         Dim shape As Microsoft.Office.Interop.Excel.Shape
         Dim wsht As Microsoft.Office.Interop.Excel.Worksheet
         Dim wbk As Microsoft.Office.Interop.Excel.Workbook = ExcelHost.ExcelApplication.ActiveWorkbook
+        On Error GoTo ERR_LINE
         For Each wsht In wbk.Worksheets
             If wsht.Shapes.Count > 0 Then
                 For Each shape In wsht.Shapes
@@ -144,6 +145,7 @@ ERR_LINE: Return False
             Next
 ContinueFor:
         Next i
+        Return True
     End Function
 
     Private Sub WriteSeriesElement(ByVal srdx As Microsoft.Office.Interop.Excel.Series, ByRef xmlParent As XmlElement, ByVal arsPath As String, ByRef sRet As String)
@@ -172,11 +174,11 @@ ContinueFor:
             Err.Clear()
             ReDim sForm(2)
             sd = srdx.Name
-            sForm(0) = sd
+            sForm(0) = "=SERIES(" & sd
             rng = CType(srdx.XValues, Microsoft.Office.Interop.Excel.Range)
-            sForm(1) = rng.Address
+            sForm(1) = "'" & rng.Worksheet.Name & "'!" & rng.Address
             rng = CType(srdx.Values, Microsoft.Office.Interop.Excel.Range)
-            sForm(2) = rng.Address
+            sForm(2) = "'" & rng.Worksheet.Name & "'!" & rng.Address
         Else
             sForm = Split(sd, ",")
         End If
@@ -197,7 +199,7 @@ ContinueFor:
                 sCap = Mid(sCap, i + 1)
                 ' For an external reference such as '[Book1.xlsx]Sheet2', the text after "]" is
                 ' Sheet2' and the last character is dropped, leaving Sheet2.
-                sCap = Left(sCap, Len(sCap) - 1)
+                If sCap.EndsWith("'") Then sCap = Left(sCap, Len(sCap) - 1)
             End If
             ' A quoted sheet name loses its first and last characters, so 'My Sheet' becomes My
             ' Sheet.
@@ -231,7 +233,7 @@ ContinueFor:
             i = InStr(sCap, "]")
             If i > 1 Then
                 sCap = Mid(sCap, i + 1)
-                sCap = Left(sCap, Len(sCap) - 1)
+                If sCap.EndsWith("'") Then sCap = Left(sCap, Len(sCap) - 1)
             End If
             If sCap.StartsWith("'") Then sCap = sCap.Substring(1, sCap.Length - 2)
             AppendSheetRangeItem(CT_XV, sCap, sIV, arsPath, sRet)
@@ -266,7 +268,7 @@ ContinueFor:
         i = InStr(sCap, "]")
         If i > 1 Then
             sCap = Mid(sCap, i + 1)
-            sCap = Left(sCap, Len(sCap) - 1)
+            If sCap.EndsWith("'") Then sCap = Left(sCap, Len(sCap) - 1)
         End If
         If sCap.StartsWith("'") Then sCap = sCap.Substring(1, sCap.Length - 2)
         AppendSheetRangeItem(CT_V, sCap, sIV, arsPath, sRet)
@@ -287,6 +289,7 @@ ContinueFor:
 ' The normal path also falls through here; the XML elements stay in the document, only the local
 ' references are cleared.
 ERR_LINE:
+        If Err.Number <> 0 Then sRet = sRet & " getCharts error: " & Err.Description & Chr(13) & Chr(10)
         xmlE = Nothing
         CT_XV = Nothing
         CT_V = Nothing
