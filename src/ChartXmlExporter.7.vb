@@ -246,7 +246,7 @@ Partial Module ChartXmlExporter
 
         Index = Index + 1
         ValueBuffer(0, Index) = Excel.XlChartType.xlRadarFilled
-        ValueBuffer(1, Index) = 35
+        ValueBuffer(1, Index) = 36
         ValueBuffer(2, Index) = ResourceExternal.LoadResString("R693")
         ValueBuffer(3, Index) = ResourceExternal.LoadResString("R691")
 
