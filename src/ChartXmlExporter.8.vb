@@ -44,7 +44,9 @@ Partial Module ChartXmlExporter
             axisElement.SetAttribute("TickMarkSpacing", .TickMarkSpacing)
             ' This is called late-bound through CObj.
             axisElement.SetAttribute("VaryByCategories", IIf(CObj(targetAxis).VaryByCategories, 1, 0))
-            If .HasDisplayUnitLabel Then
+            Dim hasUnitLabel As Boolean = False
+            hasUnitLabel = .HasDisplayUnitLabel
+            If hasUnitLabel Then
                 '显示单位说明
                 axisElement.SetAttribute("HasDisplayUnitLabel", 1)
                 axisElement.SetAttribute("DisplayUnit", .DisplayUnit)
@@ -149,11 +151,11 @@ Partial Module ChartXmlExporter
             ' the SERIES arguments.
             ReDim parts(2)
             formula = chartSeries.Name
-            parts(0) = formula
+            parts(0) = "=SERIES(" & formula
             sourceRange = chartSeries.XValues
-            parts(1) = sourceRange.Address
+            parts(1) = "'" & sourceRange.Worksheet.Name & "'!" & sourceRange.Address
             sourceRange = chartSeries.Values
-            parts(2) = sourceRange.Address
+            parts(2) = "'" & sourceRange.Worksheet.Name & "'!" & sourceRange.Address
         Else
             seriesElement.SetAttribute("fomula", formula)
             parts = Split(formula, ",")
@@ -281,10 +283,10 @@ Partial Module ChartXmlExporter
             ' and drops the closing quote.
             If position > 1 Then
                 sheetName = Mid(sheetName, position + 1)
-                sheetName = Left(sheetName, Len(sheetName) - 1)
+                If sheetName.EndsWith("'") Then sheetName = Left(sheetName, Len(sheetName) - 1)
             End If
             If sheetName.StartsWith("'") Then
-                sheetName = sheetName.Substring(1, sheetName.Length - 2)
+                sheetName = sheetName.Substring(1, sheetName.Length - 2).Replace("''", "'")
             End If
             sheetIndex = FindSheetIndex(sheetName, sheetList, "")
             ' The sheet must appear in sheetList. Otherwise the R578 message, with @ replaced by
@@ -478,10 +480,10 @@ ErrorHandler:
         position = InStr(sheetName, "]")
         If position > 1 Then
             sheetName = Mid(sheetName, position + 1)
-            sheetName = Left(sheetName, Len(sheetName) - 1)
+            If sheetName.EndsWith("'") Then sheetName = Left(sheetName, Len(sheetName) - 1)
         End If
         If sheetName.StartsWith("'") Then
-            sheetName = sheetName.Substring(1, sheetName.Length - 2)
+            sheetName = sheetName.Substring(1, sheetName.Length - 2).Replace("''", "'")
         End If
         AppendSheetRangeItem(target, sheetName, cellText, sheetList, errors)
     End Sub
