@@ -310,7 +310,7 @@ l2:
             If Left(rightPart, 1) = "R" Then
                 If Not ParseRowColumnRef(rightPart, row, column, secondCell, errors) Then Exit Function
             Else
-                If Not ParseA1Reference(rightPart, row, column, secondCell, errors) Then Exit Function
+                If Not ParseA1Reference(rightPart, row, column, secondCell, errors, rowOffset, columnOffset) Then Exit Function
             End If
         End If
         ' The cells are swapped only when the second one is set and lies above or left of the
@@ -596,7 +596,13 @@ l1:
         Dim root As XmlElement = _xmlDocument.DocumentElement
         ' The sheet is matched by its n attribute and its i attribute is returned. The result is
         ' "" when the name is missing or on error.
-        sheetNode = CType(root.SelectSingleNode("sh[@n='" & sheetName & "']"), XmlElement)
+        sheetNode = Nothing
+        For Each candidate As XmlNode In root.SelectNodes("sh")
+            If CType(candidate, XmlElement).GetAttribute("n") = sheetName Then
+                sheetNode = CType(candidate, XmlElement)
+                Exit For
+            End If
+        Next
         If sheetNode Is Nothing Then
         Else
             FindSheetIndex = sheetNode.GetAttribute("i")
