@@ -198,7 +198,11 @@ HErr:
             End If
 
 
-            If Not IsNothing(lp.NumberFormat) Then
+            ' A property the rule lacks is read into a local first, so its error under Resume Next
+            ' does not run the If body.
+            Dim numberFormat As Object = Nothing
+            numberFormat = lp.NumberFormat
+            If Not IsNothing(numberFormat) Then
                 ' A number-format style is added only when the cell lies in a format range with a
                 ' positive field id. It is added when no st lists that field yet, or when no st
                 ' carries this format string.
@@ -262,7 +266,9 @@ HErr:
 
 
             ' stopIfTrue is written only when set. A missing attribute means false.
-            If lp.StopIfTrue Then
+            Dim stopIfTrue As Boolean = False
+            stopIfTrue = lp.StopIfTrue
+            If stopIfTrue Then
                 fc.SetAttribute("stopIfTrue", "1")
             End If
 
