@@ -290,7 +290,7 @@ CleanUp:
         ' errors are ignored here.
         On Error Resume Next
         If ExcelHost.ExcelApplication.ActiveSheet.Index <> shi Then
-            Dim sh1 As Excel.Worksheet = ExcelHost.ExcelApplication.Worksheets(shi)
+            Dim sh1 As Object = ExcelHost.ExcelApplication.ActiveWorkbook.Sheets(shi)
             sh1.Activate()
         End If
         If (SelRange.Address <> (ExcelHost.ExcelApplication.Selection).Address) Then SelRange.Select()
