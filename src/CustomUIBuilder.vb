@@ -112,6 +112,7 @@ Friend Class CustomUIBuilder
                 Else
                     str2 = .GetAttribute("Label")
                 End If
+                str2 = System.Security.SecurityElement.Escape(str2)
                 str = .GetAttribute("onAction")
                 ' The tip attribute selects the template. caseSaveAs and caseCopyNew add an image,
                 ' a tag and getVisible/getEnabled callbacks.
