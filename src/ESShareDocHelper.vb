@@ -10,6 +10,7 @@ Imports ESCore3.Public.cesErr
 Public Class ESShareDocHelper
 
     Private _webSocketClients As New Dictionary(Of String, ESShareDocWsClient)
+    Private ReadOnly _clientsLock As New Object
     Private _shareDocSetting As ESShareDocSetting
 
     Public Sub New()
@@ -42,17 +43,22 @@ Public Class ESShareDocHelper
                 Return False
             End If
             Dim webSocketClient As New ESShareDocWsClient
-            If _webSocketClients.ContainsKey(rcId) Then
-                webSocketClient = _webSocketClients(rcId)
-                webSocketClient.OnCaseClose()
-                _webSocketClients.Remove(rcId)
-            End If
+            SyncLock _clientsLock
+                If _webSocketClients.ContainsKey(rcId) Then
+                    webSocketClient = _webSocketClients(rcId)
+                    webSocketClient.OnCaseClose()
+                    _webSocketClients.Remove(rcId)
+                End If
+            End SyncLock
             Dim shareDocServerUrl = _shareDocSetting.GetShareDocServerUrl(SharedState.ConnectionState)
             If Not webSocketClient.OnCaseOpen(shareDocServerUrl, rcId, SharedState.ConnectionState.loginInfo.sesId,
                                                   SharedState.ConnectionState.loginInfo.authToken, applyUpdStack) Then
+                webSocketClient.OnCaseClose()
                 Return False
             End If
-            _webSocketClients.Add(rcId, webSocketClient)
+            SyncLock _clientsLock
+                _webSocketClients.Add(rcId, webSocketClient)
+            End SyncLock
             Return True
         Catch ex As Exception
             CesDebug.UnitTest_DEBUG(ex.ToString, "ces_cax_log.txt", True, "")
@@ -95,10 +101,12 @@ Public Class ESShareDocHelper
     End Sub
 
     Private Sub OnCaseSaveEnd(rcId As String, updId As Integer, updStack As String)
-        If Not _webSocketClients.ContainsKey(rcId) Then
-            Return
-        End If
-        Dim webSocketClient = _webSocketClients(rcId)
+        Dim webSocketClient As ESShareDocWsClient = Nothing
+        SyncLock _clientsLock
+            If Not _webSocketClients.TryGetValue(rcId, webSocketClient) Then
+                Return
+            End If
+        End SyncLock
         webSocketClient.OnCaseSaveEnd(updId, updStack)
     End Sub
 
@@ -116,15 +124,17 @@ Public Class ESShareDocHelper
     ''' </summary>
     Public Sub OnCaseClose(rcId As String)
         Try
-            If Not _webSocketClients.ContainsKey(rcId) Then
-                Return
-            End If
-            Dim webSocketClient = _webSocketClients(rcId)
-            If webSocketClient Is Nothing Then
-                Return
-            End If
-            webSocketClient.OnCaseClose()
-            _webSocketClients.Remove(rcId)
+            SyncLock _clientsLock
+                If Not _webSocketClients.ContainsKey(rcId) Then
+                    Return
+                End If
+                Dim webSocketClient = _webSocketClients(rcId)
+                If webSocketClient Is Nothing Then
+                    Return
+                End If
+                webSocketClient.OnCaseClose()
+                _webSocketClients.Remove(rcId)
+            End SyncLock
         Catch ex As Exception
         End Try
     End Sub
