@@ -88,10 +88,10 @@ Public Class ESShareDocWsClient
                 .SesToken = sesToken
                 .Created = System.DateTime.Now
                 .XlBookUpdStack = ""
+                readyRevData = True
                 Me.sendWsDataToServer(opEx)
             End With
 
-            readyRevData = True
             wsWaitEvent.WaitOne()
 
             If wsData.Op = OpType.OpXlBookUnlock Then
@@ -195,6 +195,7 @@ Public Class ESShareDocWsClient
         Try
 CHECK_SERVER_STATE:
             If wsClient.State <> WebSocketState.Open Then
+                Return False
             End If
 
             Dim opEx As ShareDocData = New ShareDocData
@@ -205,8 +206,8 @@ CHECK_SERVER_STATE:
                 .SesToken = ""
                 .Created = System.DateTime.Now
                 .XlBookUpdStack = ""
-                Me.sendWsDataToServer(opEx)
                 readyRevData = True
+                Me.sendWsDataToServer(opEx)
                 wsWaitEvent.WaitOne()
                 If wsData.Op = OpType.OpXlBookUnlock Then
                     showDebugMsg("可以保存，开始保存{0}")
@@ -237,9 +238,10 @@ CHECK_SERVER_STATE:
         Dim i As Integer
         Try
             If wsClient.State <> WebSocketState.Open Then
+                ws_connecting = True
                 wsClient.Open()
                 i = 1
-                While wsClient.State <> WebSocketState.Open
+                While ws_connecting AndAlso wsClient.State <> WebSocketState.Open
                     showDebugMsg("连接中..." & i)
                     Math.Max(Interlocked.Increment(i), i - 1)
                     Thread.Sleep(1)
@@ -263,9 +265,10 @@ CHECK_SERVER_STATE:
         Dim i As Integer
         Try
             If wsClient.State <> WebSocketState.Open Then
+                ws_connecting = True
                 wsClient.Open()
                 i = 1
-                While wsClient.State <> WebSocketState.Open
+                While ws_connecting AndAlso wsClient.State <> WebSocketState.Open
                     showDebugMsg("连接中..." & i)
                     Math.Max(Interlocked.Increment(i), i - 1)
                     Thread.Sleep(1)
@@ -325,6 +328,11 @@ CHECK_SERVER_STATE:
             Me.showDebugMsg("客户端发送数据:" & JsonConvert.SerializeObject(logData))
         Catch ex As Exception
             ESCore3.Public.CesDebug.UnitTest_DEBUG("sendWsDataToServer error:" & ex.Message, "ces_cax_log.txt", True)
+            wsData.Op = OpType.OpError
+            If readyRevData Then
+                readyRevData = False
+                wsWaitEvent.Set()
+            End If
         End Try
 
     End Sub
