@@ -149,49 +149,52 @@ Public Class ErrorControl
     End Function
 
     Public Shared Function GetErrMsg(ByVal errMsg As String, ByVal ParamArray params() As Object) As String
-        Dim i, intUpper, intPos As Integer
+        Dim i, intUpper, intPos, intStart As Integer
         Dim strMsg As String = errMsg
         ' With no arguments the ParamArray is empty and UBound is -1, so the text is returned
         ' unchanged.
         If IsArray(params) Then
             intUpper = UBound(params, 1)
             For i = 0 To intUpper
-                intPos = InStr(1, strMsg, "@")
+                intPos = InStr(intStart + 1, strMsg, "@")
                 If intPos <= 0 Then Exit For
-                ' Each pass replaces the first remaining "@" with the bracketed parameter: "@
-                ' of @" with ("A", "B") gives "[A] of [B]". Extra parameters are dropped and
-                ' extra "@" stay literal.
+                ' Each pass replaces the next "@" after the last inserted parameter with the
+                ' bracketed parameter: "@ of @" with ("A", "B") gives "[A] of [B]". Extra
+                ' parameters are dropped and extra "@" stay literal.
                 strMsg = Mid(strMsg, 1, intPos - 1) & "[" & params(i) & "]" & Mid(strMsg, intPos + 1)
+                intStart = intPos + Len("[" & params(i) & "]") - 1
             Next
         End If
         Return strMsg
     End Function
 
     Public Shared Function GetErrMsg1(ByVal errMsg As String, ByVal ParamArray params() As Object) As String
-        Dim i, intUpper, intPos As Integer
+        Dim i, intUpper, intPos, intStart As Integer
         Dim strMsg As String = errMsg
         If IsArray(params) Then
             intUpper = UBound(params, 1)
             For i = 0 To intUpper
-                intPos = InStr(1, strMsg, "@")
+                intPos = InStr(intStart + 1, strMsg, "@")
                 If intPos <= 0 Then Exit For
                 ' Same as GetErrMsg but without brackets: "@ of @" with ("A", "B") gives "A of
                 ' B".
                 strMsg = Mid(strMsg, 1, intPos - 1) & params(i) & Mid(strMsg, intPos + 1)
+                intStart = intPos + Len("" & params(i)) - 1
             Next
         End If
         Return strMsg
     End Function
 
     Public Shared Sub RaiseError(ByVal errNumber As Integer, ByVal errSource As String, ByVal ParamArray params() As Object)
-        Dim i, intUpper, intPos As Integer
+        Dim i, intUpper, intPos, intStart As Integer
         Dim strMsg As String = LocalizedText.GetText(CStr(errNumber))
         If IsArray(params) Then
             intUpper = UBound(params, 1)
             For i = 0 To intUpper
-                intPos = InStr(1, strMsg, "@")
+                intPos = InStr(intStart + 1, strMsg, "@")
                 If intPos <= 0 Then Exit For
                 strMsg = Mid(strMsg, 1, intPos - 1) & "[" & params(i) & "]" & Mid(strMsg, intPos + 1)
+                intStart = intPos + Len("[" & params(i) & "]") - 1
             Next
         End If
         ' Adding vbObjectError lets EchoError subtract it again and recover errNumber.
@@ -203,7 +206,7 @@ Public Class ErrorControl
         ' built up to that point.
         On Error Resume Next
         Dim blnNoRes As Boolean
-        Dim i, intUpper, intPos As Integer
+        Dim i, intUpper, intPos, intStart As Integer
         ErrMsg = LocalizedText.GetText(CStr(number))
         If Err.Number <> 0 Then
             ErrMsg = CStr(number)
@@ -218,9 +221,10 @@ Public Class ErrorControl
                     ' parameters the result stays "7".
                     ErrMsg = IIf(i = 0, "", ErrMsg & ",") & params(i)
                 Else
-                    intPos = InStr(1, ErrMsg, "@")
+                    intPos = InStr(intStart + 1, ErrMsg, "@")
                     If intPos > 0 Then
                         ErrMsg = Mid(ErrMsg, 1, intPos - 1) & "[" & params(i) & "]" & Mid(ErrMsg, intPos + 1)
+                        intStart = intPos + Len("[" & params(i) & "]") - 1
                     Else
                         Exit For
                     End If
