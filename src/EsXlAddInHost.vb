@@ -706,6 +706,7 @@ Friend Class EsXlAddInHost
         Catch excep As COMException
             m_oOperator.logout()
         Catch excep1 As Exception
+            m_ErrMsg = excep1.Message
         End Try
         Return False
     End Function
