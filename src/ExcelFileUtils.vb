@@ -205,7 +205,7 @@ Friend Module ExcelFileUtils
         If lngReturn > 32 Then Return True
         If lngReturn = SE_ERR_NOASSOC Then
             strCmd = "SHELL32 " + "OpenAs_RunDLL " + pstrFileName
-            lngReturn = ShellExecute(0, "open", "rundll32.exe", strCmd, 0, SW_SHOWDEFAULT)
+            lngReturn = ShellExecute(0, "open", "rundll32.exe", strCmd, vbNullString, SW_SHOWDEFAULT)
             If lngReturn > 32 Then Return True
         End If
         Return False
