@@ -5,6 +5,7 @@ Imports System.Collections.Specialized
 Imports System.ComponentModel
 Imports System.Drawing.Printing
 Imports System.Windows.Forms
+Imports System.Linq
 
 Module ReportHelpers
     '外部调用函数
@@ -344,7 +345,7 @@ ByVal lpString2 As IntPtr) As Int32
             Dim strName As String
             For pcReturned = 1 To FormCount
                 strName = GetFormName(CType(frm(pcReturned - 1).NamePtr, IntPtr))
-                If PaperNames.Contains(strName) Then
+                If PaperNames.Values.Cast(Of Object)().Contains(strName) Then
                     strName = "knownPaper" & pcReturned
                 End If
                 ' Keys are the 1-based form position, so the name under key n pairs with
@@ -360,6 +361,7 @@ ByVal lpString2 As IntPtr) As Int32
         Exit Sub
 
 FuncError:
+        If hPrinter <> IntPtr.Zero Then ClosePrinter(hPrinter)
         MsgBox("Error in getting paper info on this computer: " & vbCrLf & Err.Description, MsgBoxStyle.OkOnly Or MsgBoxStyle.Critical)
     End Sub
     Public Function GetFormName(ByVal pInfoPrName As IntPtr) As String
@@ -422,10 +424,22 @@ FuncError:
         pForm.Margins.Right = pForm.Size.Width
         pForm.Margins.Bottom = pForm.Size.Height
 
-        ReDim bForm(0 To Len(pForm))
-        MoveMemory(bForm(0), pForm, Len(pForm))
+        ' Native FORM_INFO_1A: Flags, ANSI name pointer (pointer-aligned), size and rectangle.
+        Dim pName As IntPtr = Marshal.StringToHGlobalAnsi(FormName)
+        ReDim bForm(0 To 2 * IntPtr.Size + 23)
+        BitConverter.GetBytes(pForm.Flags).CopyTo(bForm, 0)
+        If IntPtr.Size = 8 Then
+            BitConverter.GetBytes(pName.ToInt64()).CopyTo(bForm, 8)
+        Else
+            BitConverter.GetBytes(pName.ToInt32()).CopyTo(bForm, 4)
+        End If
+        Dim vals() As Int32 = {pForm.Size.Width, pForm.Size.Height, pForm.Margins.Left, pForm.Margins.Top, pForm.Margins.Right, pForm.Margins.Bottom}
+        For i As Integer = 0 To 5
+            BitConverter.GetBytes(vals(i)).CopyTo(bForm, 2 * IntPtr.Size + 4 * i)
+        Next
 
         NotFunRet = AddForm(hPrinter, 1, bForm(0))
+        Marshal.FreeHGlobal(pName)
 
         If NotFunRet = 0 Then ' Adding failed
             ' 80 is the Win32 "file exists" code, so a form already registered under this name
