@@ -81,6 +81,7 @@ Public Class PubFunc
             sourceImage.Dispose()
             nfsImg = New MemoryStream
             targetMS.WriteTo(nfsImg)
+            nfsImg.Position = 0
             sourceImage = Bitmap.FromStream(nfsImg)
         End If
         Dim jgpEncoder As ImageCodecInfo = GetEncoder(Imaging.ImageFormat.Jpeg)
@@ -200,8 +201,8 @@ Public Class PubFunc
         proc.StartInfo.FileName = "cmd.exe"
         proc.StartInfo.UseShellExecute = False
         proc.StartInfo.RedirectStandardInput = True
-        proc.StartInfo.RedirectStandardOutput = True
-        proc.StartInfo.RedirectStandardError = True
+        proc.StartInfo.RedirectStandardOutput = False
+        proc.StartInfo.RedirectStandardError = False
         proc.StartInfo.CreateNoWindow = True
 
         proc.Start()
@@ -210,6 +211,7 @@ Public Class PubFunc
         ' finish.
         proc.StandardInput.WriteLine(command)
         proc.StandardInput.WriteLine("exit")
+        proc.Dispose()
 
     End Sub
 
