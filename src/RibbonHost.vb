@@ -26,7 +26,11 @@ Friend Class RibbonHost
             End If
         Else
 
-            CObj(m_ribbonUI).ActivateTab("tab_0")
+            If ExcelHost.IsVer14AndAbove Then
+                CObj(m_ribbonUI).ActivateTab("tab_0")
+            Else
+                KeyboardHelper.SendKeysKeepingToggles(KeyboardHelper.KeySendTarget.kActiveRibbonTab, "%S{F6}", Nothing)
+            End If
         End If
 
     End Sub
