@@ -354,9 +354,12 @@ Public Class RtDataExporter
             ' items are resolved against m_oSrcTabs and oDestTabsSrc.
             oSrcFld = FindField(v_kk, oSrcTabs, oSrcTab)
             oField = FindXlField(oSrcFld, oSrcTab, oDestTabs)
+            If oField Is Nothing Then Continue For
             oTable = oField.Parent
 
             For j = 1 To cellSources.Item(v_kk).Count
+
+                If oTable.Style = CESEnum_TabStyle.simple AndAlso j < cellSources.Item(v_kk).Count Then Continue For
 
                 ' 单记录多源表, 不及simple表格严谨, OK
                 If (oTable.Style <> CESEnum_TabStyle.simple AndAlso oTable.Style <> CESEnum_TabStyle.cross) OrElse
@@ -373,6 +376,7 @@ Public Class RtDataExporter
                         oSrcFld2 = FindField(cellSources(v_kk)(j), m_oSrcTabs, oSrcTab2)
                         bMulti = False
                         oField2 = FindXlField(oSrcFld2, oSrcTab2, oDestTabsSrc)
+                        If oField2 Is Nothing Then Continue For
                         oTable2 = oField2.Parent
                     End If
 
