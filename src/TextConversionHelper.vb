@@ -179,11 +179,12 @@ L0:
         End If
         isNegative = iNum < 0  '判断是否为负数
         iNum = Math.Abs(Decimal.Round(iNum, 2))
-        If InStr(iNum.ToString, ".", CompareMethod.Binary) = 0 Then
-            strWork = iNum.ToString
+        Dim strNum As String = iNum.ToString(System.Globalization.CultureInfo.InvariantCulture)
+        If InStr(strNum, ".", CompareMethod.Binary) = 0 Then
+            strWork = strNum
         Else
-            strWork = Left(iNum.ToString, InStr(iNum.ToString, ".", CompareMethod.Binary) - 1)
-            strDecimals = Mid(iNum.ToString, InStr(iNum.ToString, ".", CompareMethod.Binary) + 1)
+            strWork = Left(strNum, InStr(strNum, ".", CompareMethod.Binary) - 1)
+            strDecimals = Mid(strNum, InStr(strNum, ".", CompareMethod.Binary) + 1)
         End If
 
         For I = 0 To 4
