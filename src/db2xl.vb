@@ -20,8 +20,7 @@ Partial Friend Class CaseBook
         Dim nTables As Integer
         nTables = RtTables.Count()
         If nTables = 0 Then Return True
-        ' Prompt-cell styling is cleared before the save and restored only after every table has
-        ' been written.
+        ' Prompt-cell styling is cleared before the save and restored before the function returns.
         [Operator].ClearStyleOfFillPromptCell_All()
 
         Dim oTable As ESRtTable
@@ -39,6 +38,7 @@ Partial Friend Class CaseBook
 
                 If rtRepo.CreateBigCrossTable(oTable) = False Then
                     ESClient10.ErrorControl.EchoError(ESClient10.AppInstance.ExcelAppHwnd, rtRepo.ErrNumber, rtRepo.ErrDescription, "Xl_2_Db", True, False)
+                    [Operator].SetStyleOfFillPromptCell_All()
                     Return False
                 End If
 
@@ -51,6 +51,7 @@ Partial Friend Class CaseBook
 
                 If rtRepo.CreateBigDetailTable(oTable) = False Then
                     ESClient10.ErrorControl.EchoError(ESClient10.AppInstance.ExcelAppHwnd, rtRepo.ErrNumber, rtRepo.ErrDescription, "Xl_2_Db", True, False)
+                    [Operator].SetStyleOfFillPromptCell_All()
                     Return False
                 End If
 
@@ -65,6 +66,7 @@ Partial Friend Class CaseBook
             If ESClient10.PubFunc.ItemExists(CStr(oTblBigTxt2DB.TabId), strTableIdOfBigData, ",") Then
                 If Not Me.SaveTableData(oTblBigTxt2DB, bForPreview) Then
                     ESClient10.ErrorControl.EchoError(ESClient10.AppInstance.ExcelAppHwnd, [Error].ErrNumber, [Error].ErrDescription, "Xl_2_Db", True, False)
+                    [Operator].SetStyleOfFillPromptCell_All()
                     Return False
                 End If
             End If
@@ -319,9 +321,14 @@ Partial Friend Class CaseBook
         Next
         If String.IsNullOrEmpty(fldIds) OrElse String.IsNullOrEmpty(tabIds) Then Return propInfo
 
-        ' Example: "3.10,3.11,4.7" gives "select F10,F11,F7 from T3,T4 where kk=?"; several tables
-        ' are joined with no join condition.
-        Dim Sql As String = String.Format("select {0} from {1} where kk=?", fldIds, tabIds)
+        ' Example: "3.10,3.11,4.7" gives "select F10,F11,F7 from T3,T4 where T3.kk=? and T4.kk=T3.kk";
+        ' several tables are joined on kk.
+        Dim tabList() As String = tabIds.Split(","c)
+        Dim kkCond As String = tabList(0) & ".kk=?"
+        For j As Integer = 1 To tabList.Length - 1
+            kkCond = kkCond & " and " & tabList(j) & ".kk=" & tabList(0) & ".kk"
+        Next
+        Dim Sql As String = String.Format("select {0} from {1} where {2}", fldIds, tabIds, kkCond)
 
         Dim cTmpPar As cESParams
         cTmpPar = New cESParams
