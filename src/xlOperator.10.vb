@@ -326,7 +326,7 @@ Partial Public Class xlOperator
         Dim lst As New List(Of String)
         For Each kvp As KeyValuePair(Of String, Tuple(Of String, ControlInfo)) In _controlRegistry
             k = kvp.Key.Split("-"c)
-            If k(0) = wbName Then lst.Add(kvp.Key)
+            If String.Join("-", k, 0, k.Length - 3) = wbName Then lst.Add(kvp.Key)
         Next
         For Each s As String In lst
             _controlRegistry.Remove(s)
