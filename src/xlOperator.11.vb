@@ -347,6 +347,7 @@ Partial Public Class xlOperator
         Dim actFlag As Boolean
 
         Dim bFlag As Boolean = Me.screenRefresh(False) '合并单元格太多时，界面会跳动，所以需要停止刷新
+        Try
 
         ' The book structure stays protected when KeepBookProtected is set, unless the call is
         ' made for saving the file.
@@ -392,10 +393,12 @@ Partial Public Class xlOperator
                 bRet = True
             End If
         End If
+        Finally
         ' Refresh is turned back on only if screenRefresh(False) returned True.
         If bFlag Then
             Me.screenRefresh(True)
         End If
+        End Try
 
         ' Returns True when at least one sheet call reported success; the book-level unprotect
         ' does not count.
@@ -411,11 +414,14 @@ Partial Public Class xlOperator
             book = ExcelHost.ExcelApplication.ActiveWorkbook
         End If
         Dim bFlag As Boolean = Me.screenRefresh(False)
+        Try
         ' Unlike UnProtectBook, this ignores KeepBookProtected.
         book.Unprotect(pwd)
+        Finally
         If bFlag Then
             Me.screenRefresh(True)
         End If
+        End Try
 
     End Sub
 
@@ -571,7 +577,7 @@ Partial Public Class xlOperator
         If tabStyle = CESEnum_TabStyle.byRow Then
             ' For rows, the bottom edge is set again from the source, cell by cell, but only
             ' across the used range. Columns get no such pass.
-            For Each cUse As Range In DirectCast(wks.UsedRange.Rows(usedIndex), Microsoft.Office.Interop.Excel.Range).Cells
+            For Each cUse As Range In DirectCast(wks.UsedRange.Rows(usedIndex - wks.UsedRange.Row + 1), Microsoft.Office.Interop.Excel.Range).Cells
                 cSel = wks.Cells(selIndex, cUse.Column)
 
                 If cSel.Borders(XlBordersIndex.xlEdgeBottom).LineStyle <> cUse.Borders(XlBordersIndex.xlEdgeBottom).LineStyle Then
