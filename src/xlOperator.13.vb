@@ -172,7 +172,7 @@ Partial Public Class xlOperator
         If setFormula Then
             '避免 设置日期时，值变为日期值而非公式
             If CStr(rg.NumberFormat) = "@" Then
-                rg.NumberFormat = "G/通用格式"
+                rg.NumberFormatLocal = ExcelHost.ExcelApplication.International(Microsoft.Office.Interop.Excel.XlApplicationInternational.xlGeneralFormatName)
             End If
             rg.FormulaR1C1 = va
         Else
@@ -270,7 +270,13 @@ Partial Public Class xlOperator
             End If
         End If
 
-        v = rg.FormulaR1C1
+        Dim fv As Object = rg.FormulaR1C1
+        If TypeOf fv Is Object(,) Then
+            v = CType(fv, Object(,))
+        Else
+            v = CType(System.Array.CreateInstance(GetType(Object), New Integer() {1, 1}, New Integer() {1, 1}), Object(,))
+            v(1, 1) = fv
+        End If
 
         If Not matchSetV Then
             If setFormula Then
