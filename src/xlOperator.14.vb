@@ -41,20 +41,25 @@ Partial Public Class xlOperator
             If ExcelHost.ExcelApplication.ReferenceStyle = Excel.XlReferenceStyle.xlA1 Then
                 Try
                     If IsSingleCell(rng) Then
-                        ' Removing "$" makes the address relative, so the formula tests the cell
-                        ' it sits on. For example, $B$3 becomes B3.
-                        Dim tAddr As String = rng.Address(, , Excel.XlReferenceStyle.xlA1).Replace("$", "")
+                        ' The absolute address names the cell itself, so the formula tests the cell
+                        ' it sits on whichever cell is active. For example, $B$3.
+                        Dim tAddr As String = rng.Address(, , Excel.XlReferenceStyle.xlA1)
                         vf = "=OR(" & tAddr & "="""",ISNUMBER(" & tAddr & "))"
                         rng.Validation.Add(Excel.XlDVType.xlValidateCustom, CESDVAlertStyle.CESValidAlertStop, , vf) '自定义设置
                     Else
                         ' Each cell gets its own formula that names that cell, so every cell
                         ' checks only its own value.
                         For Each iR As Excel.Range In rng
-                            Dim tAddr As String = iR.Address(, , Excel.XlReferenceStyle.xlA1).Replace("$", "")
+                            Dim tAddr As String = iR.Address(, , Excel.XlReferenceStyle.xlA1)
                             vf = "=OR(" & tAddr & "="""",ISNUMBER(" & tAddr & "))"
                             iR.Validation.Add(Excel.XlDVType.xlValidateCustom, CESDVAlertStyle.CESValidAlertStop, , vf) '自定义设置
                         Next
                     End If
+                Catch ex As Exception
+                End Try
+            Else
+                Try
+                    rng.Validation.Add(Excel.XlDVType.xlValidateCustom, CESDVAlertStyle.CESValidAlertStop, , vf) '自定义设置
                 Catch ex As Exception
                 End Try
             End If
@@ -334,6 +339,7 @@ Partial Public Class xlOperator
             End With
             If rcFlag = CESEnum_TabStyle.byRow Then
                 '删掉的行
+                If r1 > r2_0 Or r2 < r1_0 Then Continue For
                 If r1 < r1_0 Then r1 = r1_0
                 If r2 > r2_0 Then r2 = r2_0
                 ' Keeps the end no lower than the start so every block has a count of at least 1.
@@ -356,6 +362,7 @@ Partial Public Class xlOperator
                 End If
             Else
                 '删掉的列
+                If c1 > c2_0 Or c2 < c1_0 Then Continue For
                 If c1 < c1_0 Then c1 = c1_0
                 If c2 > c2_0 Then c2 = c2_0
                 If c2 < c1 Then c2 = c1 '避差
@@ -450,7 +457,7 @@ Partial Public Class xlOperator
             End With
             rng = CType(ok.Cells(fr1, fc1), Excel.Range)
             v = rng.Value2
-            If IsError(v) Then
+            If IsError(v) OrElse TypeOf v Is Integer Then
                 v = ""
             End If
             ' A cell holding only a non-breaking space is reported as empty, as are error values.
