@@ -92,8 +92,9 @@ Partial Public Class xlOperator
             ' chd is a divisor below, so the DpiHelper call is made first whenever it is still
             ' zero.
             If LocalizedText.chd = 0.0! Then
-                Dim f As New EsXlUI.frmRun_Date
-                MetroFramework.DpiHelper.GetDpi(f)
+                Using f As New EsXlUI.frmRun_Date
+                    MetroFramework.DpiHelper.GetDpi(f)
+                End Using
             End If
 
             Dim rng As Excel.Range = ExcelHost.ExcelApplication.ActiveCell.MergeArea
@@ -347,7 +348,7 @@ Partial Public Class xlOperator
                 Try
                     sheet.Paste()
                 Catch ex As Exception
-
+                    ExcelHost.atn(ex, "Paste")
                 End Try
             End If
 
@@ -364,7 +365,7 @@ Partial Public Class xlOperator
                 Try
                     sheet.Paste()
                 Catch ex As Exception
-
+                    ExcelHost.atn(ex, "Paste")
                 End Try
             End If
         End If
