@@ -122,6 +122,7 @@ Partial Public Class xlOperator
                                             ByVal BlackAndWhite As String, ByVal PaperSize As String) Implements IOperator.refreshExcelPageSetup
 
         ExcelHost.ExcelApplication.EnableEvents = False
+        Try
         Dim objSheet As Excel.Worksheet = TryCast(ExcelHost.ExcelApplication.ActiveSheet, Excel.Worksheet)
         Dim objPageSetup As Excel.PageSetup
         objPageSetup = objSheet.PageSetup
@@ -180,8 +181,10 @@ Partial Public Class xlOperator
 
 
         objPageSetup = Nothing
+        Finally
         ' Events are always switched back on here, whatever their state was before.
         ExcelHost.ExcelApplication.EnableEvents = True
+        End Try
 
     End Sub
 
@@ -277,6 +280,7 @@ Partial Public Class xlOperator
         dictHyp = Nothing
         oRng = Nothing
         ExcelHost.ExcelApplication.EnableEvents = False
+        Try
         oBk = ExcelHost.ExcelApplication.Workbooks.Add
         '設定隱藏
         iSheetCount = oBk.Worksheets.Count
@@ -353,8 +357,10 @@ Partial Public Class xlOperator
         End If
         ' The last argument is 1 for ".xls" or ".esd" names and 0 for any other extension.
         saveBook("", fileName, "", "", False, IIf(Not (LCase(Right(fileName, 4)) = ".xls" OrElse LCase(Right(fileName, 4)) = ".esd"), 0, 1))
+        Finally
         If oBk IsNot Nothing Then oBk.Close(False)
         ExcelHost.ExcelApplication.EnableEvents = True
+        End Try
         oBk = Nothing
         oSh = Nothing
         If IsArray(vHyp) Then
@@ -385,6 +391,7 @@ Partial Public Class xlOperator
         dictHyp = Nothing
         oRng = Nothing
         ExcelHost.ExcelApplication.EnableEvents = False
+        Try
         Dim r As Integer
         Dim c As Integer
 
@@ -464,8 +471,10 @@ Partial Public Class xlOperator
         Next
         oSh.Columns.AutoFit()
         saveBook("", fileName, "", "", False, IIf(Not (LCase(Right(fileName, 4)) = ".xls" OrElse LCase(Right(fileName, 4)) = ".esd"), 0, 1))
+        Finally
         If oBk IsNot Nothing Then oBk.Close(False)
         ExcelHost.ExcelApplication.EnableEvents = True
+        End Try
         oRng = Nothing
         oSh = Nothing
         oBk = Nothing
