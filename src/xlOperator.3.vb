@@ -46,7 +46,7 @@ Partial Public Class xlOperator
         Dim fltsRange As Excel.Range = Nothing
         Dim dataRange As Excel.Range = Nothing
 
-        Dim bk As Excel.Workbook
+        Dim bk As Excel.Workbook = Nothing
         Dim sh0 As Excel.Worksheet
         Dim shCount As Integer
         Dim irc As Integer
@@ -59,6 +59,7 @@ Partial Public Class xlOperator
         ' Events stay off while the workbook is open, so its event handlers do not run. They
         ' are turned back on after it closes.
         ExcelApplication.EnableEvents = False
+        Try
         bk = ExcelApplication.Workbooks.Open(fileName)
         shCount = bk.Worksheets.Count
         ' The criteria sheet is added after shCount is taken, so the sheet loop below never
@@ -161,10 +162,12 @@ Partial Public Class xlOperator
             data = Nothing
         End If
 
-        If Not bk Is Nothing Then
-            bk.Close(False)
-        End If
-        ExcelApplication.EnableEvents = True
+        Finally
+            If Not bk Is Nothing Then
+                bk.Close(False)
+            End If
+            ExcelApplication.EnableEvents = True
+        End Try
 
         fltsRange = Nothing
         dataRange = Nothing
