@@ -209,6 +209,7 @@ Partial Public Class xlOperator
                 ' an error. Resume Next then leaves ct at 0, so the plain-clear branch runs.
                 On Error Resume Next
                 ct = GetSpecialCells(Rng, Excel.XlCellType.xlCellTypeFormulas).Count
+                On Error GoTo 0
                 If ct > 0 Then
                     ' This branch only handles multi-cell ranges, because a single unmerged cell
                     ' passes IsMergedArea. Formula therefore returns a 2-D array. Constants are
