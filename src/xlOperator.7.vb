@@ -173,6 +173,7 @@ Partial Public Class xlOperator
                     ' on each cell is saved and returned.
                     If nms.ContainsKey(tmpPath) Then
                         '-----重名处理
+                        img.Dispose()
                         Continue For
                     End If
                     ' Maps the file name to the shape name, which ExportPngPictures matches
@@ -188,6 +189,7 @@ Partial Public Class xlOperator
                     shapeName = path & "\" & tmpPath
                     rng = Nothing
                     img.Save(shapeName)
+                    img.Dispose()
                     arrPic(3, num2) = shp.Left
                     arrPic(4, num2) = shp.Top
                     arrPic(6, num2) = shp.Width
@@ -208,20 +210,24 @@ Partial Public Class xlOperator
 
     Private Sub ExportPngPictures(nms As Dictionary(Of String, String), picFolder As String)
         '切换到新建文件名字(可以是xls/ xlsx)
+        Dim tmpFile As String = Nothing
+        Dim zComp As ZipFile = Nothing
         Try
             '----拷贝临时文件(保存为xlsx后缀)
-            Dim tmpFile As String = System.IO.Path.GetTempFileName
+            tmpFile = System.IO.Path.GetTempFileName
             CType(ExcelHost.ExcelApplication.ActiveWorkbook, Workbook).SaveCopyAs(tmpFile)
             If Not CType(ExcelHost.ExcelApplication.ActiveWorkbook, Workbook).FullName.EndsWith(".xlsx") Then
                 Dim bk As Workbook = ExcelHost.ExcelApplication.Workbooks.Open(tmpFile)
+                Dim firstTmp As String = tmpFile
                 '-----另名----最好是以xlsx保存
                 tmpFile = System.IO.Path.GetTempFileName
                 ' Only an OpenXML workbook is a zip package whose drawing XML and media can be
                 ' read, so other formats are saved again as xlsx first.
                 bk.SaveAs(tmpFile, XlFileFormat.xlOpenXMLWorkbook, , , , , XlSaveAsAccessMode.xlNoChange)
                 bk.Close()
+                File.Delete(firstTmp)
             End If
-            Dim zComp As ZipFile = New ZipFile(tmpFile)
+            zComp = New ZipFile(tmpFile)
             Dim dXmlContent As Dictionary(Of String, String) = New Dictionary(Of String, String)
             Dim zDraw As ZipEntry
             Dim msIn As MemoryStream
@@ -262,7 +268,13 @@ Partial Public Class xlOperator
                                 If node IsNot Nothing Then
                                     If node.Attributes("r:embed") IsNot Nothing Then
                                         idEmbed = node.Attributes("r:embed").Value
-                                        DI.Add(idName, Path.GetFileName(xmlFile) & ".rels." & idEmbed)
+                                        If DI.ContainsKey(idName) Then
+                                            ' The name is on more than one drawing, so which picture it
+                                            ' names is unknown: those keep the captured image.
+                                            DI(idName) = ""
+                                        Else
+                                            DI.Add(idName, Path.GetFileName(xmlFile) & ".rels." & idEmbed)
+                                        End If
                                     End If
                                 End If
                             End If
@@ -326,10 +338,14 @@ Partial Public Class xlOperator
                     End If
                 End If
             Next
-            zComp.Close()
-            File.Delete(tmpFile)
         Catch ex As Exception
 
+        Finally
+            If zComp IsNot Nothing Then zComp.Close()
+            Try
+                If tmpFile IsNot Nothing Then File.Delete(tmpFile)
+            Catch
+            End Try
         End Try
     End Sub
 
@@ -429,6 +445,7 @@ Partial Public Class xlOperator
                             Dim img As Image = CType(dataObject.GetData(DataFormats.Bitmap), Image)
                             If img IsNot Nothing Then
                                 img.Save(path)
+                                img.Dispose()
                                 Return True
                             End If
                         End If
