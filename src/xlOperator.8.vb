@@ -125,7 +125,7 @@ Partial Public Class xlOperator : Inherits System.Runtime.InteropServices.Standa
                     Dim ra As Excel.Range
                     For Each ra In rngF
                         If IsNumeric(ra.Value2) AndAlso CDbl(ra.Value2) = 0 Then
-                            arrV(ra.Row - r1 + 1, ra.Column - c1 + 1) = ""
+                            arrV(ra.Row - rng.Row + 1, ra.Column - rng.Column + 1) = ""
                         End If
                     Next
                 End If
@@ -183,9 +183,9 @@ Partial Public Class xlOperator : Inherits System.Runtime.InteropServices.Standa
     End Function
 
     Private Sub FillRangeValues(ByRef arr As Object(,), ByRef sht As Excel.Worksheet, ByRef rng As Excel.Range, r1 As Integer, c1 As Integer, r2 As Integer, c2 As Integer)
-        ' When every cell is merged, the whole array gets the value of the first merge area's
+        ' When the range is a single merge area, the whole array gets the value of its
         ' anchor.
-        If Not IsDBNull(rng.MergeCells) AndAlso CBool(rng.MergeCells) AndAlso CType(rng.Cells(1, 1), Excel.Range).MergeArea.Areas.Count = 1 Then
+        If Not IsDBNull(rng.MergeCells) AndAlso CBool(rng.MergeCells) AndAlso CType(rng.Cells(1, 1), Excel.Range).MergeArea.Address = rng.Address Then
             Dim v0 = CType(CType(rng.Cells(1, 1), Excel.Range).MergeArea.Cells(1, 1), Excel.Range).Value2
             Dim rowCount = r2 - r1 + 1
             Dim colCount = c2 - c1 + 1
@@ -363,6 +363,7 @@ Partial Public Class xlOperator : Inherits System.Runtime.InteropServices.Standa
                 Try
                     sht.Paste()
                 Catch ex As Exception
+                    rng.Merge()
                     Throw New Exception(ex.Message)
                 End Try
             End If
