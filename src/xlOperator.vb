@@ -330,9 +330,9 @@ Partial Public Class xlOperator
     ''' <remarks></remarks>
     Public ReadOnly Property ActivateWorkBook() As String Implements IOperator.ActivateWorkBook
         Get
-            ' Checks the workbook count rather than ActiveWorkbook, and returns an empty string
-            ' when no workbook is open.
-            If ExcelHost.ExcelApplication.Workbooks.Count = 0 Then
+            ' Checks the workbook count and ActiveWorkbook, and returns an empty string
+            ' when no workbook is open or active.
+            If ExcelHost.ExcelApplication.Workbooks.Count = 0 OrElse ExcelHost.ExcelApplication.ActiveWorkbook Is Nothing Then
                 Return ""
             End If
             Return CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Name
@@ -639,8 +639,8 @@ Partial Public Class xlOperator
             Return Not CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Saved
         End Get
         Set(ByVal value As Boolean)
-            If CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Saved <> value Then
-                CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Saved = value
+            If CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Saved <> (Not value) Then
+                CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Saved = Not value
             End If
         End Set
     End Property
@@ -673,7 +673,7 @@ Partial Public Class xlOperator
             If sheetId <= 0 Then
                 Return ""
             End If
-            If sheetId > CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Sheets.Count Then
+            If sheetId > CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Worksheets.Count Then
                 Return ""
             End If
             Return CType(CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Worksheets(sheetId), Excel.Worksheet).Name
