@@ -141,4 +141,18 @@ Public Class CaseBookTests
         Assert.Equal("3|1|1|3|" & file, c.Query("select rtfId||'|'||sh||'|'||r||'|'||c||'|'||path from case_pic where kk='K1'"))
         Assert.Equal(1, c.Sheet.Shapes.Count)
     End Sub
+
+    <Fact>
+    Public Sub APictureMovedToAnotherCellKeepsItsRecordOnSave()
+        Dim c As New OpenedCase("insert into T1(kk) values('K1')")
+        Dim file = Path.Combine(Path.GetDirectoryName(DBHelper.StorePath), "p.png")
+        Using bmp As New Drawing.Bitmap(4, 4)
+            bmp.Save(file)
+        End Using
+        c.Book.AddPic(file, 1, 1, 3)
+        Dim shape = c.Sheet.Shapes.Item(1)
+        shape.Top = CSng(c.Sheet.Range("D2").Top) : shape.Left = CSng(c.Sheet.Range("D2").Left)
+        Assert.True(c.Book.SaveCasePictures(), c.Book.GetErrDescription())
+        Assert.Equal("2|4|" & file, c.Query("select r||'|'||c||'|'||path from case_pic where kk='K1'"))
+    End Sub
 End Class
