@@ -155,4 +155,21 @@ Public Class CaseBookTests
         Assert.True(c.Book.SaveCasePictures(), c.Book.GetErrDescription())
         Assert.Equal("2|4|" & file, c.Query("select r||'|'||c||'|'||path from case_pic where kk='K1'"))
     End Sub
+
+    <Fact>
+    Public Sub IgnoredCharsAreStrippedPastAnEmptyCell()
+        Dim c As New OpenedCase("update es.ESRtField set IgnoreChar='-' where Id=4")
+        c.Sheet.Range("A4").Value2 = "a-b"
+        c.Book.ApplyCellRule(1, 3, 1, 4, 1, False)
+        Assert.Equal("ab", c.Cell("A4"))
+    End Sub
+
+    <Fact>
+    Public Sub AValueTypedIntoACascadeSelectIsPutBack()
+        Dim c As New OpenedCase("update es.ESRtField set StdType=4 where Id=6", "insert into T1(kk,F6) values('K1','North')")
+        c.Book.CurrentValue = "North"
+        c.Sheet.Range("A6").Value2 = "typed"
+        c.Book.ApplyCellRule(1, 6, 1, 6, 1, False)
+        Assert.Equal("North", c.Cell("A6"))
+    End Sub
 End Class
