@@ -359,7 +359,7 @@ Partial Public Class xlOperator
                 Next
                 ' The sheet that was active before the loop is reactivated.
                 If TryCast(ExcelHost.ExcelApplication.ActiveSheet, Worksheet).Index <> sheetIndex Then
-                    TryCast(ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets(sheetIndex), _Worksheet).Activate()
+                    TryCast(ExcelHost.ExcelApplication.ActiveWorkbook.Sheets(sheetIndex), _Worksheet).Activate()
                 End If
                 If eventsWereOn Then
                     EnableEvent(True)
