@@ -109,7 +109,7 @@ Partial Public Class xlOperator
         Dim actSheetIndex As Integer = TryCast(ExcelApplication.ActiveSheet, Worksheet).Index
         sh.Unprotect(pwd)
         If actSheetIndex <> TryCast(ExcelApplication.ActiveSheet, Worksheet).Index Then
-            TryCast(ExcelApplication.ActiveWorkbook.Worksheets(actSheetIndex), Worksheet).Activate()
+            TryCast(ExcelApplication.ActiveWorkbook.Sheets(actSheetIndex), Worksheet).Activate()
         End If
         ' Returns True only when this call removed the protection.
         If Not sh.ProtectContents Then Return True
