@@ -86,4 +86,18 @@ Public Class OperatorTests
         Assert.Equal("Tmp_7", clicked)
     End Sub
 
+    <Fact>
+    Public Sub WebContentKeepsSheetSettingsAndNumberFormats()
+        _sheet.Name = "Bob's"
+        _sheet.Range("A1").Value2 = 5
+        _sheet.Range("A1").NumberFormat = "0.00;[Red]-0.00"
+        Dim cs As String = ""
+        Assert.True(_op.tmp_createWebContent(cs, "<ops><sh n=""Bob's""/></ops>", "<cls><cl sh=""1"" s=""1""><c r1=""1"" c1=""1"" i=""3""/></cl></cls>"))
+        Dim doc As New System.Xml.XmlDocument
+        doc.LoadXml(cs)
+        ' A quote in the sheet name still finds its settings; a colour tag is no era year.
+        Assert.NotNull(doc.SelectSingleNode("WebContent/ops/sh/att"))
+        Assert.Equal("0.00;[Red]-0.00", doc.SelectSingleNode("WebContent/sts/st/@nf").Value)
+    End Sub
+
 End Class
