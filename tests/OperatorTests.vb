@@ -31,6 +31,20 @@ Public Class OperatorTests
         Assert.Equal("Pen", v(1, 1))
         Assert.Equal("12", v(2, 1))
         Assert.Equal("12", v(2, 2))
+        ' B5 lies in the merged A5:B5, so the read widens to A5:C5; its formula's 0 is blanked.
+        _sheet.Range("A5").Formula = "=1-1"
+        _sheet.Range("A5:B5").Merge()
+        v = _op.GetRngVal_(1, 5, 2, 5, 3, True)
+        Assert.Equal("", v(1, 1))
+    End Sub
+
+    <Fact>
+    Public Sub DeletingSelectedRowsTakesOnlyTheSelectedRowsOfTheTable()
+        ' Rows 5-20 are the table; the area B2:B3 lies above it.
+        _sheet.Range("B2:B3,B8").Select()
+        Dim pieces As New Microsoft.VisualBasic.Collection
+        Assert.True(_op.DeleteRCSelection(CESEnum_TabStyle.byRow, 5, 20, 1, 5, pieces))
+        Assert.Equal({"8:1"}, pieces.Cast(Of String)().ToArray())
     End Sub
 
     <Fact>
