@@ -258,7 +258,11 @@ Partial Friend Class CaseBook
                         If isPic Then
                             ' With a where filter, saving is skipped here and UpdateLinkedCases
                             ' takes over after the loop.
-                            If Not isWhr Then SaveLinkOrPicture(b, fld, CStr(val), i + g - 1, 0, "")
+                            If Not isWhr Then
+                                Dim strVal As String = CStr(val)
+                                SaveLinkOrPicture(b, fld, strVal, i + g - 1, 0, "")
+                                If strVal <> CStr(val) Then val = strVal
+                            End If
                             If fld.FldSpecial Then SaveCellPosition(b, fld, i + g - 1, 0)
                         End If
 
@@ -451,7 +455,9 @@ Partial Friend Class CaseBook
 
                         Dim val As Object = vals(j, i)
                         Dim fileHashCode As String = ""
-                        SaveLinkOrPicture(b, fld, CStr(val), startRowPic, startColPic, fileHashCode)
+                        Dim strVal As String = CStr(val)
+                        SaveLinkOrPicture(b, fld, strVal, startRowPic, startColPic, fileHashCode)
+                        If strVal <> CStr(val) Then val = strVal
                         If fld.FldSpecial Then SaveCellPosition(b, fld, startRowPic, startColPic)
                         If isRePic Then
                             ' ftPic1 cells get the result of GetFileHashCode instead of the raw
