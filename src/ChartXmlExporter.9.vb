@@ -299,18 +299,16 @@ l2:
             rightPart = Mid(reference, colonPosition + 1)
         End If
         If leftPart <> "" Then
-            ' A leading "R" selects R1C1 parsing. Anything else is parsed as A1.
-            If Left(leftPart, 1) = "R" Then
-                If Not ParseRowColumnRef(leftPart, row, column, firstCell, errors) Then Exit Function
-            Else
-                If Not ParseA1Reference(leftPart, row, column, firstCell, errors, rowOffset, columnOffset) Then Exit Function
+            ' A leading "R" tries R1C1 parsing; if that fails, or for anything else, A1 is parsed.
+            If Left(leftPart, 1) = "R" AndAlso ParseRowColumnRef(leftPart, row, column, firstCell, errors) Then
+            ElseIf Not ParseA1Reference(leftPart, row, column, firstCell, errors, rowOffset, columnOffset) Then
+                Exit Function
             End If
         End If
         If rightPart <> "" Then
-            If Left(rightPart, 1) = "R" Then
-                If Not ParseRowColumnRef(rightPart, row, column, secondCell, errors) Then Exit Function
-            Else
-                If Not ParseA1Reference(rightPart, row, column, secondCell, errors, rowOffset, columnOffset) Then Exit Function
+            If Left(rightPart, 1) = "R" AndAlso ParseRowColumnRef(rightPart, row, column, secondCell, errors) Then
+            ElseIf Not ParseA1Reference(rightPart, row, column, secondCell, errors, rowOffset, columnOffset) Then
+                Exit Function
             End If
         End If
         ' The cells are swapped only when the second one is set and lies above or left of the
