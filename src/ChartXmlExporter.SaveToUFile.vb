@@ -208,9 +208,9 @@ HErr:
                 ' carries this format string.
                 If TryFindFormatRange(sheetIndex, cell.Row, cell.Column, fieldId, rangeId, rangeNode, 0, errorLog) Then
                     If fieldId > 0 Then
-                        s = CType(numberFormatNode.SelectSingleNode("st[@nf='" & lp.NumberFormat & "']"), XmlElement)
+                        s = CType(numberFormatNode.SelectSingleNode("st[@nf=" & ToXPathLiteral(lp.NumberFormat) & "]"), XmlElement)
                         With numberFormatNode.OwnerDocument
-                            existing = numberFormatNode.SelectSingleNode("st[contains(@flds,'" & fieldId & "')]")
+                            existing = numberFormatNode.SelectSingleNode("st[contains(concat(',',@flds,','),'," & fieldId & ",')]")
                             If existing Is Nothing Then
                                 AddNumberFormatStyle(cell, numberFormatNode, fieldId, lp)
                             ElseIf s Is Nothing Then
