@@ -161,7 +161,7 @@ Partial Public Class xlOperator
                 ' 合并单元
                 itmValue = CType(xlRng.MergeArea.Cells(1, 1), Excel.Range).Value2
                 ' 错误值时置空
-                If IsError(itmValue) Then
+                If IsError(itmValue) OrElse TypeOf itmValue Is Integer Then
                     itmValue = ""
                 End If
                 ' A cell holding only a non-breaking space is treated as empty, so it does not
@@ -379,7 +379,7 @@ Partial Public Class xlOperator
                         tmp2 = CInt(vBsTitleRow(1, j))
                         xlRng = CType(xlWs.Cells(tmp, tmp2), Excel.Range)
                         itmValue = CType(xlRng.MergeArea.Cells(1, 1), Excel.Range).Value2
-                        If IsError(itmValue) Then
+                        If IsError(itmValue) OrElse TypeOf itmValue Is Integer Then
                             itmValue = ""
                         End If
                         If CStr(itmValue) = ChrW(160) Then
@@ -410,7 +410,7 @@ Partial Public Class xlOperator
                         tmp2 = k2
                         xlRng = CType(xlWs.Cells(tmp, tmp2), Excel.Range)
                         itmValue = CType(xlRng.MergeArea.Cells(1, 1), Excel.Range).Value2
-                        If IsError(itmValue) Then
+                        If IsError(itmValue) OrElse TypeOf itmValue Is Integer Then
                             itmValue = ""
                         End If
                         If CStr(itmValue) = ChrW(160) Then
@@ -436,7 +436,7 @@ Partial Public Class xlOperator
                     ' The value comes from this cell itself, while txt comes from the first cell
                     ' of its merge area.
                     itmValue = xlRng.Value2
-                    If IsError(itmValue) Then
+                    If IsError(itmValue) OrElse TypeOf itmValue Is Integer Then
                         itmValue = ""
                     End If
                     If CStr(itmValue) = ChrW(160) Then
