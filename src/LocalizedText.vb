@@ -22,10 +22,12 @@ Friend Module LocalizedText
     ''' </summary>
     Friend Function FormatText(ByVal fmt As String, ByVal ParamArray params() As Object) As String
         Dim result As String = fmt
+        Dim start As Integer = 0
         For Each p As Object In params
-            Dim pos As Integer = result.IndexOf("@"c)
+            Dim pos As Integer = result.IndexOf("@"c, start)
             If pos < 0 Then Exit For
             result = result.Substring(0, pos) & CStr(p) & result.Substring(pos + 1)
+            start = pos + Len(CStr(p))
         Next
         Return result
     End Function
