@@ -154,6 +154,17 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub AFieldSeededTwiceTakesTheLastValue()
+        Using s = New Session().LogIn()
+            s.NewCase()
+            s.Operator.AddInitData("RT1", "Head.Remark", "first")
+            s.Operator.AddInitData("RT1", "Head.Remark", "seeded")
+            DialogAnswer.Run(Sub() s.NewCase(), Sub(f) Return)
+            Assert.Equal("seeded", s.Cell("A6"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub NewReportStartsACaseOfTheNamedTemplateInPlaceOfTheActiveOne()
         Using s = New Session().LogIn()
             Dim first = s.NewCase()
