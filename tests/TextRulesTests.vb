@@ -15,6 +15,19 @@ Public Class TextRulesTests
     End Sub
 
     <Fact>
+    Public Sub EnglishWordsOfAnAmountDoNotDependOnTheDecimalSeparatorOfTheCulture()
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Dim words As String = Nothing
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            DialogAnswer.Run(Sub() words = New Connect().ESF_mnyToUSCap(1234.56D), Sub(f) f.Hide())
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+        Assert.Equal("ONE THOUSAND TWO HUNDRED AND THIRTY FOUR AND CENTS FIFTY SIX ONLY", words)
+    End Sub
+
+    <Fact>
     Public Sub RegExpMatchAnswersForEachCellAnEmptyOneAsEmptyText()
         Dim sheet As Microsoft.Office.Interop.Excel.Worksheet = New Microsoft.Office.Interop.Excel.Application().Workbooks.Add().Worksheets(1)
         sheet.Range("A1:C2").Value2 = New Object(,) {{"abc", "x", Nothing}, {"a", "ba", "A"}}
