@@ -108,6 +108,7 @@ Partial Friend Class CaseBook
                     Optional ByVal w As Boolean = False)
         Dim rs As IESRecordset = Nothing
         Dim orgIsCache As Boolean = False
+        Dim ownTrans As Boolean = False
 
         Try
             '查询符合条件的数据
@@ -217,6 +218,7 @@ Partial Friend Class CaseBook
                     ' saved, so a caller's own transaction is never committed here.
                     Dim ts As Boolean = Dba.inTrans
                     If Not ts Then
+                        ownTrans = isPic
                         If isPic Then Dba.BeginTrans()
                     End If
                     If baseType = CESEnum_BaseType.ftPic1 OrElse baseType = CESEnum_BaseType.ftPic2 Then
@@ -256,7 +258,11 @@ Partial Friend Class CaseBook
                         If isPic Then
                             ' With a where filter, saving is skipped here and UpdateLinkedCases
                             ' takes over after the loop.
-                            If Not isWhr Then SaveLinkOrPicture(b, fld, CStr(val), i + g - 1, 0, "")
+                            If Not isWhr Then
+                                Dim strVal As String = CStr(val)
+                                SaveLinkOrPicture(b, fld, strVal, i + g - 1, 0, "")
+                                If strVal <> CStr(val) Then val = strVal
+                            End If
                             If fld.FldSpecial Then SaveCellPosition(b, fld, i + g - 1, 0)
                         End If
 
@@ -268,6 +274,7 @@ Partial Friend Class CaseBook
                     End If
                     If Not ts Then
                         If isPic Then Dba.CommitTrans()
+                        ownTrans = False
                     End If
                 End If
 
@@ -302,6 +309,7 @@ Partial Friend Class CaseBook
             '调整当前行号
             g += k
         Catch ex As Exception
+            If ownTrans Then Dba.RollbackTrans()
             ErrorControl.EchoError(ex, -3905, "", AppInstance.ExcelAppHwnd)
         Finally
             If rs IsNot Nothing Then rs.Dispose()
@@ -447,7 +455,9 @@ Partial Friend Class CaseBook
 
                         Dim val As Object = vals(j, i)
                         Dim fileHashCode As String = ""
-                        SaveLinkOrPicture(b, fld, CStr(val), startRowPic, startColPic, fileHashCode)
+                        Dim strVal As String = CStr(val)
+                        SaveLinkOrPicture(b, fld, strVal, startRowPic, startColPic, fileHashCode)
+                        If strVal <> CStr(val) Then val = strVal
                         If fld.FldSpecial Then SaveCellPosition(b, fld, startRowPic, startColPic)
                         If isRePic Then
                             ' ftPic1 cells get the result of GetFileHashCode instead of the raw

@@ -31,6 +31,20 @@ Public Class OperatorTests
         Assert.Equal("Pen", v(1, 1))
         Assert.Equal("12", v(2, 1))
         Assert.Equal("12", v(2, 2))
+        ' B5 lies in the merged A5:B5, so the read widens to A5:C5; its formula's 0 is blanked.
+        _sheet.Range("A5").Formula = "=1-1"
+        _sheet.Range("A5:B5").Merge()
+        v = _op.GetRngVal_(1, 5, 2, 5, 3, True)
+        Assert.Equal("", v(1, 1))
+    End Sub
+
+    <Fact>
+    Public Sub DeletingSelectedRowsTakesOnlyTheSelectedRowsOfTheTable()
+        ' Rows 5-20 are the table; the area B2:B3 lies above it.
+        _sheet.Range("B2:B3,B8").Select()
+        Dim pieces As New Microsoft.VisualBasic.Collection
+        Assert.True(_op.DeleteRCSelection(CESEnum_TabStyle.byRow, 5, 20, 1, 5, pieces))
+        Assert.Equal({"8:1"}, pieces.Cast(Of String)().ToArray())
     End Sub
 
     <Fact>
@@ -84,6 +98,20 @@ Public Class OperatorTests
         Assert.Equal("Stock", bars.FindControl(Tag:="Tmp_9").Caption)
         CType(bars.FindControl(Tag:="Tmp_7"), Microsoft.Office.Core.CommandBarButton).Execute()
         Assert.Equal("Tmp_7", clicked)
+    End Sub
+
+    <Fact>
+    Public Sub WebContentKeepsSheetSettingsAndNumberFormats()
+        _sheet.Name = "Bob's"
+        _sheet.Range("A1").Value2 = 5
+        _sheet.Range("A1").NumberFormat = "0.00;[Red]-0.00"
+        Dim cs As String = ""
+        Assert.True(_op.tmp_createWebContent(cs, "<ops><sh n=""Bob's""/></ops>", "<cls><cl sh=""1"" s=""1""><c r1=""1"" c1=""1"" i=""3""/></cl></cls>"))
+        Dim doc As New System.Xml.XmlDocument
+        doc.LoadXml(cs)
+        ' A quote in the sheet name still finds its settings; a colour tag is no era year.
+        Assert.NotNull(doc.SelectSingleNode("WebContent/ops/sh/att"))
+        Assert.Equal("0.00;[Red]-0.00", doc.SelectSingleNode("WebContent/sts/st/@nf").Value)
     End Sub
 
 End Class
