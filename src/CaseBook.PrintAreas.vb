@@ -37,7 +37,7 @@ Partial Friend Class CaseBook
                             .SetAttribute("c2", col2)
                         Else
                             old.RemoveChild(oldOne)
-                            Err.Raise(-1, , ErrorControl.GetErrMsg(Localizer.chj("R28628", "不识别的打印区域 @ "), area))
+                            Err.Raise(-1, , ErrorControl.GetErrMsg(Localizer.LoadText("R28628", "不识别的打印区域 @ "), area))
                         End If
                     Else
                         addr = ""

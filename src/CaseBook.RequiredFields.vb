@@ -447,7 +447,7 @@ Partial Friend Class CaseBook
                             sPrompt &= vbCrLf
                         End If
                         ' One line per sheet, listing the fields collected for that table.
-                        sPrompt &= ErrorControl.GetErrMsg(Localizer.chj("R28638", "@ 上以下字段必填: @ 。"), [Operator].sheetName(i), tblIsNull) '提测问题3311
+                        sPrompt &= ErrorControl.GetErrMsg(Localizer.LoadText("R28638", "@ 上以下字段必填: @ 。"), [Operator].sheetName(i), tblIsNull) '提测问题3311
                     End If
                 End If
 
@@ -460,7 +460,7 @@ Partial Friend Class CaseBook
                     sPrompt = s1
                 ElseIf String.IsNullOrEmpty(requiredTabs) = False Then
                     ' Missing required tables follow the field messages after a blank line.
-                    sPrompt = sPrompt & vbCrLf & vbCrLf & requiredTabs & vbCrLf & Localizer.chj(28626)
+                    sPrompt = sPrompt & vbCrLf & vbCrLf & requiredTabs & vbCrLf & Localizer.LoadText(28626)
                 End If
 
                 ' In silent mode the prompt goes to [Error] instead of a message box; focus is

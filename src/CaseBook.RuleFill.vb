@@ -384,7 +384,7 @@ Partial Class CaseBook : Inherits SheetExporterBase
                     If Not _tables.Exists(tableName) Then
                         ' The message uses the idx-th space-separated word of "name", so "name"
                         ' needs at least as many words as "id" has keys.
-                        Err.Raise(-1, , ESClient10.ErrorControl.GetErrMsg(Localizer.chj("R28606"), Split(node.GetAttribute("name"), " ")(idx)))
+                        Err.Raise(-1, , ESClient10.ErrorControl.GetErrMsg(Localizer.LoadText("R28606"), Split(node.GetAttribute("name"), " ")(idx)))
                     End If
 
                     '生成锁定的字段集
@@ -440,7 +440,7 @@ Partial Class CaseBook : Inherits SheetExporterBase
                     For idx = 0 To 2
                         tableName = "T" & nodeTabId & "_" & idx
                         If Not _tables.Exists(tableName) Then
-                            Err.Raise(-1, , ESClient10.ErrorControl.GetErrMsg(Localizer.chj("R28607"), node.GetAttribute("name")))
+                            Err.Raise(-1, , ESClient10.ErrorControl.GetErrMsg(Localizer.LoadText("R28607"), node.GetAttribute("name")))
                         End If
                         table = _tables.Item(tableName)
                         lockedFields = ""

@@ -487,7 +487,7 @@ Err:
                     If m_oFld Is Nothing Then
                         ' A name in fldList that matches no field aborts the write. The catch
                         ' below records it, and the function returns False.
-                        Err.Raise(-1, , Localizer.chj("R28600"))
+                        Err.Raise(-1, , Localizer.LoadText("R28600"))
                     End If
 
                     If m_oFld.Status Then '表示该单元格允许导入
@@ -574,7 +574,7 @@ Err:
                 m_oFld = B.Item(flds(idx - 1))
             End If
             If m_oFld Is Nothing Then
-                Err.Raise(-1, , Localizer.chj("R28600"))
+                Err.Raise(-1, , Localizer.LoadText("R28600"))
             End If
             If m_oFld.Status Then
                 ' Names and types are appended in the same Status-filtered order as the value
@@ -657,7 +657,7 @@ Err:
         For idx = 1 To fldNum
             m_oFld = B.Item(idx)
             If m_oFld Is Nothing Then
-                Err.Raise(-1, , Localizer.chj("R28600"))
+                Err.Raise(-1, , Localizer.LoadText("R28600"))
             End If
             If m_oFld.Status Then
                 ESClient10.PubFunc.AppItemToList(m_oFld.LocalName, fldNames, ",", True)
@@ -706,7 +706,7 @@ Err:
             For fldIdx = 1 To fldNum
                 m_oFld = B.Item(fldIdx)
                 If m_oFld Is Nothing Then
-                    Err.Raise(-1, , Localizer.chj("R28600"))
+                    Err.Raise(-1, , Localizer.LoadText("R28600"))
                 End If
                 If m_oFld.Status Then
                     valIdx = valIdx + 1

@@ -235,7 +235,7 @@ Partial Friend Class CaseBook
         Dim unprotected As Boolean
         Dim clipText As String
 
-        clipText = CesClipBoard.cgw()
+        clipText = CesClipBoard.GetClipboardText()
         If Len(clipText) = 0 Then
             Exit Sub
         End If
@@ -245,9 +245,9 @@ Partial Friend Class CaseBook
 
         If unprotected Then
             Dim currentText As String
-            currentText = CesClipBoard.cgw()
+            currentText = CesClipBoard.GetClipboardText()
             If currentText <> clipText And clipText <> "" Then
-                CesClipBoard.cgy(clipText)
+                CesClipBoard.SetClipboardText(clipText)
             End If
         End If
         [Operator].PasteVOnly()
@@ -359,7 +359,7 @@ errH:
             If files.Length = 0 Then Exit Sub
             Dim dialog As New Ocx11.ESFolderBrowserDialog()
             '请选择word文件保存目录
-            dialog.Description = Localizer.chj("R28633", "word文件保存目录")
+            dialog.Description = Localizer.LoadText("R28633", "word文件保存目录")
 
             If dialog.ShowDialog(Nothing) = DialogResult.OK Then
                 Dim targetDir As String = dialog.DirectoryPath

@@ -51,7 +51,7 @@ Friend Class CellAddress
             S = Replace(Rng, "$", "")
             ln = Len(S)
             If ln = 0 Then
-                n_ErrMsg = n_ErrMsg & ESClient10.ErrorControl.GetErrMsg(Localizer.chj("R31101", "单元或区域地址 @ 无效。"), Rng)
+                n_ErrMsg = n_ErrMsg & ESClient10.ErrorControl.GetErrMsg(Localizer.LoadText("R31101", "单元或区域地址 @ 无效。"), Rng)
                 TryParseCell = False
                 Exit Function
             End If
@@ -81,7 +81,7 @@ Friend Class CellAddress
                 ' A row too large for Integer throws in CInt and is reported through the Catch
                 ' with the exception text.
                 If CInt(sR1) < 1 Or CInt(sR1) > s_iMaxRow Then
-                    n_ErrMsg = ESClient10.ErrorControl.GetErrMsg(Localizer.chj("R31104"), "1~" & s_iMaxRow)
+                    n_ErrMsg = ESClient10.ErrorControl.GetErrMsg(Localizer.LoadText("R31104"), "1~" & s_iMaxRow)
                     TryParseCell = False
                     Exit Function
                 End If
@@ -89,7 +89,7 @@ Friend Class CellAddress
 
             Else
 LineNumErr:
-                n_ErrMsg = Localizer.chj("R31103", "行号错误")
+                n_ErrMsg = Localizer.LoadText("R31103", "行号错误")
                 TryParseCell = False
                 Exit Function
             End If
@@ -99,7 +99,7 @@ LineNumErr:
             C = ColumnLettersToNumber(sC1, n_ErrMsg)
             If C <= 0 Then
                 If n_ErrMsg = "" Then
-                    n_ErrMsg = Localizer.chj("R31105")
+                    n_ErrMsg = Localizer.LoadText("R31105")
                 End If
                 TryParseCell = False
                 Exit Function
@@ -143,7 +143,7 @@ LineNumErr:
             ln = Len(S)
             ' With a 256-column limit no three-letter column fits.
             If ln > 2 AndAlso s_iMaxCol = 256 Then
-                n_ErrMsg = n_ErrMsg & ESClient10.ErrorControl.GetErrMsg(Localizer.chj("R31102"), S)
+                n_ErrMsg = n_ErrMsg & ESClient10.ErrorControl.GetErrMsg(Localizer.LoadText("R31102"), S)
                 ColumnLettersToNumber = -1
                 Exit Function
             End If

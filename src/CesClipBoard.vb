@@ -24,11 +24,11 @@ Friend Module CesClipBoard
         End If
     End Sub
 
-    Friend Function cgw() As String
+    Friend Function GetClipboardText() As String
         Return GetClipBoardString()
     End Function
 
-    Friend Sub cgy(ByVal clipText As String)
+    Friend Sub SetClipboardText(ByVal clipText As String)
         SetClipBoardString(clipText)
     End Sub
 

@@ -59,7 +59,7 @@ Public Class AppInstance
             ' Before version 15 the call is skipped when the target is already in the foreground.
             ' From version 15 on it is always made, even if the window is already in front.
             If CType(xlAppHwnd, IntPtr) <> foregroundHwnd OrElse IsExcelVersion15OrLater Then
-                ExcelHost.atp(xlAppHwnd)
+                ExcelHost.BringWindowToFront(xlAppHwnd)
             End If
         Catch ex As Exception
 
@@ -80,7 +80,7 @@ Public Class ESClient10Operator
 
     Public ReadOnly Property IsEqualOrGreaterExcel2007 As Boolean Implements IESClient10Operator.IsEqualOrGreaterExcel2007
         Get
-            Return ExcelHost.asz
+            Return ExcelHost.Excel2007OrLater
         End Get
     End Property
 

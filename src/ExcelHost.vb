@@ -14,15 +14,15 @@ Friend Module ExcelHost
 
 #Region "Host version and kind"
     ''' <summary>Excel 2007 (12) or later; set by OfficeAddInHelper.DetectOfficeVersion, as are the flags below.</summary>
-    Friend Property asw As Boolean
+    Friend Property Version12OrLater As Boolean
     ''' <summary>Excel 2007 (12) or later.</summary>
-    Friend Property asz As Boolean
+    Friend Property Excel2007OrLater As Boolean
     ''' <summary>Excel 2010 (14) or later: there is no version 13.</summary>
-    Friend Property ata As Boolean
+    Friend Property Excel2010OrLater As Boolean
     ''' <summary>Excel 2013 (15) or later.</summary>
-    Friend Property atb As Boolean
+    Friend Property Excel2013OrLater As Boolean
     ''' <summary>Excel 2016 (16) or later.</summary>
-    Friend Property atc As Boolean
+    Friend Property Excel2016OrLater As Boolean
     ''' <summary>An Office 365 licence.</summary>
     Friend Property atd As Boolean
 
@@ -46,19 +46,19 @@ Friend Module ExcelHost
     ''' <summary>The ribbon of Office 2010 and later (ActivateTab, InvalidateControlMso, the 2009/07 schema).</summary>
     Friend ReadOnly Property IsVer14AndAbove As Boolean
         Get
-            Return ata
+            Return Excel2010OrLater
         End Get
     End Property
 
     Friend ReadOnly Property IsExcel2007OrGreater As Boolean
         Get
-            Return asz
+            Return Excel2007OrLater
         End Get
     End Property
 
     Friend ReadOnly Property IsExcel2013OrGreater As Boolean
         Get
-            Return atb
+            Return Excel2013OrLater
         End Get
     End Property
 
@@ -137,11 +137,11 @@ Friend Module ExcelHost
     ''' <summary>
     ''' Shows an error of a worksheet function.
     ''' </summary>
-    Friend Sub atn(ByVal msg As String, ByVal caption As String)
+    Friend Sub ShowExclamation(ByVal msg As String, ByVal caption As String)
         Show(msg, caption, MessageBoxIcon.Exclamation)
     End Sub
 
-    Friend Sub atn(ByVal ex As Exception, ByVal caption As String)
+    Friend Sub ShowExclamation(ByVal ex As Exception, ByVal caption As String)
         Show(ex.Message, caption, MessageBoxIcon.Exclamation)
     End Sub
 
@@ -174,7 +174,7 @@ Friend Module ExcelHost
     ''' write back.
     ''' </summary>
     Friend Structure CacheEntry
-        Public CellSheeId As Integer
+        Public CellSheetId As Integer
         Public CellRow As Integer
         Public CellCol As Integer
         Public CellOldFormula As Object
@@ -184,14 +184,14 @@ Friend Module ExcelHost
     ''' <summary>
     ''' Brings the window xlAppHwnd to the foreground.
     ''' </summary>
-    Friend Sub atp(ByVal xlAppHwnd As Integer)
+    Friend Sub BringWindowToFront(ByVal xlAppHwnd As Integer)
         NativeMethods.SetForegroundWindow(New IntPtr(xlAppHwnd))
     End Sub
 
     ''' <summary>
     ''' Enables or disables the built-in menu controls ids of the host.
     ''' </summary>
-    Friend Sub atl(ByVal enable As Boolean, ByVal ParamArray ids() As CESEnum_ExlMenu)
+    Friend Sub EnableMenuControls(ByVal enable As Boolean, ByVal ParamArray ids() As CESEnum_ExlMenu)
         For Each id As CESEnum_ExlMenu In ids
             Dim ctl As Microsoft.Office.Core.CommandBarControl = ExcelApplication.CommandBars.FindControl(Id:=CInt(id))
             If ctl IsNot Nothing Then ctl.Enabled = enable
@@ -201,7 +201,7 @@ Friend Module ExcelHost
     ''' <summary>
     ''' Enables or disables the host's command bars of the given names; a missing bar is passed over.
     ''' </summary>
-    Friend Sub atm(ByVal enable As Boolean, ByVal ParamArray names() As String)
+    Friend Sub EnableCommandBars(ByVal enable As Boolean, ByVal ParamArray names() As String)
         For Each name As String In names
             Try
                 ExcelApplication.CommandBars(name).Enabled = enable

@@ -13,7 +13,7 @@ Friend Module LocalizedText
     ''' <summary>
     ''' The string of resource key for a form's caption; defaultV when there is none.
     ''' </summary>
-    Friend Function ml(ByVal key As String, ByVal defaultV As String) As String
+    Friend Function GetFormText(ByVal key As String, ByVal defaultV As String) As String
         Return ResourceExternal.LoadResString(key, defaultV)
     End Function
 
@@ -35,7 +35,7 @@ Friend Module LocalizedText
     ''' <summary>
     ''' How many times the screen's resolution is the standard 96 dots per inch (1 at 96, 2 at 192).
     ''' </summary>
-    Friend ReadOnly Property chc As Single
+    Friend ReadOnly Property DpiScale As Single
         Get
             Using g As Drawing.Graphics = Drawing.Graphics.FromHwnd(IntPtr.Zero)
                 Return g.DpiX / 96
@@ -46,7 +46,7 @@ Friend Module LocalizedText
     ''' <summary>
     ''' Horizontal dots per inch of the screen as MetroFramework.DpiHelper.GetDpi last found it; 0 before.
     ''' </summary>
-    Friend ReadOnly Property chd As Single
+    Friend ReadOnly Property ScreenDpiX As Single
         Get
             Return MetroFramework.DpiHelper.DpiX
         End Get
@@ -55,7 +55,7 @@ Friend Module LocalizedText
     ''' <summary>
     ''' Vertical dots per inch of the screen as MetroFramework.DpiHelper.GetDpi last found it; 0 before.
     ''' </summary>
-    Friend ReadOnly Property che As Single
+    Friend ReadOnly Property ScreenDpiY As Single
         Get
             Return MetroFramework.DpiHelper.DpiY
         End Get

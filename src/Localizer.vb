@@ -6,7 +6,7 @@ Friend Module Localizer
     ''' <summary>
     ''' The string of resource key, a name such as "R28600" or a resource number; defaultV when there is none.
     ''' </summary>
-    Friend Function chj(ByVal key As Object, Optional ByVal defaultV As String = Nothing) As String
+    Friend Function LoadText(ByVal key As Object, Optional ByVal defaultV As String = Nothing) As String
         Return ResourceExternal.LoadResString(CStr(key), defaultV)
     End Function
 

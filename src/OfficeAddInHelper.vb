@@ -138,12 +138,12 @@ Friend Class OfficeAddInHelper
     ' "16.0" gives 16. A version with no dot is parsed whole, and a non-numeric one makes CInt
     ' throw.
     Dim iVer As Integer = changeExcelVersion(ExcelHost.ExcelApplication.Version)
-    ExcelHost.asw = iVer >= 12
-    ExcelHost.asz = iVer >= 12
-    ExcelHost.ata = iVer >= 13
-    ExcelHost.atb = iVer >= 15             'office 2013 and later
-    ExcelHost.atc = iVer >= 16             'office 2016 and later
-    If ExcelHost.atc Then
+    ExcelHost.Version12OrLater = iVer >= 12
+    ExcelHost.Excel2007OrLater = iVer >= 12
+    ExcelHost.Excel2010OrLater = iVer >= 13
+    ExcelHost.Excel2013OrLater = iVer >= 15             'office 2013 and later
+    ExcelHost.Excel2016OrLater = iVer >= 16             'office 2016 and later
+    If ExcelHost.Excel2016OrLater Then
       ' On versions below 16 this flag is not assigned and keeps its earlier value.
       ExcelHost.atd = checkSpecialVer()
     End If
@@ -296,13 +296,13 @@ Friend Class OfficeAddInHelper
 
   Friend Shared Sub ConfigureMenuRestrictions()
     '工作表标签菜单
-    ExcelHost.atl(ESClient10.CustomUIState.NotCaseBook, ESClient10.CESEnum_ExlMenu.DeleteSheet, ESClient10.CESEnum_ExlMenu.insertSheet, ESClient10.CESEnum_ExlMenu.renameSheet,
+    ExcelHost.EnableMenuControls(ESClient10.CustomUIState.NotCaseBook, ESClient10.CESEnum_ExlMenu.DeleteSheet, ESClient10.CESEnum_ExlMenu.insertSheet, ESClient10.CESEnum_ExlMenu.renameSheet,
                     ESClient10.CESEnum_ExlMenu.moveSheet, ESClient10.CESEnum_ExlMenu.Cut, ESClient10.CESEnum_ExlMenu.Top_InsertSheet, ESClient10.CESEnum_ExlMenu.hideSheet, ESClient10.CESEnum_ExlMenu.unHideSheet)
     'VBE菜单
     Dim bSec As Boolean = ESClient10.CustomUIState.Security
     ' All VBA and protection entries take the inverse of Security.
-    ExcelHost.atm(Not bSec, "Visual Basic", "Protection", "Forms", "Control Toolbox")
-    ExcelHost.atl(Not bSec, ESClient10.CESEnum_ExlMenu.protectMenu, ESClient10.CESEnum_ExlMenu.ExlVba, ESClient10.CESEnum_ExlMenu.canEdit, ESClient10.CESEnum_ExlMenu.protectSheet, _
+    ExcelHost.EnableCommandBars(Not bSec, "Visual Basic", "Protection", "Forms", "Control Toolbox")
+    ExcelHost.EnableMenuControls(Not bSec, ESClient10.CESEnum_ExlMenu.protectMenu, ESClient10.CESEnum_ExlMenu.ExlVba, ESClient10.CESEnum_ExlMenu.canEdit, ESClient10.CESEnum_ExlMenu.protectSheet, _
                                 ESClient10.CESEnum_ExlMenu.protectWorkBook, ESClient10.CESEnum_ExlMenu.ShareWorkBook, ESClient10.CESEnum_ExlMenu.Macro, _
                            ESClient10.CESEnum_ExlMenu.REC, ESClient10.CESEnum_ExlMenu.Safety, ESClient10.CESEnum_ExlMenu.VBAEditor, ESClient10.CESEnum_ExlMenu.viewCode)
     ExcelHost.ExcelApplication.CommandBars.DisableCustomize = bSec '禁用工具栏自定义

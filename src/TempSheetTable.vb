@@ -264,7 +264,7 @@ Friend Class TempSheetTable
         ' An unchanged range returns True without asking, and tabIdListChanged stays False. Cancel
         ' returns False.
         If Not HasRangeChanged(tabIdList, dt) Then Return True
-        If AskQuestion(Localizer.chj("R28700"), System.Windows.Forms.MessageBoxButtons.OKCancel, System.Windows.Forms.MessageBoxDefaultButton.Button1).Equals(System.Windows.Forms.DialogResult.OK) Then
+        If AskQuestion(Localizer.LoadText("R28700"), System.Windows.Forms.MessageBoxButtons.OKCancel, System.Windows.Forms.MessageBoxDefaultButton.Button1).Equals(System.Windows.Forms.DialogResult.OK) Then
             tabIdListChanged = True
             rlt = True
         End If
@@ -313,7 +313,7 @@ Friend Class TempSheetTable
         Using recData
             ' If no count row comes back, an error is raised instead of a count being assumed.
             If recData.eof Then
-                Err.Raise(-1, , Localizer.chj("R28701"))
+                Err.Raise(-1, , Localizer.LoadText("R28701"))
             End If
             rtCount = recData.fields(0)
         End Using

@@ -2,7 +2,7 @@ Imports Microsoft.International.Converters.PinYinConverter
 
 ''' <summary>
 ''' Shared text helpers for amounts in Chinese capitals and English words, pinyin initials and
-''' Base64. Errors are shown through ExcelHost.atn.
+''' Base64. Errors are shown through ExcelHost.ShowExclamation.
 ''' </summary>
 Friend Class TextConversionHelper
 
@@ -71,7 +71,7 @@ Friend Class TextConversionHelper
             ' The unit table has 13 entries (up to 万 for 万亿), so integer parts of 14 or more
             ' digits are reported and give an empty string.
             If textLength > 13 Then
-                Call ExcelHost.atn(ResourceExternal.LoadResString("R24541") & vbNewLine & vbTab & "±922,337,203,685,477", "ESClient10 AddIn")
+                Call ExcelHost.ShowExclamation(ResourceExternal.LoadResString("R24541") & vbNewLine & vbTab & "±922,337,203,685,477", "ESClient10 AddIn")
                 ToChineseCapitalAmount = ""
                 Exit Function
             End If
@@ -154,7 +154,7 @@ Friend Class TextConversionHelper
 ' Any runtime error is shown through the host and yields an empty string.
 L0:
         errorResult = ""
-        Call ExcelHost.atn(ResourceExternal.LoadResString("R24544") & Err.Description, "ESClient10 AddIn")
+        Call ExcelHost.ShowExclamation(ResourceExternal.LoadResString("R24544") & Err.Description, "ESClient10 AddIn")
         ToChineseCapitalAmount = errorResult
     End Function
 
@@ -253,7 +253,7 @@ L0:
 
 ' The result is never assigned on this path, so the caller receives Nothing.
 L0:
-        Call ExcelHost.atn(Err.Description, "ESF_mnyToUSCap")
+        Call ExcelHost.ShowExclamation(Err.Description, "ESF_mnyToUSCap")
     End Function
 
     ''2021-3-29
@@ -502,7 +502,7 @@ L0:
         Try
             strReturn = System.Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(strText))
         Catch ex As Exception
-            Call ExcelHost.atn(ex.Message, "ESF_Base64")
+            Call ExcelHost.ShowExclamation(ex.Message, "ESF_Base64")
         End Try
 
         Return strReturn

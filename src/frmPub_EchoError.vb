@@ -63,8 +63,8 @@ Partial Public Class frmPub_EchoError
         '高度自适应
         m_deatilFormH = Me.Height
         ' The detail height is captured before shrinking. For example, Height 551, DetailBox 280
-        ' and chc 2 give 551 - 280 - 20 = 251.
-        m_briefFormH = Me.Height - Me.DetailBox.Height - 10 * LocalizedText.chc
+        ' and DpiScale 2 give 551 - 280 - 20 = 251.
+        m_briefFormH = Me.Height - Me.DetailBox.Height - 10 * LocalizedText.DpiScale
         Me.Height = m_briefFormH
 
         '错误代码 & 错误描述
@@ -85,8 +85,8 @@ Partial Public Class frmPub_EchoError
     Private Function getDetailContent() As String
         Dim detialStr As String = ""
 
-        detialStr &= LocalizedText.ml("R52501", "错误代码：") & m_num & vbCrLf
-        detialStr &= LocalizedText.ml("R52502", "错误描述：") & m_desc & vbCrLf
+        detialStr &= LocalizedText.GetFormText("R52501", "错误代码：") & m_num & vbCrLf
+        detialStr &= LocalizedText.GetFormText("R52502", "错误描述：") & m_desc & vbCrLf
 
         Return detialStr
     End Function
@@ -98,11 +98,11 @@ Partial Public Class frmPub_EchoError
 
     Private Sub SetDetailForm()
         If m_isDetail Then
-            Me.DetailButton.Text = LocalizedText.ml("R52505", "摘要<<")
+            Me.DetailButton.Text = LocalizedText.GetFormText("R52505", "摘要<<")
             Me.Height = m_deatilFormH
             Me.DetailBox.Visible = True
         Else
-            Me.DetailButton.Text = LocalizedText.ml("R52504", "详细>>")
+            Me.DetailButton.Text = LocalizedText.GetFormText("R52504", "详细>>")
             Me.Height = m_briefFormH
             Me.DetailBox.Visible = False
         End If

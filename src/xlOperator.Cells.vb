@@ -572,14 +572,14 @@ Partial Public Class xlOperator
     ''' <summary>
     ''' The level-th non-empty text above the cell in its column (1 the nearest): a row field's heading.
     ''' </summary>
-    Private Function bbk(ByVal sheet As Excel.Worksheet, ByVal Row As Integer, ByVal Column As Integer, ByVal level As Integer) As Object
+    Private Function RowFieldHeading(ByVal sheet As Excel.Worksheet, ByVal Row As Integer, ByVal Column As Integer, ByVal level As Integer) As Object
         Return HeadingText(sheet, Row, Column, level, -1, 0)
     End Function
 
     ''' <summary>
     ''' The level-th non-empty text left of the cell in its row: a column field's heading.
     ''' </summary>
-    Private Function bbi(ByVal sheet As Excel.Worksheet, ByVal Row As Integer, ByVal Column As Integer, ByVal level As Integer) As Object
+    Private Function ColumnFieldHeading(ByVal sheet As Excel.Worksheet, ByVal Row As Integer, ByVal Column As Integer, ByVal level As Integer) As Object
         Return HeadingText(sheet, Row, Column, level, 0, -1)
     End Function
 

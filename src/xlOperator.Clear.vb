@@ -80,7 +80,7 @@ Partial Public Class xlOperator
             cnt = _cellEntries.Count
             For i As Integer = 1 To cnt
                 cfc = _cellEntries(i)
-                If cfc.CellSheeId = sheetId Then
+                If cfc.CellSheetId = sheetId Then
                     ' Only entries on the given sheet at or after base are shifted. For example,
                     ' with byRow, base 5 and num 3, an entry at row 7 moves to row 10 and one at
                     ' row 4 stays put.
@@ -116,7 +116,7 @@ Partial Public Class xlOperator
         Dim sht As Excel.Worksheet
         For Each cfc In _cellEntries
             cnt += 1
-            sht = ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets(cfc.CellSheeId)
+            sht = ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets(cfc.CellSheetId)
             oRng = sht.Cells(cfc.CellRow, cfc.CellCol)
             ' Value2 of a Boolean cell converts to "True" or "False". A cached numeric value that
             ' converts to the same Boolean (for example 1 and TRUE) counts as unchanged, and the

@@ -72,7 +72,7 @@ Partial Public Class xlOperator
         control = Nothing
         Dim n As Integer
         ' Only controls from the third onward are collected. The first two stay on the menu and
-        ' are refreshed in place below. Tags are gathered before baw is called, so Controls is not
+        ' are refreshed in place below. Tags are gathered before DeleteControlsByTag is called, so Controls is not
         ' walked while items are being taken off.
         For n = 3 To popup.Controls.Count
             control = popup.Controls.Item(n)
@@ -80,7 +80,7 @@ Partial Public Class xlOperator
         Next n
         Dim tag As String
         For Each tag In tags
-            baw(tag)
+            DeleteControlsByTag(tag)
         Next
 
         '3.遍历数据Custom.xml，获取子菜单节点，根据子菜单的父节点ID和子菜单的控件ID获取菜单
@@ -147,7 +147,7 @@ Partial Public Class xlOperator
                 Next
                 Dim tag As String
                 For Each tag In tags
-                    baw(tag)
+                    DeleteControlsByTag(tag)
                 Next
                 ' The key leaves _pendingItems before the bar is recreated, because Hashtable.Add
                 ' throws on a duplicate key.
@@ -239,7 +239,7 @@ Partial Public Class xlOperator
         Try
             Dim button As CommandBarButton
             button = TryCast(commandBar.Controls.Add(Type:=CESControlType.CESControlButton, Before:=position, Temporary:=True), CommandBarButton)
-            bau(button, node, keyPrefix)
+            SetupMenuButton(button, node, keyPrefix)
         Catch ex As Exception
 
         End Try
@@ -247,7 +247,7 @@ Partial Public Class xlOperator
     Private Sub DeleteToolButtons(ByVal menuPara As String)
         Dim prefix As String
         For Each prefix In _toolPrefixes
-            baw(prefix & menuPara)
+            DeleteControlsByTag(prefix & menuPara)
         Next
 
     End Sub
@@ -341,7 +341,7 @@ Partial Public Class xlOperator
     End Sub
 
     Private Sub ConfigureButton(ByRef button As CommandBarButton, ByVal node As System.Xml.XmlElement)
-        bau(button, node, "")
+        SetupMenuButton(button, node, "")
     End Sub
 
     Function getCustomImage(imageMso As String, Optional size As String = "small") As Image
@@ -409,7 +409,7 @@ Partial Public Class xlOperator
     End Sub
 
     Friend Sub InstallAddIn(ByVal fileName As String, Optional ByVal fileSuffix As String = "xla")
-        If ExcelHost.atb = True OrElse Me.IsWps Then
+        If ExcelHost.Excel2013OrLater = True OrElse Me.IsWps Then
             InstallFunctionAddIn()
             Exit Sub
         End If
@@ -420,7 +420,7 @@ Partial Public Class xlOperator
         ' when none exists and closed at the end.
         Dim addedWorkbook As Boolean = (ExcelHost.ExcelApplication.Workbooks.Count = 0)
 
-        If ExcelHost.atb = True Then addedWorkbook = False
+        If ExcelHost.Excel2013OrLater = True Then addedWorkbook = False
         If addedWorkbook = True Then ExcelHost.ExcelApplication.Workbooks.Add()
         Dim needsAdd As Boolean
         Dim index As Int32
@@ -501,7 +501,7 @@ Partial Public Class xlOperator
         On Error Resume Next
         ' Unlike InstallAddIn, this path does not stop here. The file add-in is also uninstalled
         ' by name.
-        If ExcelHost.atb = True OrElse Me.IsWps Then
+        If ExcelHost.Excel2013OrLater = True OrElse Me.IsWps Then
             UninstallFunctionAddIn()
         End If
         Dim index As Int32
@@ -551,13 +551,13 @@ Partial Public Class xlOperator
                         rowNode.AppendChild(fieldNode)
                         With fieldNode
                             .SetAttribute("rng", address)
-                            ' Five bbk values are joined with the separator "##@+__+@##", so the
+                            ' Five RowFieldHeading values are joined with the separator "##@+__+@##", so the
                             ' separator must not occur inside any of them.
-                            .SetAttribute("top", bbk(sheet, cell.Row, cell.Column, 1) _
-                            & "##@+__+@##" & bbk(sheet, cell.Row, cell.Column, 2) _
-                            & "##@+__+@##" & bbk(sheet, cell.Row, cell.Column, 3) _
-                            & "##@+__+@##" & bbk(sheet, cell.Row, cell.Column, 4) _
-                            & "##@+__+@##" & bbk(sheet, cell.Row, cell.Column, 5))
+                            .SetAttribute("top", RowFieldHeading(sheet, cell.Row, cell.Column, 1) _
+                            & "##@+__+@##" & RowFieldHeading(sheet, cell.Row, cell.Column, 2) _
+                            & "##@+__+@##" & RowFieldHeading(sheet, cell.Row, cell.Column, 3) _
+                            & "##@+__+@##" & RowFieldHeading(sheet, cell.Row, cell.Column, 4) _
+                            & "##@+__+@##" & RowFieldHeading(sheet, cell.Row, cell.Column, 5))
                         End With
                     End If
                 End If
@@ -599,11 +599,11 @@ Partial Public Class xlOperator
                             columnNode.AppendChild(fieldNode)
                             With fieldNode
                                 .SetAttribute("rng", address)
-                                .SetAttribute("top", bbi(sheet, cell.Row, cell.Column, 1) _
-                                & "##@+__+@##" & bbi(sheet, cell.Row, cell.Column, 2) _
-                                & "##@+__+@##" & bbi(sheet, cell.Row, cell.Column, 3) _
-                                & "##@+__+@##" & bbi(sheet, cell.Row, cell.Column, 4) _
-                                & "##@+__+@##" & bbi(sheet, cell.Row, cell.Column, 5))
+                                .SetAttribute("top", ColumnFieldHeading(sheet, cell.Row, cell.Column, 1) _
+                                & "##@+__+@##" & ColumnFieldHeading(sheet, cell.Row, cell.Column, 2) _
+                                & "##@+__+@##" & ColumnFieldHeading(sheet, cell.Row, cell.Column, 3) _
+                                & "##@+__+@##" & ColumnFieldHeading(sheet, cell.Row, cell.Column, 4) _
+                                & "##@+__+@##" & ColumnFieldHeading(sheet, cell.Row, cell.Column, 5))
                             End With
                         End If
                     End If

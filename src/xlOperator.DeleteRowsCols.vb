@@ -320,7 +320,7 @@ Partial Public Class xlOperator
         ' The clipboard text is saved before any window setting changes. It is written back only
         ' if something was changed.
         If cutMode <> 0 Then
-            clipText = CesClipBoard.cgw()
+            clipText = CesClipBoard.GetClipboardText()
             hasClipboard = True
         End If
         Dim needsChange As Boolean
@@ -378,7 +378,7 @@ Partial Public Class xlOperator
         End If
         If changed Then
             If hasClipboard Then
-                CesClipBoard.cgy(clipText)
+                CesClipBoard.SetClipboardText(clipText)
             End If
         End If
     End Sub

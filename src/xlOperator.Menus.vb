@@ -156,7 +156,7 @@ Partial Public Class xlOperator
     ''' Enables or disables the host's built-in menu items.
     ''' </summary>
     Private Sub ExlMenuTip(ByVal enable As Boolean, ByVal ParamArray ids() As CESEnum_ExlMenu)
-        ExcelHost.atl(enable, ids)
+        ExcelHost.EnableMenuControls(enable, ids)
     End Sub
 
     Private Sub setupSubMenu_Main()
@@ -214,7 +214,7 @@ Partial Public Class xlOperator
     ''' Makes a command bar button show a menu item: caption, icon, group line, state, and the tag and
     ''' parameter by which it is found and its click reported.
     ''' </summary>
-    Private Sub bau(ByVal button As CommandBarButton, ByVal node As System.Xml.XmlElement, ByVal keyPrefix As String)
+    Private Sub SetupMenuButton(ByVal button As CommandBarButton, ByVal node As System.Xml.XmlElement, ByVal keyPrefix As String)
         Dim id As String = node.GetAttribute("id")
         Dim menuPara As String = node.GetAttribute("MenuPara")
         With button
@@ -234,7 +234,7 @@ Partial Public Class xlOperator
     ''' <summary>
     ''' Removes the add-in's command bar controls that carry tag.
     ''' </summary>
-    Private Sub baw(ByVal tag As String)
+    Private Sub DeleteControlsByTag(ByVal tag As String)
         If tag = "" Then Exit Sub
         Dim ctl As CommandBarControl = ExcelHost.ExcelApplication.CommandBars.FindControl(Tag:=tag)
         Do While ctl IsNot Nothing

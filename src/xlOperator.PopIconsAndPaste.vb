@@ -89,9 +89,9 @@ Partial Public Class xlOperator
         End If
 
         Try
-            ' chd is a divisor below, so the DpiHelper call is made first whenever it is still
+            ' ScreenDpiX is a divisor below, so the DpiHelper call is made first whenever it is still
             ' zero.
-            If LocalizedText.chd = 0.0! Then
+            If LocalizedText.ScreenDpiX = 0.0! Then
                 Using f As New EsXlUI.frmRun_Date
                     MetroFramework.DpiHelper.GetDpi(f)
                 End Using
@@ -99,12 +99,12 @@ Partial Public Class xlOperator
 
             Dim rng As Excel.Range = ExcelHost.ExcelApplication.ActiveCell.MergeArea
             Dim win As Excel.Window = ExcelHost.ExcelApplication.ActiveWindow
-            ' Zoom is a percentage, so Left 100 at Zoom 150 gives 150 before the division by chd
+            ' Zoom is a percentage, so Left 100 at Zoom 150 gives 150 before the division by ScreenDpiX
             ' and the scaling by 72. The same conversion runs for all four edges.
-            Dim l As Integer = win.PointsToScreenPixelsX(((rng.Left * win.Zoom) / 100) / LocalizedText.chd * 72)
-            Dim t As Integer = win.PointsToScreenPixelsY(((rng.Top * win.Zoom) / 100) / LocalizedText.che * 72)
-            Dim r As Integer = win.PointsToScreenPixelsX((((rng.Left + rng.Width) * win.Zoom) / 100) / LocalizedText.chd * 72)
-            Dim b As Integer = win.PointsToScreenPixelsY((((rng.Top + rng.Height) * win.Zoom) / 100) / LocalizedText.che * 72)
+            Dim l As Integer = win.PointsToScreenPixelsX(((rng.Left * win.Zoom) / 100) / LocalizedText.ScreenDpiX * 72)
+            Dim t As Integer = win.PointsToScreenPixelsY(((rng.Top * win.Zoom) / 100) / LocalizedText.ScreenDpiY * 72)
+            Dim r As Integer = win.PointsToScreenPixelsX((((rng.Left + rng.Width) * win.Zoom) / 100) / LocalizedText.ScreenDpiX * 72)
+            Dim b As Integer = win.PointsToScreenPixelsY((((rng.Top + rng.Height) * win.Zoom) / 100) / LocalizedText.ScreenDpiY * 72)
             rect = New ExcelHost.CellRect With {.Top = t, .Left = l, .Bottom = b, .Right = r}
         Catch ex As Exception
 
@@ -215,7 +215,7 @@ Partial Public Class xlOperator
             End If
 
         Catch ex As Exception
-            ExcelHost.atn(ex, "GetFormulas")
+            ExcelHost.ShowExclamation(ex, "GetFormulas")
         End Try
 
     End Sub
@@ -270,7 +270,7 @@ Partial Public Class xlOperator
                 RecoverFormulas(shIdx, r1, c1, r2, c2, formulas)
             End If
         Catch ex As Exception
-            ExcelHost.atn(ex, "RecoverFormulasFromHis")
+            ExcelHost.ShowExclamation(ex, "RecoverFormulasFromHis")
         Finally
             If isEnableEvent Then
                 EnableEvent(True)
@@ -314,7 +314,7 @@ Partial Public Class xlOperator
             Next
 
         Catch ex As Exception
-            ExcelHost.atn(ex, "RecoverFormulas")
+            ExcelHost.ShowExclamation(ex, "RecoverFormulas")
         Finally
             If isEnableEvent Then
                 EnableEvent(True)
@@ -348,7 +348,7 @@ Partial Public Class xlOperator
                 Try
                     sheet.Paste()
                 Catch ex As Exception
-                    ExcelHost.atn(ex, "Paste")
+                    ExcelHost.ShowExclamation(ex, "Paste")
                 End Try
             End If
 
@@ -365,7 +365,7 @@ Partial Public Class xlOperator
                 Try
                     sheet.Paste()
                 Catch ex As Exception
-                    ExcelHost.atn(ex, "Paste")
+                    ExcelHost.ShowExclamation(ex, "Paste")
                 End Try
             End If
         End If

@@ -442,7 +442,7 @@ Partial Public Class xlOperator
         '数字0的设置不作缓存，避免用户在同一页面修改为Null，但是0与Null不等效的情况
         If dt = 1 AndAlso CStr(v) = "0" Then Exit Sub
         Dim ByM As ExcelHost.CacheEntry
-        ByM.CellSheeId = SheetId
+        ByM.CellSheetId = SheetId
         ByM.CellRow = r
         ByM.CellCol = c
         ' Cached dates are stored as OLE date numbers; pvt holds the value already formatted for

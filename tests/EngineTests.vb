@@ -33,7 +33,7 @@ End Class
 ''' </summary>
 Friend Class Session
     Implements IDisposable
-    Private ReadOnly m_versionFlags() As Boolean = {ExcelHost.asw, ExcelHost.asz, ExcelHost.ata, ExcelHost.atb, ExcelHost.atc}
+    Private ReadOnly m_versionFlags() As Boolean = {ExcelHost.Version12OrLater, ExcelHost.Excel2007OrLater, ExcelHost.Excel2010OrLater, ExcelHost.Excel2013OrLater, ExcelHost.Excel2016OrLater}
     Friend ReadOnly App As New Excel.Application
     Friend ReadOnly AddIn As New Connect
     Friend ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
@@ -100,8 +100,8 @@ Friend Class Session
         AddIn.OnBeginShutdown(New Object() {})
         App.Quit()
         AddIn.OnDisconnection(Extensibility.ext_DisconnectMode.ext_dm_HostShutdown, New Object() {})
-        ExcelHost.asw = m_versionFlags(0) : ExcelHost.asz = m_versionFlags(1) : ExcelHost.ata = m_versionFlags(2)
-        ExcelHost.atb = m_versionFlags(3) : ExcelHost.atc = m_versionFlags(4)
+        ExcelHost.Version12OrLater = m_versionFlags(0) : ExcelHost.Excel2007OrLater = m_versionFlags(1) : ExcelHost.Excel2010OrLater = m_versionFlags(2)
+        ExcelHost.Excel2013OrLater = m_versionFlags(3) : ExcelHost.Excel2016OrLater = m_versionFlags(4)
     End Sub
 
     Friend Function Store(ByVal sql As String) As Object

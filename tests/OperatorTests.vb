@@ -86,7 +86,7 @@ Public Class OperatorTests
 
     <Fact>
     Public Sub CommandBarMenusOfOldExcelShowTheLoginStateAndReportClicks()
-        ExcelHost.asz = False : ExcelHost.ata = False
+        ExcelHost.Excel2007OrLater = False : ExcelHost.Excel2010OrLater = False
         CustomUIState.getUIState()
         Dim clicked As String = ""
         AddHandler _op.ButtonClick, Sub(id) clicked = id
