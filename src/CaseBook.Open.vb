@@ -375,7 +375,7 @@ Partial Friend Class CaseBook
             ' Timed queries and the timed save are armed last, once the sheet content is final.
             RunQueriesOnOpen()
             SaveIfTimed()
-            [Operator].CachedActiveCellReselect() 'BUG2731
+            [Operator].CachedActiveCellReselect()
             OpenCase = True
         Catch exp As Exception
             ' Any failure is recorded and OpenCase stays False. The Finally block still restores

@@ -154,7 +154,7 @@ Partial Friend Class CaseBook
 
 
     '使用了AppItemToList时，次序可能会打乱，这里固定了Split的次序
-    Public Function RefreshTableValues(ByVal fldId As Integer, ByVal statId As String, ByVal event_detail As String) As Boolean '提测问题747
+    Public Function RefreshTableValues(ByVal fldId As Integer, ByVal statId As String, ByVal event_detail As String) As Boolean
         Dim inTrans As Boolean = False
 
         Try
@@ -302,7 +302,7 @@ Partial Friend Class CaseBook
 
         For i = 0 To UBound(tmpAy)
             fld = _tables.GetFld(CInt(tmpAy(i)))
-            If fld Is Nothing = False Then        '提测问题425
+            If fld Is Nothing = False Then
                 t2 = fld.Parent
 
                 If t2.Style <> CESEnum_TabStyle.simple Then
@@ -313,7 +313,6 @@ Partial Friend Class CaseBook
     End Function
 
 
-    '提测问题3069
     Private Function HasRows(ByVal t As XlTable) As Boolean
         Dim rs As IESRecordset = Nothing
 
@@ -379,7 +378,6 @@ Partial Friend Class CaseBook
                     For idx As Integer = 1 To fldCount
                         Dim fld As XlField = t2(idx)
 
-                        '提测问题1402
                         If fld.notNull Then
                             Dim addFld As String = "*"
                             Dim delFld As String = "*"
@@ -442,12 +440,11 @@ Partial Friend Class CaseBook
                         Exit For
                     End If
                     If ValidateRequiredFields = False And Len(tblIsNull) > 0 Then
-                        '提测问题2919
                         If Len(sPrompt) > 0 Then
                             sPrompt &= vbCrLf
                         End If
                         ' One line per sheet, listing the fields collected for that table.
-                        sPrompt &= ErrorControl.GetErrMsg(Localizer.LoadText("R28638", "@ 上以下字段必填: @ 。"), [Operator].sheetName(i), tblIsNull) '提测问题3311
+                        sPrompt &= ErrorControl.GetErrMsg(Localizer.LoadText("R28638", "@ 上以下字段必填: @ 。"), [Operator].sheetName(i), tblIsNull)
                     End If
                 End If
 
@@ -455,7 +452,6 @@ Partial Friend Class CaseBook
 
 
             If ValidateRequiredFields = False Then
-                '提测问题2919
                 If Len(s1) > 0 Then
                     sPrompt = s1
                 ElseIf String.IsNullOrEmpty(requiredTabs) = False Then

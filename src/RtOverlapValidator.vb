@@ -44,13 +44,11 @@ Friend Module RtOverlapValidator
         p_intRttId = objTable.Id
         DBHelper.SetCol(p_objPara, "RttId", p_intRttId, CLDBCommon.ESDataTypes.Cst_dt_number, False, Nothing, False, -1)
 
-        'B-BUG-2016061600004
         p_strSQL = "select t1.DtName as DtName1,t1.FldName as FldName1,t1.DataRng as DataRng1," & _
                     "t2.DtName as DtName2,t2.FldName as FldName2,t2.DataRng as DataRng2 " & _
                     "from es_v_rtfs t1, es_v_rtfs t2 where abs((t1.Rt + t1.Rf)/2.0 - (t2.rt + t2.rf)/2.0) <= (t1.Rt - t1.Rf)/2.0 + (t2.rt - t2.rf)/2.0 " & _
                     "and abs((t1.Ct+t1.Cf)/2.0-(t2.Ct+t2.Cf)/2.0)<=(t1.Ct-t1.Cf)/2.0+(t2.Ct-t2.Cf)/2.0 and t1.rtId=t2.rtId " & _
                     "and t1.rtId= ? and t1.RttId =? and t1.sheetId =t2.sheetId and t1.rtfId<>t2.rtfId"
-        'E-BUG-2016061600004
 
         p_objRst = p_objESDba.ExecQuery(p_strSQL, p_objPara, Nothing)
 

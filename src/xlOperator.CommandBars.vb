@@ -9,7 +9,6 @@ Imports Microsoft.Office.Core
 Imports Microsoft.Office.Interop
 Imports ESFpCore_x64
 Imports ChnCharInfo
-Imports MCTvPTIZAvccaRKKzpPbCqhPqbci
 Imports EsXlUI_x64
 Imports System.Drawing
 

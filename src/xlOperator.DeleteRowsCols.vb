@@ -5,7 +5,7 @@ Imports Microsoft.Office.Interop.Excel
 Partial Public Class xlOperator
     Inherits System.Runtime.InteropServices.StandardOleMarshalObject
 
-#Region "IOperator____aa"
+#Region "IOperator"
 
 #Region "与调整菜单的界面相关"
 
