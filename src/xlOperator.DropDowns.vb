@@ -10,7 +10,7 @@ Partial Public Class xlOperator
     ''' <param name="bt">类型 1-开关、2-文本长度、3-时间</param>
     ''' <param name="iLen">长度</param>
     Public Sub SetRngValid(sheetId As Integer, ByVal r1 As Integer, ByVal r2 As Integer, ByVal c1 As Integer, ByVal c2 As Integer, ByVal bt As Integer, ByVal iLen As Integer, ByRef referenceStyleChanged As Boolean) Implements IOperator.SetRngValid
-        Dim ws As Excel.Worksheet = CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Worksheets(sheetId)
+        Dim ws As Excel.Worksheet = ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets(sheetId)
         Dim rng As Excel.Range = ws.Range(ws.Cells(r1, c1), ws.Cells(r2, c2))
         ' A range that already has validation or holds formulas is left untouched.
         If Me.HasDataValidation(rng) Then
@@ -159,14 +159,14 @@ Partial Public Class xlOperator
         Try
             ' A missing sheet raises here. The error is ignored and r stays Nothing, which
             ' triggers creation.
-            r = TryCast(CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Worksheets("_ESList"), Excel.Worksheet)
+            r = TryCast(ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets("_ESList"), Excel.Worksheet)
         Catch ex As Exception
         End Try
         '尝试获取序列列表工作表，如果没有则创建
         If r Is Nothing Then
             '创建序列 表
             '序列表放在最后的位置，作为存放临时序列的区域
-            Dim mSh As Integer = CType(CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).ActiveSheet, Excel.Worksheet).Index
+            Dim mSh As Integer = CType(ExcelHost.ExcelApplication.ActiveWorkbook.ActiveSheet, Excel.Worksheet).Index
             Dim b_PMChange As Boolean = False
             Dim b_WBProtected As Boolean = False
             Try
@@ -204,7 +204,7 @@ Partial Public Class xlOperator
         Dim b_ValidName As Boolean
         Dim rng As Excel.Range
         Dim sName As String
-        For Each oName As Excel.Name In CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Names
+        For Each oName As Excel.Name In ExcelHost.ExcelApplication.ActiveWorkbook.Names
             b_ValidName = False
             sName = oName.Name
             If Not names.ContainsKey(sName) Then
@@ -283,7 +283,7 @@ Partial Public Class xlOperator
             ' then the name is re-created below over the new row count.
             If hNames.ContainsKey(cboNameOld) Then
                 '存在：旧的序列
-                curName = CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Names.Item(cboNameOld)
+                curName = ExcelHost.ExcelApplication.ActiveWorkbook.Names.Item(cboNameOld)
                 rngDD = wsDD.Range(Right(curName.RefersTo, Len(curName.RefersTo) - 1))
                 cDDBen = rngDD.Column
                 rngDD.ClearContents()
@@ -305,7 +305,7 @@ Partial Public Class xlOperator
             Next
             ' The sheet name is quoted so names with spaces still resolve, and Address gives an
             ' absolute reference.
-            CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Names.Add(cboNameOld, "='" & wsDD.Name & "'!" & rngDD.Address)
+            ExcelHost.ExcelApplication.ActiveWorkbook.Names.Add(cboNameOld, "='" & wsDD.Name & "'!" & rngDD.Address)
             '将定义好的序列名返回，在修改指令中写入
             nameOnSheet = cboNameOld
             colOnSheet = cDDBen
@@ -440,7 +440,7 @@ Partial Public Class xlOperator
         Dim hk As Integer
         hk = CInt(m_xe.GetAttribute("sh"))
         '双动区域
-        ok = CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Worksheets(hk)
+        ok = ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets(hk)
         Dim ft, fr1, fc1, fi, rc As Integer
         Dim rx As System.Xml.XmlElement
         Dim v As Object

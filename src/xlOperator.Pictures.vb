@@ -27,7 +27,7 @@ Partial Public Class xlOperator
 
 
         Dim sr As String, sn As String
-        For Each sheet In CType(ExcelHost.ExcelApplication.ActiveWorkbook, Workbook).Worksheets
+        For Each sheet In ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets
             nms = sheet.Names
             For Each nm In nms
                 nmName = nm.Name
@@ -52,7 +52,7 @@ Partial Public Class xlOperator
                     ' A sheet-scoped name may refer to another sheet. That sheet is found by its
                     ' plain or quoted prefix; if none matches, the owning sheet is used.
                     If Not sr.StartsWith("=" & sheet.Name & "!") AndAlso Not sr.StartsWith("='" & sheet.Name & "'!") Then
-                        For Each ws2 As Worksheet In CType(ExcelHost.ExcelApplication.ActiveWorkbook, Workbook).Worksheets
+                        For Each ws2 As Worksheet In ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets
                             If sr.StartsWith("=" & ws2.Name & "!") OrElse sr.StartsWith("='" & ws2.Name & "'!") Then
                                 wsTmp = ws2
                                 Exit For
@@ -90,7 +90,7 @@ Partial Public Class xlOperator
         Try
             Dim cnt As Integer = 0
 
-            For Each sheet As Worksheet In CType(ExcelHost.ExcelApplication.ActiveWorkbook, Workbook).Worksheets
+            For Each sheet As Worksheet In ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets
                 Dim hlinks As Hyperlinks = sheet.Hyperlinks
                 If hlinks.Count > 0 Then
                     If Not IsArray(arrLink) Then
@@ -145,7 +145,7 @@ Partial Public Class xlOperator
         Dim shp As Shape
         Dim tmpPath As String
 
-        For Each sheet As Worksheet In CType(ExcelHost.ExcelApplication.ActiveWorkbook, Workbook).Worksheets
+        For Each sheet As Worksheet In ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets
             shps = sheet.Shapes
             If shps.Count > 0 Then
                 For Each shp In shps
@@ -215,8 +215,8 @@ Partial Public Class xlOperator
         Try
             '----拷贝临时文件(保存为xlsx后缀)
             tmpFile = System.IO.Path.GetTempFileName
-            CType(ExcelHost.ExcelApplication.ActiveWorkbook, Workbook).SaveCopyAs(tmpFile)
-            If Not CType(ExcelHost.ExcelApplication.ActiveWorkbook, Workbook).FullName.EndsWith(".xlsx") Then
+            ExcelHost.ExcelApplication.ActiveWorkbook.SaveCopyAs(tmpFile)
+            If Not ExcelHost.ExcelApplication.ActiveWorkbook.FullName.EndsWith(".xlsx") Then
                 Dim bk As Workbook = ExcelHost.ExcelApplication.Workbooks.Open(tmpFile)
                 Dim firstTmp As String = tmpFile
                 '-----另名----最好是以xlsx保存
@@ -397,7 +397,7 @@ Partial Public Class xlOperator
         Dim shps As Shapes
         Dim shp As Shape
         Dim sheetIndex As String
-        For Each sheet As Worksheet In CType(ExcelHost.ExcelApplication.ActiveWorkbook, Workbook).Worksheets
+        For Each sheet As Worksheet In ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets
             '这里不筛选
             shps = sheet.Shapes
             sheetIndex = CStr(CType(sheet, _Worksheet).Index)
@@ -425,7 +425,7 @@ Partial Public Class xlOperator
     Public Function SavePicToTmpPath(name As String, path As String, shId As Integer, r1 As Integer, c1 As Integer, r2 As Integer, c2 As Integer) As Boolean Implements IOperator.SavePicToTmpPath
         Try
             Dim shp As Shape, shps As Shapes
-            Dim sheet As Worksheet = CType(CType(ExcelHost.ExcelApplication.ActiveWorkbook, Workbook).Worksheets(shId), Worksheet)
+            Dim sheet As Worksheet = CType(ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets(shId), Worksheet)
             Dim rng As Range = sheet.Range(sheet.Cells(r1, c1), sheet.Cells(r2, c2))
             If Not IsDBNull(rng.MergeCells) AndAlso CBool(rng.MergeCells) Then
                 If rng.Address <> CType(rng.Cells(1, 1), Range).MergeArea.Address Then

@@ -148,7 +148,7 @@ Partial Public Class xlOperator
         Dim s As Microsoft.Office.Interop.Excel.Worksheet
 
 
-        s = CType(CType(ExcelHost.ExcelApplication.ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook).Worksheets(sheetId), Microsoft.Office.Interop.Excel.Worksheet)
+        s = CType(ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets(sheetId), Microsoft.Office.Interop.Excel.Worksheet)
 
         Dim rg As Microsoft.Office.Interop.Excel.Range
         rg = CType(s.Cells(r1, c1), Microsoft.Office.Interop.Excel.Range)
@@ -244,7 +244,7 @@ Partial Public Class xlOperator
         Dim v As Object(,)
         Dim ln As Integer
 
-        os = CType(CType(ExcelHost.ExcelApplication.ActiveWorkbook, Microsoft.Office.Interop.Excel.Workbook).Worksheets(sheetId), Microsoft.Office.Interop.Excel.Worksheet)
+        os = CType(ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets(sheetId), Microsoft.Office.Interop.Excel.Worksheet)
         ' Clears the filter first, so the read and the write cover every row of the range, hidden
         ' ones included.
         If os.FilterMode Then os.ShowAllData()

@@ -172,7 +172,7 @@ Partial Public Class xlOperator
             If ExcelHost.ExcelApplication.ActiveWorkbook Is Nothing Then
                 Return ""
             End If
-            Return CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).FullName
+            Return ExcelHost.ExcelApplication.ActiveWorkbook.FullName
         End Get
     End Property
 
@@ -187,7 +187,7 @@ Partial Public Class xlOperator
             If ExcelHost.ExcelApplication.ActiveWorkbook Is Nothing Then
                 Return ""
             End If
-            Return CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Name
+            Return ExcelHost.ExcelApplication.ActiveWorkbook.Name
         End Get
     End Property
 
@@ -335,7 +335,7 @@ Partial Public Class xlOperator
             If ExcelHost.ExcelApplication.Workbooks.Count = 0 OrElse ExcelHost.ExcelApplication.ActiveWorkbook Is Nothing Then
                 Return ""
             End If
-            Return CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Name
+            Return ExcelHost.ExcelApplication.ActiveWorkbook.Name
         End Get
     End Property
 
@@ -429,7 +429,7 @@ Partial Public Class xlOperator
         Dim sh As Excel.Worksheet
         Dim rng As Excel.Range
 
-        sh = TryCast(CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Worksheets(sheetId), Excel.Worksheet)
+        sh = TryCast(ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets(sheetId), Excel.Worksheet)
 
         With sh
             ' Only the single cell (r1, c1) is selected; r2 and c2 do not affect the selection.
@@ -461,7 +461,7 @@ Partial Public Class xlOperator
         Dim bVisible As Boolean = True
         Dim sh As Excel.Worksheet
         Dim rng As Excel.Range
-        sh = TryCast(CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Worksheets(sheetId), Excel.Worksheet)
+        sh = TryCast(ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets(sheetId), Excel.Worksheet)
 
         If sh.Visible <> Excel.XlSheetVisibility.xlSheetVisible Then
             Return bVisible
@@ -535,7 +535,7 @@ Partial Public Class xlOperator
 
         Dim rng As Excel.Range
         Dim sh As Excel.Worksheet
-        sh = TryCast(CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Worksheets(sheetId), Excel.Worksheet)
+        sh = TryCast(ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets(sheetId), Excel.Worksheet)
         With sh
             rng = .Cells(r1, c1)
         End With
@@ -556,7 +556,7 @@ Partial Public Class xlOperator
 
         Dim rng As Excel.Range
         Dim sh As Excel.Worksheet
-        sh = TryCast(CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Worksheets(sheetId), Excel.Worksheet)
+        sh = TryCast(ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets(sheetId), Excel.Worksheet)
         With sh
             rng = .Cells(r1, c1)
         End With
@@ -579,7 +579,7 @@ Partial Public Class xlOperator
     Public Function getValue2(ByVal sheetId As Integer, ByVal r1 As Integer, ByVal c1 As Integer, ByVal r2 As Integer, ByVal c2 As Integer) As Object Implements IOperator.getValue2
         Dim rng As Excel.Range
         Dim sh As Excel.Worksheet
-        sh = TryCast(CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Worksheets(sheetId), Excel.Worksheet)
+        sh = TryCast(ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets(sheetId), Excel.Worksheet)
         With sh
             rng = .Range(.Cells(r1, c1), .Cells(r2, c2))
         End With
@@ -601,7 +601,7 @@ Partial Public Class xlOperator
         Dim rng As Excel.Range
         Dim sh As Excel.Worksheet
 
-        sh = TryCast(CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Worksheets(sheetId), Excel.Worksheet)
+        sh = TryCast(ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets(sheetId), Excel.Worksheet)
         rng = TryCast(sh.Cells(r1, c1).MergeArea.Cells(1, 1), Excel.Range)
 
         ' Reports the lock state of the merged block's top-left cell, which stands for the whole
@@ -623,7 +623,7 @@ Partial Public Class xlOperator
             ' An unknown sheet name is ignored silently, and the active sheet stays as it was.
             On Error Resume Next
 
-            CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Sheets(value).Activate()
+            ExcelHost.ExcelApplication.ActiveWorkbook.Sheets(value).Activate()
         End Set
     End Property
 
@@ -636,11 +636,11 @@ Partial Public Class xlOperator
     Public Property changed() As Boolean Implements IOperator.changed
         Get
             ' Unsaved changes are reported as the inverse of Workbook.Saved.
-            Return Not CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Saved
+            Return Not ExcelHost.ExcelApplication.ActiveWorkbook.Saved
         End Get
         Set(ByVal value As Boolean)
-            If CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Saved <> (Not value) Then
-                CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Saved = Not value
+            If ExcelHost.ExcelApplication.ActiveWorkbook.Saved <> (Not value) Then
+                ExcelHost.ExcelApplication.ActiveWorkbook.Saved = Not value
             End If
         End Set
     End Property
@@ -653,7 +653,7 @@ Partial Public Class xlOperator
     ''' <remarks></remarks>
     Public ReadOnly Property sheetCount() As Integer Implements IOperator.sheetCount
         Get
-            Return CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Worksheets.Count
+            Return ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets.Count
         End Get
     End Property
 
@@ -673,10 +673,10 @@ Partial Public Class xlOperator
             If sheetId <= 0 Then
                 Return ""
             End If
-            If sheetId > CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Worksheets.Count Then
+            If sheetId > ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets.Count Then
                 Return ""
             End If
-            Return CType(CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Worksheets(sheetId), Excel.Worksheet).Name
+            Return CType(ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets(sheetId), Excel.Worksheet).Name
         End Get
     End Property
 
@@ -698,7 +698,7 @@ Partial Public Class xlOperator
             ' Returns the 1-based worksheet position of the first name match. It returns 0 when
             ' there is no workbook, the name is empty, or nothing matches.
             For i As Integer = 1 To sheetCount
-                If CType(CType(ExcelHost.ExcelApplication.ActiveWorkbook, Excel.Workbook).Worksheets(i), Excel.Worksheet).Name = sheetName Then
+                If CType(ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets(i), Excel.Worksheet).Name = sheetName Then
                     Return i
                 End If
             Next
