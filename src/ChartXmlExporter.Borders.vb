@@ -213,7 +213,7 @@ L0:
 
                 edgeBorder = cell.Cells(1, columnIndex).Borders(edge)
 
-                If CInt(edgeBorder.LineStyle) = -4142 Then
+                If CInt(edgeBorder.LineStyle) = XlLineStyle.xlLineStyleNone Then
 
                     Return edgeBorder
 
@@ -228,7 +228,7 @@ L0:
 
                 edgeBorder = cell.Cells(rowCount, columnIndex).Borders(edge)
 
-                If CInt(edgeBorder.LineStyle) = -4142 Then
+                If CInt(edgeBorder.LineStyle) = XlLineStyle.xlLineStyleNone Then
 
                     Return edgeBorder
 
@@ -243,7 +243,7 @@ L0:
 
                 edgeBorder = cell.Cells(rowIndex, 1).Borders(edge)
 
-                If CInt(edgeBorder.LineStyle) = -4142 Then
+                If CInt(edgeBorder.LineStyle) = XlLineStyle.xlLineStyleNone Then
 
                     Return edgeBorder
 
@@ -258,7 +258,7 @@ L0:
 
                 edgeBorder = cell.Cells(rowIndex, columnCount).Borders(edge)
 
-                If CInt(edgeBorder.LineStyle) = -4142 Then
+                If CInt(edgeBorder.LineStyle) = XlLineStyle.xlLineStyleNone Then
 
                     Return edgeBorder
 

@@ -129,7 +129,7 @@ L1:
         If Not cellRange.EntireRow.Hidden.Equals(True) AndAlso Not cellRange.EntireColumn.Hidden.Equals(True) Then
             ' -4142 (xlNone) means no fill. A patterned fill becomes
             ' "color[patternColor:pattern]".
-            If CInt(cellRange.Interior.Pattern) <> -4142 Then
+            If CInt(cellRange.Interior.Pattern) <> Excel.XlPattern.xlPatternNone Then
                 backColor = BgrToHexColor(CInt(cellRange.Interior.Color))
                 backColorRgb = CInt(cellRange.Interior.Color)
                 If CInt(cellRange.Interior.Pattern) <> 1 Then '处理有阴影的颜色
@@ -165,7 +165,7 @@ L1:
             '---获取缺省颜色，此时，styleMode为1,表示是要读取缺省颜色，与取当前格格式不一样。-----
             If styleMode = 1 Then
                 If Not IsDBNull(condition.Interior.Pattern) Then
-                    If CInt(condition.Interior.Pattern) = -4142 Then
+                    If CInt(condition.Interior.Pattern) = Excel.XlPattern.xlPatternNone Then
                         backColor = ""
                     Else
                         backColor = BgrToHexColor(CInt(condition.Interior.Color))
@@ -368,7 +368,7 @@ L1:
             fontStyle = ""
             If Not IsDBNull(defaultFont.Bold) Then If CBool(defaultFont.Bold) Then fontStyle = "bold"
             If Not IsDBNull(defaultFont.Italic) Then If CBool(defaultFont.Italic) Then fontStyle = fontStyle & " italic"
-            If Not IsDBNull(defaultFont.Underline) Then If CInt(defaultFont.Underline) <> -4142 Then fontStyle = fontStyle & " underline"
+            If Not IsDBNull(defaultFont.Underline) Then If CInt(defaultFont.Underline) <> Excel.XlUnderlineStyle.xlUnderlineStyleNone Then fontStyle = fontStyle & " underline"
         End If
         attKey = attKey & fontName & "_"
         attKey = attKey & fontSize & "_"

@@ -87,7 +87,7 @@ Partial Public Class xlOperator
                 If compatibleDownward = 1 And ExcelHost.IsStandalone And LCase(Right(newFullName, 4)) <> ".xls" Then                  '其他下载情形用SaveAs方法才可(2004-5-14)
                     '于直接下载Save是仍会保存为xlsm, 这样客户端打开时报错,故建立此分支（2006-10-9)
                     '由于SaveAs时已选择了磁盘文件, 所以不用担心在线打开的情形
-                    ExcelHost.ExcelApplication.ActiveWorkbook.SaveAs(newFullName, 56, AddToMru:=False)
+                    ExcelHost.ExcelApplication.ActiveWorkbook.SaveAs(newFullName, Excel.XlFileFormat.xlExcel8, AddToMru:=False)
                 Else
                     OfficeAddInHelper.SaveActiveWorkbook(newFullName)   '存
                 End If
@@ -98,14 +98,14 @@ Partial Public Class xlOperator
                     My.Computer.FileSystem.DeleteFile(newFullName)
                 End If
                 If compatibleDownward = 1 And ExcelHost.IsStandalone Then    '(2005-10-25 创建有宏则自动SaveAs *.xls)
-                    ExcelHost.ExcelApplication.ActiveWorkbook.SaveAs(newFullName, 56, AddToMru:=False) '存为*.xls
+                    ExcelHost.ExcelApplication.ActiveWorkbook.SaveAs(newFullName, Excel.XlFileFormat.xlExcel8, AddToMru:=False) '存为*.xls
                 ElseIf Not compatibleDownward = 1 And ExcelHost.IsStandalone Then
                     If LCase(Right(newFullName, 5)) = ".xlsm" Then '2011.5 处理 xlsmFile格式
                         ExcelHost.ExcelApplication.ActiveWorkbook.SaveAs(newFullName, 52, AddToMru:=False) '存为*.xlsm
                     ElseIf LCase(Right(newFullName, 5)) = ".xlsb" Then '2013.5 处理 xlsb格式
                         ExcelHost.ExcelApplication.ActiveWorkbook.SaveAs(newFullName, 50, AddToMru:=False) '存为*.xlsb
                     Else
-                        ExcelHost.ExcelApplication.ActiveWorkbook.SaveAs(newFullName, 51, AddToMru:=False) '存为*.xlsx   (2005-6-22)2007不防火墙存盘,  (5-26)另存为xlsx格式
+                        ExcelHost.ExcelApplication.ActiveWorkbook.SaveAs(newFullName, Excel.XlFileFormat.xlOpenXMLWorkbook, AddToMru:=False) '存为*.xlsx   (2005-6-22)2007不防火墙存盘,  (5-26)另存为xlsx格式
                     End If
                 Else
                     ExcelHost.ExcelApplication.ActiveWorkbook.SaveAs(newFullName, AddToMru:=False)     ' SaveAs中若采用了默认格式, 则采用默认方式,'2007不防火墙存盘  (2005-4-3)
@@ -376,14 +376,14 @@ Partial Public Class xlOperator
         End If
 
         If enabled = False Then
-            If ExcelHost.ExcelApplication.Calculation = -4135 Then     'xlCalculationManual = -4135
+            If ExcelHost.ExcelApplication.Calculation = Excel.XlCalculation.xlCalculationManual Then
                 EnableCalculation = False
                 Exit Function
             Else
                 ' Remembers the current mode so re-enabling returns to it rather than to
                 ' automatic.
                 _defaultCalculation = ExcelHost.ExcelApplication.Calculation
-                ExcelHost.ExcelApplication.Calculation = -4135
+                ExcelHost.ExcelApplication.Calculation = Excel.XlCalculation.xlCalculationManual
             End If
         Else
             If ExcelHost.ExcelApplication.Calculation = _defaultCalculation Then
