@@ -54,10 +54,10 @@ Friend Module ExcelFileUtils
         Dim p_lngMinutes As Integer
         Dim p_lngSeconds As Integer
 
-        Const miliSeconds As Integer = 1000
-        Const miniSeconds As Integer = 60 * miliSeconds
-        Const midiSeconds As Integer = 60 * miniSeconds
-        Const maxiSeconds As Integer = 24 * midiSeconds
+        Const MsPerSecond As Integer = 1000
+        Const MsPerMinute As Integer = 60 * MsPerSecond
+        Const MsPerHour As Integer = 60 * MsPerMinute
+        Const MsPerDay As Integer = 24 * MsPerHour
 
         ' Non-numeric or negative input gives an empty string.
         If Not IsNumeric(vDay) Then
@@ -89,9 +89,9 @@ Friend Module ExcelFileUtils
 
         ' \ rounds the Double product to whole milliseconds before dividing. For example, 0.75
         ' becomes 64,800,000 ms, which is 18 h.
-        p_lngHours = p_dblTime * maxiSeconds \ midiSeconds '小时
-        p_lngMinutes = (p_dblTime * maxiSeconds - p_lngHours * midiSeconds) \ miniSeconds '分钟
-        p_lngSeconds = (p_dblTime * maxiSeconds - p_lngHours * midiSeconds - p_lngMinutes * miniSeconds) \ miliSeconds '秒
+        p_lngHours = p_dblTime * MsPerDay \ MsPerHour '小时
+        p_lngMinutes = (p_dblTime * MsPerDay - p_lngHours * MsPerHour) \ MsPerMinute '分钟
+        p_lngSeconds = (p_dblTime * MsPerDay - p_lngHours * MsPerHour - p_lngMinutes * MsPerMinute) \ MsPerSecond '秒
         ' A fraction within half a millisecond of 1 rounds to 24 h and rolls over to 0 h of the
         ' next day.
         If p_lngHours = 24 Then
@@ -147,10 +147,10 @@ Friend Module ExcelFileUtils
 
     Public Function ToExcelSerial(ByVal strDate As String) As Double
 
-        Const miliSeconds As Integer = 1000
-        Const miniSeconds As Integer = 60 * miliSeconds
-        Const midiSeconds As Integer = 60 * miniSeconds
-        Const maxiSeconds As Integer = 24 * midiSeconds
+        Const MsPerSecond As Integer = 1000
+        Const MsPerMinute As Integer = 60 * MsPerSecond
+        Const MsPerHour As Integer = 60 * MsPerMinute
+        Const MsPerDay As Integer = 24 * MsPerHour
 
         Dim p_Date As DateTime
         Dim p_dblDays_Original As Double
@@ -177,7 +177,7 @@ Friend Module ExcelFileUtils
         p_lngSeconds = Second(p_Date)
 
         ' Only hours, minutes and seconds count, rounded to 10 decimals: 12:00:00 gives 0.5.
-        p_dblTime_Original = CDbl(Format((p_lngHours * midiSeconds + p_lngMinutes * miniSeconds + p_lngSeconds * miliSeconds) / maxiSeconds, "0.0000000000"))
+        p_dblTime_Original = CDbl(Format((p_lngHours * MsPerHour + p_lngMinutes * MsPerMinute + p_lngSeconds * MsPerSecond) / MsPerDay, "0.0000000000"))
 
         p_dblReturn = p_dblDays_Original + p_dblTime_Original
 

@@ -378,9 +378,9 @@ L0:
         End If
     End Function
 
-    Private Shared Sub KBToM(ByRef b As Integer, ByRef c As Integer)
-        b = b + c \ 1024
-        c = c Mod 1024
+    Private Shared Sub KBToM(ByRef upper As Integer, ByRef lower As Integer)
+        upper = upper + lower \ 1024
+        lower = lower Mod 1024
     End Sub
 
     Public Shared Function GetFileExtend(ByVal fileName As String) As String
