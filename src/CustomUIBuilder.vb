@@ -68,12 +68,10 @@ Friend Class CustomUIBuilder
     End Function
 
     Friend Shared Function GetReportsMenuXml() As String
-        Dim reportsXml As String = CustomUIBuilder.getDynamicItems(CESEnum_TopMenu.Reports)
-        Return reportsXml
+        Return CustomUIBuilder.getDynamicItems(CESEnum_TopMenu.Reports)
     End Function
     Friend Shared Function GetDesignMenuXml() As String
-        Dim designXml As String = CustomUIBuilder.getDynamicItems(CESEnum_TopMenu.Design)
-        Return designXml
+        Return CustomUIBuilder.getDynamicItems(CESEnum_TopMenu.Design)
     End Function
 
     ''' <summary>

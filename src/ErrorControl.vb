@@ -3,8 +3,7 @@ Public Class ErrorControl
     Public Shared Function Push(ByVal itm As String, ByVal stack As String) As String
         ' Puts the existing stack under the new item: Push("b", "a") gives "b" & vbCrLf & "a".
         ' An empty stack yields itm alone.
-        Dim strResult As String = itm & IIf(stack = "", "", vbCrLf & stack).ToString()
-        Return strResult
+        Return itm & IIf(stack = "", "", vbCrLf & stack).ToString()
     End Function
 
     Public Shared Sub AssignErr(ByVal errInfo As CesError, ByVal errNumber As Integer, ByVal errPara As String, ByVal errSource As String)
@@ -118,8 +117,7 @@ Public Class ErrorControl
     End Function
 
     Private Shared Function GetCaption(ByVal source As String) As String
-        Dim strCaption As String = source
-        Return strCaption
+        Return source
     End Function
 
     Public Shared Sub EchoError(ByVal obj As ICesError, Optional ByVal hwnd As Integer = 0)

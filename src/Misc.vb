@@ -778,8 +778,7 @@ Friend Class BookHandlerList
     ''' <returns>整数</returns>
     ''' <remarks></remarks>
     Public Function GetCount() As Integer
-        Dim c As Int32 = p_Col.Count
-        Return c
+        Return p_Col.Count
     End Function
     ''' <summary>
     ''' 移除一个

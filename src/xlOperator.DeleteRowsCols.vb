@@ -299,8 +299,7 @@ Partial Public Class xlOperator
     Public Function GetShapeXml(ByVal IsAll As Boolean) As String Implements IOperator.GetShapeXml
         ' The cache is emptied before rebuilding, so ids from an earlier export no longer resolve.
         _cellCache.Clear()
-        Dim shapeXml As String = OfficeAddInHelper.BuildShapeXml(IsAll, _cellCache)
-        Return shapeXml
+        Return OfficeAddInHelper.BuildShapeXml(IsAll, _cellCache)
     End Function
 
     Public Function GetShapeObject(ByVal id As String) As Object Implements IOperator.GetShapeObject
@@ -308,8 +307,7 @@ Partial Public Class xlOperator
             Return Nothing
         End If
         ' An unknown id gives Nothing from the Hashtable.
-        Dim shapeObject As Object = _cellCache(id)
-        Return shapeObject
+        Return _cellCache(id)
     End Function
 
     Public Sub AdjustUi_(ByVal hideHead As Boolean, ByVal hideGrid As Boolean, Optional ByVal hideEditBox As Boolean = False)
