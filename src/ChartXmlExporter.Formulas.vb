@@ -7,23 +7,23 @@ Partial Module ChartXmlExporter
 
 #Region "公式处理"
     '添加行的公式处理
-    Private Function WriteCellFormula(ByVal b As Integer, ByVal c As Excel.Range, ByRef d As XmlElement, Optional ByRef e As String = "") As Boolean
+    Private Function WriteCellFormula(ByVal sheetIndex As Integer, ByVal cell As Excel.Range, ByRef parent As XmlElement, Optional ByRef errorLog As String = "") As Boolean
         Dim fm, txt, rcs, rc As XmlElement
         '处理一个公式
-        If IsDBNull(c.MergeCells) OrElse CBool(c.MergeCells) = False OrElse (c.Row <= c.MergeArea.Row AndAlso c.Column <= c.MergeArea.Column) Then
-            Dim f As String
-            f = CType(c.Cells(1, 1), Excel.Range).FormulaR1C1
-            Dim g, h As Integer
-            g = c.Row
-            h = c.Column
+        If IsDBNull(cell.MergeCells) OrElse CBool(cell.MergeCells) = False OrElse (cell.Row <= cell.MergeArea.Row AndAlso cell.Column <= cell.MergeArea.Column) Then
+            Dim formula As String
+            formula = CType(cell.Cells(1, 1), Excel.Range).FormulaR1C1
+            Dim row, col As Integer
+            row = cell.Row
+            col = cell.Column
             fm = _xmlDocument.CreateElement("fm")
-            d.AppendChild(fm)
+            parent.AppendChild(fm)
             fm.SetAttribute("t", 0)
-            fm.SetAttribute("sh", b)
+            fm.SetAttribute("sh", sheetIndex)
 
             txt = _xmlDocument.CreateElement("txt")
             fm.AppendChild(txt)
-            txt.InnerText = f
+            txt.InnerText = formula
 
             rcs = _xmlDocument.CreateElement("rcs")
             fm.AppendChild(rcs)
@@ -31,28 +31,28 @@ Partial Module ChartXmlExporter
             rc = _xmlDocument.CreateElement("rc")
             rcs.AppendChild(rc)
             With rc
-                .SetAttribute("sh", b)
+                .SetAttribute("sh", sheetIndex)
                 .SetAttribute("i", StyleCounter)
                 StyleCounter = StyleCounter + 1
-                .SetAttribute("r1", g)
-                .SetAttribute("c1", h)
-                .SetAttribute("r2", g)
-                .SetAttribute("c2", h)
+                .SetAttribute("r1", row)
+                .SetAttribute("c1", col)
+                .SetAttribute("r2", row)
+                .SetAttribute("c2", col)
             End With
 
             txt = _xmlDocument.CreateElement("pas")
             fm.AppendChild(txt)
-            Dim bk As String
+            Dim spec As String
             ' The leading "=" is dropped and the text is wrapped in commas before parsing. For
             ' example, "=SUM(R1C1)" becomes ",SUM(R1C1),". The outer commas are stripped again
             ' before the text is stored as txt1.
-            bk = "," & Mid(f, 2) & ","
-            ParseFormulaSpec(bk, txt, rc, b, g, h, e, 0, 0, False)
-            bk = Mid(bk, 2, Len(bk) - 2)
+            spec = "," & Mid(formula, 2) & ","
+            ParseFormulaSpec(spec, txt, rc, sheetIndex, row, col, errorLog, 0, 0, False)
+            spec = Mid(spec, 2, Len(spec) - 2)
 
             txt = _xmlDocument.CreateElement("txt1")
             fm.AppendChild(txt)
-            txt.InnerText = bk
+            txt.InnerText = spec
 
         End If
         fm = Nothing
@@ -61,7 +61,7 @@ Partial Module ChartXmlExporter
         rc = Nothing
     End Function
 
-    Private Function WriteRangeFormulas(ByVal b As Excel.Worksheet, ByVal c As XmlElement, ByVal d As Integer, ByRef e As XmlElement, Optional ByRef g As String = "") As Boolean
+    Private Function WriteRangeFormulas(ByVal sheet As Excel.Worksheet, ByVal rangeNode As XmlElement, ByVal formulaType As Integer, ByRef parent As XmlElement, Optional ByRef errorLog As String = "") As Boolean
         '0		原公式（初始化时）
         '1		公共公式（自动扩展）		fm	[@r1,@r2,@c1,@c2]
         '2		行公式（横向）			fm	[@r1,@r2]
@@ -70,266 +70,266 @@ Partial Module ChartXmlExporter
         '5       行标记公式（元公式在标记行时）   fm  
 
         '处理一个群组内的公式
-        Dim f As Integer
-        Dim h As Excel.Range
-        Dim bk, bl, bm, l, m, k, bn As Integer
-        Dim bo, bp, bq As XmlElement
-        Dim bs, bt As String
-        f = b.Index
+        Dim sheetIndex As Integer
+        Dim area As Excel.Range
+        Dim moveMode, bl, bm, col1, col2, row1, row2 As Integer
+        Dim fm, node, rc As XmlElement
+        Dim direction, formula As String
+        sheetIndex = sheet.Index
         ' Any COM or conversion error ends the scan silently. fm elements already appended stay in
-        ' e.
+        ' parent.
         On Error GoTo err
 
-        k = CInt(c.GetAttribute("r1"))
-        bn = CInt(c.GetAttribute("r2"))
-        l = CInt(c.GetAttribute("c1"))
-        m = CInt(c.GetAttribute("c2"))
+        row1 = CInt(rangeNode.GetAttribute("r1"))
+        row2 = CInt(rangeNode.GetAttribute("r2"))
+        col1 = CInt(rangeNode.GetAttribute("c1"))
+        col2 = CInt(rangeNode.GetAttribute("c2"))
 
         ' GetAttribute returns "" for a missing attribute, and CInt("") throws. So hm must be
         ' present even for types other than 4, or nothing is written.
-        bk = CInt(c.GetAttribute("hm"))
+        moveMode = CInt(rangeNode.GetAttribute("hm"))
         ' Types 2 and 4 with hm=1 scan only column c1, and r2 is stretched to the bottom of the
         ' merge area. Types 3 and 4 with hm=2 scan only row r1, and c2 is stretched to the right
         ' end. Every other type scans the whole rectangle.
-        If d = 2 OrElse (d = 4 AndAlso bk = 1) Then
+        If formulaType = 2 OrElse (formulaType = 4 AndAlso moveMode = 1) Then
             ' "行公式"或"行移动公式且横向偏移"
-            bs = "r"
-            m = l
-        ElseIf d = 3 OrElse (d = 4 AndAlso bk = 2) Then
+            direction = "r"
+            col2 = col1
+        ElseIf formulaType = 3 OrElse (formulaType = 4 AndAlso moveMode = 2) Then
             '列公式或列移动公式
-            bs = "c"
-            bn = k
+            direction = "c"
+            row2 = row1
         Else
-            bs = "x"
+            direction = "x"
         End If
-        For bi As Integer = l To m
-            For bh As Integer = k To bn
-                h = CType(b.Cells(bh, bi), Excel.Range).MergeArea
+        For col As Integer = col1 To col2
+            For row As Integer = row1 To row2
+                area = CType(sheet.Cells(row, col), Excel.Range).MergeArea
                 ' Only the top-left cell of a merge area is taken, so a merged block is not
                 ' written once per row or column.
-                If IsDBNull(h.MergeCells) OrElse CBool(h.MergeCells) = False OrElse (bh <= h.Row AndAlso bi <= h.Column) Then
-                    If CBool(CType(h.Cells(1, 1), Excel.Range).HasFormula) Then
+                If IsDBNull(area.MergeCells) OrElse CBool(area.MergeCells) = False OrElse (row <= area.Row AndAlso col <= area.Column) Then
+                    If CBool(CType(area.Cells(1, 1), Excel.Range).HasFormula) Then
                         '如果存在公式则需要处理
-                        bt = CType(h.Cells(1, 1), Excel.Range).FormulaR1C1
-                        bo = _xmlDocument.CreateElement("fm")
-                        e.AppendChild(bo)
-                        bo.SetAttribute("t", 0)
-                        bo.SetAttribute("sh", f)
+                        formula = CType(area.Cells(1, 1), Excel.Range).FormulaR1C1
+                        fm = _xmlDocument.CreateElement("fm")
+                        parent.AppendChild(fm)
+                        fm.SetAttribute("t", 0)
+                        fm.SetAttribute("sh", sheetIndex)
 
-                        bp = _xmlDocument.CreateElement("txt")
-                        bo.AppendChild(bp)
-                        bp.InnerText = bt
+                        node = _xmlDocument.CreateElement("txt")
+                        fm.AppendChild(node)
+                        node.InnerText = formula
 
-                        bp = _xmlDocument.CreateElement("rcs")
-                        bo.AppendChild(bp)
+                        node = _xmlDocument.CreateElement("rcs")
+                        fm.AppendChild(node)
 
-                        bq = _xmlDocument.CreateElement("rc")
-                        bp.AppendChild(bq)
-                        With bq
-                            .SetAttribute("sh", f)
+                        rc = _xmlDocument.CreateElement("rc")
+                        node.AppendChild(rc)
+                        With rc
+                            .SetAttribute("sh", sheetIndex)
                             .SetAttribute("i", StyleCounter)
                             StyleCounter = StyleCounter + 1
-                            .SetAttribute("r1", bh)
-                            .SetAttribute("c1", bi)
-                            .SetAttribute("r2", IIf(bs = "r", h.Row + h.Rows.Count - 1, bh))
-                            .SetAttribute("c2", IIf(bs = "c", h.Column + h.Columns.Count - 1, bi))
+                            .SetAttribute("r1", row)
+                            .SetAttribute("c1", col)
+                            .SetAttribute("r2", IIf(direction = "r", area.Row + area.Rows.Count - 1, row))
+                            .SetAttribute("c2", IIf(direction = "c", area.Column + area.Columns.Count - 1, col))
                         End With
 
-                        bp = _xmlDocument.CreateElement("pas")
-                        bo.AppendChild(bp)
-                        bt = "," & Mid(bt, 2) & ","
-                        ParseFormulaSpec(bt, bp, bq, f, bh, bi, g, 0, 0, False)
-                        bt = Mid(bt, 2, Len(bt) - 2)
+                        node = _xmlDocument.CreateElement("pas")
+                        fm.AppendChild(node)
+                        formula = "," & Mid(formula, 2) & ","
+                        ParseFormulaSpec(formula, node, rc, sheetIndex, row, col, errorLog, 0, 0, False)
+                        formula = Mid(formula, 2, Len(formula) - 2)
 
-                        bp = _xmlDocument.CreateElement("txt1")
-                        bo.AppendChild(bp)
-                        bp.InnerText = bt
+                        node = _xmlDocument.CreateElement("txt1")
+                        fm.AppendChild(node)
+                        node.InnerText = formula
                     End If
                 End If
             Next
         Next
-        bo = Nothing
-        bp = Nothing
-        bq = Nothing
+        fm = Nothing
+        node = Nothing
+        rc = Nothing
         Exit Function
 err:
     End Function
 
-    Private Function ShiftFormulaReferences(ByVal b As XmlElement, ByVal c As Excel.Range, ByVal d As String) As Boolean
+    Private Function ShiftFormulaReferences(ByVal rc As XmlElement, ByVal inserted As Excel.Range, ByVal direction As String) As Boolean
         '返回是否扩展成功
-        Dim e As Boolean = False
-        Dim g As Integer
+        Dim extended As Boolean = False
+        Dim added As Integer
         '添加行列存在的公式及该经过该行列后的公式
-        If b Is Nothing Then
+        If rc Is Nothing Then
             Exit Function
         End If
         ' "x" blocks are extended along rows.
-        If d = "x" Then d = "r"
+        If direction = "x" Then direction = "r"
         '数据结束位置
-        Dim f As Integer
+        Dim pos As Integer
         '判断是否扩展公式
-        If b.Attributes.GetNamedItem(d & "2") Is Nothing Then
-            f = CInt(b.GetAttribute(d & "1"))
+        If rc.Attributes.GetNamedItem(direction & "2") Is Nothing Then
+            pos = CInt(rc.GetAttribute(direction & "1"))
         Else
-            f = CInt(b.GetAttribute(d & "2"))
+            pos = CInt(rc.GetAttribute(direction & "2"))
         End If
-        If d = "r" Then
-            If c.Row = f + 1 Then
-                e = True
-                g = c.Rows.Count
+        If direction = "r" Then
+            If inserted.Row = pos + 1 Then
+                extended = True
+                added = inserted.Rows.Count
             End If
         Else
-            If c.Column = f + 1 Then
-                e = True
-                g = c.Columns.Count
+            If inserted.Column = pos + 1 Then
+                extended = True
+                added = inserted.Columns.Count
             End If
         End If
         ' Only a range that starts right after the current end extends the formula. For example,
-        ' r2=10 with three rows inserted at row 11 gives g=3 and a new r2 of 13.
-        If Not e Then Exit Function
+        ' r2=10 with three rows inserted at row 11 gives added=3 and a new r2 of 13.
+        If Not extended Then Exit Function
 
         '批量扩展公式
-        e = CanShiftFormulaSpan(b, c, d)
-        If Not e Then Exit Function
+        extended = CanShiftFormulaSpan(rc, inserted, direction)
+        If Not extended Then Exit Function
 
-        f = f + g
-        b.SetAttribute(d & "2", f)
-        For Each ob As XmlElement In b.ChildNodes
-            Dim bk As XmlElement
-            bk = b.ParentNode.ParentNode.SelectSingleNode("pas/pa[@i='" & ob.GetAttribute("i") & "']")
-            Dim bl, bm As String
-            bl = bk.GetAttribute(d & "1")
-            bm = bk.GetAttribute(d & "2")
-            ' A pa endpoint starting with "+" or "-", or equal to "0", is relative and moves by g.
+        pos = pos + added
+        rc.SetAttribute(direction & "2", pos)
+        For Each pc As XmlElement In rc.ChildNodes
+            Dim pa As XmlElement
+            pa = rc.ParentNode.ParentNode.SelectSingleNode("pas/pa[@i='" & pc.GetAttribute("i") & "']")
+            Dim paStart, paEnd As String
+            paStart = pa.GetAttribute(direction & "1")
+            paEnd = pa.GetAttribute(direction & "2")
+            ' A pa endpoint starting with "+" or "-", or equal to "0", is relative and moves by added.
             ' The move starts from the _n value when one exists, so repeated extensions add up.
             ' Any other endpoint is absolute and keeps its original value.
-            If Left(bl, 1) = "+" Or Left(bl, 1) = "-" Or bl = "0" Then
+            If Left(paStart, 1) = "+" Or Left(paStart, 1) = "-" Or paStart = "0" Then
                 '相对偏移正常处理
-                If ob.Attributes.GetNamedItem(d & "1_n") IsNot Nothing Then
-                    f = CInt(ob.GetAttribute(d & "1_n"))
+                If pc.Attributes.GetNamedItem(direction & "1_n") IsNot Nothing Then
+                    pos = CInt(pc.GetAttribute(direction & "1_n"))
                 Else
-                    f = CInt(ob.GetAttribute(d & "1"))
+                    pos = CInt(pc.GetAttribute(direction & "1"))
                 End If
-                f = f + g
+                pos = pos + added
             Else
                 ' 绝对公式不处理
-                f = CInt(ob.GetAttribute(d & "1"))
+                pos = CInt(pc.GetAttribute(direction & "1"))
             End If
-            ob.SetAttribute(d & "1_n", f)
-            If Left(bm, 1) = "+" Or Left(bm, 1) = "-" Or bm = "0" Then
+            pc.SetAttribute(direction & "1_n", pos)
+            If Left(paEnd, 1) = "+" Or Left(paEnd, 1) = "-" Or paEnd = "0" Then
                 '相对偏移正常处理
-                If ob.Attributes.GetNamedItem(d & "2_n") IsNot Nothing Then
-                    f = CInt(ob.GetAttribute(d & "2_n"))
+                If pc.Attributes.GetNamedItem(direction & "2_n") IsNot Nothing Then
+                    pos = CInt(pc.GetAttribute(direction & "2_n"))
                 Else
-                    f = CInt(ob.GetAttribute(d & "2"))
+                    pos = CInt(pc.GetAttribute(direction & "2"))
                 End If
-                f = f + g
+                pos = pos + added
             Else
-                If bm = "" Then
+                If paEnd = "" Then
                     '如果没有第二个公式 则排除此情况
-                    f = CInt(ob.GetAttribute(d & "1_n"))
+                    pos = CInt(pc.GetAttribute(direction & "1_n"))
                 Else
                     '绝对公式不处理
-                    f = CInt(ob.GetAttribute(d & "2"))
+                    pos = CInt(pc.GetAttribute(direction & "2"))
                 End If
             End If
             ' The end is never allowed before the start, so a reference whose first endpoint moved
             ' past a fixed second endpoint collapses to a single row or column.
-            If f < CDbl(ob.GetAttribute(d & "1_n")) Then
-                f = CInt(ob.GetAttribute(d & "1_n"))
+            If pos < CDbl(pc.GetAttribute(direction & "1_n")) Then
+                pos = CInt(pc.GetAttribute(direction & "1_n"))
             End If
-            ob.SetAttribute(d & "2_n", f)
+            pc.SetAttribute(direction & "2_n", pos)
         Next
 
-        Return e
+        Return extended
     End Function
-    Private Function CanShiftFormulaSpan(ByVal b As XmlElement, ByVal c As Excel.Range, ByVal d As String) As Boolean
+    Private Function CanShiftFormulaSpan(ByVal rc As XmlElement, ByVal inserted As Excel.Range, ByVal direction As String) As Boolean
         '需要检验有没有遇到合并单元格
-        Dim e, f As Boolean
-        Dim g As Integer
-        Dim h As Boolean = False
-        Dim bk, bl, bm, bn, bo, bp As Integer
-        Dim bq As Integer = CInt(b.GetAttribute("r1"))
-        Dim bs As Integer = CInt(b.GetAttribute("c1"))
+        Dim firstAbsolute, secondAbsolute As Boolean
+        Dim offset As Integer
+        Dim result As Boolean = False
+        Dim bk, col, sheetNo, row, col1, col2 As Integer
+        Dim rcRow1 As Integer = CInt(rc.GetAttribute("r1"))
+        Dim rcCol1 As Integer = CInt(rc.GetAttribute("c1"))
 
-        If d = "r" Then
-            ' g is the distance from the block start to the new rows or columns. For example, r1=5
-            ' and c.Row=11 give g=6.
-            g = c.Row - bq
+        If direction = "r" Then
+            ' offset is the distance from the block start to the new rows or columns. For example,
+            ' r1=5 and inserted.Row=11 give offset=6.
+            offset = inserted.Row - rcRow1
         Else
-            g = c.Column - bs
+            offset = inserted.Column - rcCol1
         End If
 
-        For Each bt As XmlElement In b.ChildNodes
-            Dim bu, bv As Integer
-            bu = CInt(bt.GetAttribute("r1"))
-            bv = CInt(bt.GetAttribute("r2"))
-            bo = CInt(bt.GetAttribute("c1"))
-            bp = CInt(bt.GetAttribute("c2"))
-            bm = CInt(bt.GetAttribute("sh"))
+        For Each pc As XmlElement In rc.ChildNodes
+            Dim row1, row2 As Integer
+            row1 = CInt(pc.GetAttribute("r1"))
+            row2 = CInt(pc.GetAttribute("r2"))
+            col1 = CInt(pc.GetAttribute("c1"))
+            col2 = CInt(pc.GetAttribute("c2"))
+            sheetNo = CInt(pc.GetAttribute("sh"))
 
-            Dim bw As Excel.Worksheet
-            bw = CType(c.Application.ActiveWorkbook.Sheets(bm), Excel.Worksheet)
+            Dim sheet As Excel.Worksheet
+            sheet = CType(inserted.Application.ActiveWorkbook.Sheets(sheetNo), Excel.Worksheet)
 
-            Dim bx As XmlElement
-            bx = b.ParentNode.ParentNode.SelectSingleNode("pas/pa[@i='" & bt.GetAttribute("i") & "']")
+            Dim pa As XmlElement
+            pa = rc.ParentNode.ParentNode.SelectSingleNode("pas/pa[@i='" & pc.GetAttribute("i") & "']")
 
-            Dim by, bz, ca, cc As String
-            by = bx.GetAttribute(d & "1")
-            bz = bx.GetAttribute(d & "2")
-            e = True
-            f = True
-            If Left(by, 1) = "+" Or Left(by, 1) = "-" Or by = "0" Then
-                e = False
+            Dim paStart, paEnd, formula, shiftedFormula As String
+            paStart = pa.GetAttribute(direction & "1")
+            paEnd = pa.GetAttribute(direction & "2")
+            firstAbsolute = True
+            secondAbsolute = True
+            If Left(paStart, 1) = "+" Or Left(paStart, 1) = "-" Or paStart = "0" Then
+                firstAbsolute = False
             End If
-            If Left(bz, 1) = "+" Or Left(bz, 1) = "-" Or bz = "0" Then
-                f = False
+            If Left(paEnd, 1) = "+" Or Left(paEnd, 1) = "-" Or paEnd = "0" Then
+                secondAbsolute = False
             End If
 
-            ' e and f mean the first or second endpoint is absolute. When both are absolute, the
-            ' new part is not checked.
-            If e And f Then
+            ' firstAbsolute and secondAbsolute mean the first or second endpoint is absolute. When
+            ' both are absolute, the new part is not checked.
+            If firstAbsolute And secondAbsolute Then
                 ' 代表两个偏移都无效，则不判断新增部分
-            ElseIf (d = "r" And bu = bv) Or (d = "c" And bo = bp) Then
+            ElseIf (direction = "r" And row1 = row2) Or (direction = "c" And col1 = col2) Then
                 '只需要判断单行或单列 检查行或列不存在合并单元格即可
-                For bn = bu To bv
-                    For bl = bo To bp
-                        ca = ""
-                        cc = ""
-                        Dim cb As Excel.Range
-                        cb = CType(bw.Cells(bn, bl), Excel.Range).MergeArea
-                        If IsDBNull(cb.HasFormula) OrElse CBool(cb.HasFormula) Then
-                            If IsDBNull(cb.MergeCells) OrElse CBool(cb.MergeCells) = False OrElse (bn <= cb.Row AndAlso bl <= cb.Column) Then
+                For row = row1 To row2
+                    For col = col1 To col2
+                        formula = ""
+                        shiftedFormula = ""
+                        Dim area As Excel.Range
+                        area = CType(sheet.Cells(row, col), Excel.Range).MergeArea
+                        If IsDBNull(area.HasFormula) OrElse CBool(area.HasFormula) Then
+                            If IsDBNull(area.MergeCells) OrElse CBool(area.MergeCells) = False OrElse (row <= area.Row AndAlso col <= area.Column) Then
                                 Try
                                     ' FormulaR1C1 on a multi-cell merge area may return an array,
                                     ' so the first element is read instead. Cells that are not the
                                     ' top-left of a merge area compare as an empty string.
-                                    ca = cb.FormulaR1C1
+                                    formula = area.FormulaR1C1
                                 Catch ex As Exception
-                                    ca = cb.FormulaR1C1(1, 1)
+                                    formula = area.FormulaR1C1(1, 1)
                                 End Try
                             End If
                         End If
 
-                        If d = "r" Then
-                            cb = CType(bw.Cells(bn + g, bl), Excel.Range).MergeArea
+                        If direction = "r" Then
+                            area = CType(sheet.Cells(row + offset, col), Excel.Range).MergeArea
                             '备注：如果开启了公式 只要有一个单元格是公式则检查合并单元格即可
-                            If (IsDBNull(cb.HasFormula) OrElse CBool(cb.HasFormula)) AndAlso (Not cb.MergeCells.Equals(True) OrElse ((bn + g) <= cb.Row AndAlso bl <= cb.Column)) Then
+                            If (IsDBNull(area.HasFormula) OrElse CBool(area.HasFormula)) AndAlso (Not area.MergeCells.Equals(True) OrElse ((row + offset) <= area.Row AndAlso col <= area.Column)) Then
                                 Try
-                                    cc = cb.FormulaR1C1
+                                    shiftedFormula = area.FormulaR1C1
                                 Catch ex As Exception
-                                    cc = cb.FormulaR1C1(1, 1)
+                                    shiftedFormula = area.FormulaR1C1(1, 1)
                                 End Try
                             End If
                         Else
-                            cb = CType(bw.Cells(bn, bl + g), Excel.Range).MergeArea
+                            area = CType(sheet.Cells(row, col + offset), Excel.Range).MergeArea
                             '备注：如果开启了公式 只要有一个单元格是公式则检查合并单元格即可
-                            If IsDBNull(cb.HasFormula) OrElse CBool(cb.HasFormula) Then
-                                If Not cb.MergeCells.Equals(True) OrElse (bn <= cb.Row AndAlso (bl + g) <= cb.Column) Then
+                            If IsDBNull(area.HasFormula) OrElse CBool(area.HasFormula) Then
+                                If Not area.MergeCells.Equals(True) OrElse (row <= area.Row AndAlso (col + offset) <= area.Column) Then
                                     Try
-                                        cc = cb.FormulaR1C1
+                                        shiftedFormula = area.FormulaR1C1
                                     Catch ex As Exception
-                                        cc = cb.FormulaR1C1(1, 1)
+                                        shiftedFormula = area.FormulaR1C1(1, 1)
                                     End Try
                                 End If
                             End If
@@ -338,186 +338,186 @@ err:
                         ' Relative R1C1 text is the same in every row that follows the same
                         ' pattern. Any difference means the formula cannot stretch, and the
                         ' function returns False.
-                        If ca <> cc Then
+                        If formula <> shiftedFormula Then
                             Exit Function '也就代表不允许扩展公式
                         End If
                     Next
                 Next
-            ElseIf e = False Then
+            ElseIf firstAbsolute = False Then
                 '代表第一个要变化 第二个不变动
-                If d = "r" Then
-                    ' Only the first endpoint moves here, so only the g rows or columns from the
+                If direction = "r" Then
+                    ' Only the first endpoint moves here, so only the offset rows or columns from the
                     ' start of the reference are checked.
-                    bv = bu + g - 1
+                    row2 = row1 + offset - 1
                 Else
-                    bp = bo + g - 1
+                    col2 = col1 + offset - 1
                 End If
-                For bn = bu To bv
-                    For bl = bo To bp
-                        Dim cb As Excel.Range
-                        cb = CType(bw.Cells(bn, bl), Excel.Range).MergeArea
+                For row = row1 To row2
+                    For col = col1 To col2
+                        Dim area As Excel.Range
+                        area = CType(sheet.Cells(row, col), Excel.Range).MergeArea
                         ' HasFormula is Null when a merge area mixes formula and non-formula
                         ' cells. Such an area blocks the extension.
-                        If IsDBNull(cb.HasFormula) Then
+                        If IsDBNull(area.HasFormula) Then
                             Exit Function '也就代表不允许扩展公式
                         End If
                     Next
                 Next
-            ElseIf f = False Then
+            ElseIf secondAbsolute = False Then
                 '代表第二个变化第一个不动
-                If d = "r" Then
-                    ' Only the second endpoint moves here, so the span from the old end to g
+                If direction = "r" Then
+                    ' Only the second endpoint moves here, so the span from the old end to offset
                     ' beyond it is checked.
-                    bu = bv
-                    bv = bv + g
+                    row1 = row2
+                    row2 = row2 + offset
                 Else
-                    bo = bp
-                    bp = bp + g
+                    col1 = col2
+                    col2 = col2 + offset
                 End If
-                For bn = bu To bv
-                    For bl = bo To bp
-                        Dim cb As Excel.Range
-                        cb = CType(bw.Cells(bn, bl), Excel.Range).MergeArea
-                        If IsDBNull(cb.HasFormula) Then
+                For row = row1 To row2
+                    For col = col1 To col2
+                        Dim area As Excel.Range
+                        area = CType(sheet.Cells(row, col), Excel.Range).MergeArea
+                        If IsDBNull(area.HasFormula) Then
                             Exit Function '也就代表不允许扩展公式
                         End If
                     Next
                 Next
             End If
         Next
-        h = True
-        Return h
+        result = True
+        Return result
     End Function
 #End Region
 
-    Private Function BuildSheetAttributes(ByVal b As Excel.Worksheet, ByRef c As String, Optional ByRef d As Boolean = False) As XmlElement
-        Dim e As XmlElement = _xmlDocument.CreateElement("att")
+    Private Function BuildSheetAttributes(ByVal sheet As Excel.Worksheet, ByRef errorLog As String, Optional ByRef withDisplayOptions As Boolean = False) As XmlElement
+        Dim att As XmlElement = _xmlDocument.CreateElement("att")
         On Error GoTo err
-        Dim f, g, h
-        Dim i, j As Double
-        Dim k As XmlElement
-        k = _xmlDocument.CreateElement("standard")
-        e.AppendChild(k)
-        i = b.StandardHeight
-        j = b.Range("IV1").Width
+        Dim f, previousSheet, h
+        Dim height, width As Double
+        Dim standard As XmlElement
+        standard = _xmlDocument.CreateElement("standard")
+        att.AppendChild(standard)
+        height = sheet.StandardHeight
+        width = sheet.Range("IV1").Width
         ' Below this minimum, the width is raised to the minimum.
-        If j < b.StandardWidth * 5.625 Then
+        If width < sheet.StandardWidth * 5.625 Then
             '经测试pdf.js中需要比实际多一个列标的宽度不确定还能不能大一点
-            j = b.StandardWidth * 5.625
+            width = sheet.StandardWidth * 5.625
         End If
 
         ' A zero size is written as 1.
-        If i = 0.0 Then i = 1
-        If j = 0.0 Then j = 1
+        If height = 0.0 Then height = 1
+        If width = 0.0 Then width = 1
 
         '防止出现错误（暂时主要发现导航的文本框采用这个来处理会出现这个错误）
         '取冻结行列
-        g = b.Application.ActiveSheet
-        b.Activate()
-        If b.Application.ActiveWindow.FreezePanes Then
-            k.SetAttribute("splitrow", b.Application.ActiveWindow.SplitRow)
-            k.SetAttribute("splitcolumn", b.Application.ActiveWindow.SplitColumn)
+        previousSheet = sheet.Application.ActiveSheet
+        sheet.Activate()
+        If sheet.Application.ActiveWindow.FreezePanes Then
+            standard.SetAttribute("splitrow", sheet.Application.ActiveWindow.SplitRow)
+            standard.SetAttribute("splitcolumn", sheet.Application.ActiveWindow.SplitColumn)
         End If
 
-        k.SetAttribute("height", i)
-        k.SetAttribute("width", j)
-        k.SetAttribute("fontname", StandardFontName)
-        k.SetAttribute("fontsize", 10)
+        standard.SetAttribute("height", height)
+        standard.SetAttribute("width", width)
+        standard.SetAttribute("fontname", StandardFontName)
+        standard.SetAttribute("fontsize", 10)
 
         ' Display options are written only when the caller asks for them.
-        If d Then
-            k.SetAttribute("zero", IIf(b.Application.ActiveWindow.DisplayZeros, 1, 0))
-            k.SetAttribute("gridline", IIf(b.Application.ActiveWindow.DisplayGridlines, 1, 0))
-            k.SetAttribute("header", IIf(b.Application.ActiveWindow.DisplayHeadings, 1, 0))
+        If withDisplayOptions Then
+            standard.SetAttribute("zero", IIf(sheet.Application.ActiveWindow.DisplayZeros, 1, 0))
+            standard.SetAttribute("gridline", IIf(sheet.Application.ActiveWindow.DisplayGridlines, 1, 0))
+            standard.SetAttribute("header", IIf(sheet.Application.ActiveWindow.DisplayHeadings, 1, 0))
         End If
 
-        g.Activate()
+        previousSheet.Activate()
 
-        WriteRowHeights(e, b, i, _xmlDocument)
-        WriteColumnWidths(e, b, j, _xmlDocument)
+        WriteRowHeights(att, sheet, height, _xmlDocument)
+        WriteColumnWidths(att, sheet, width, _xmlDocument)
 finish:
-        BuildSheetAttributes = e
+        BuildSheetAttributes = att
         Exit Function
-' Errors are appended to c and never raised. The caller gets the att element with whatever was
+' Errors are appended to errorLog and never raised. The caller gets the att element with whatever was
 ' built before the error.
 err:
-        c = c & "getSheetAtt error :" & Err.Description & vbCrLf
+        errorLog = errorLog & "getSheetAtt error :" & Err.Description & vbCrLf
         Resume finish
     End Function
 
     '获取行高的地方就要获取一下单元格内容情况首先获取行列范围
-    Sub WriteRowHeights(ByVal b As XmlElement, ByVal c As Excel.Worksheet, ByVal d As Double, ByVal e As XmlDocument)
+    Sub WriteRowHeights(ByVal parent As XmlElement, ByVal sheet As Excel.Worksheet, ByVal defaultHeight As Double, ByVal xmlDoc As XmlDocument)
 
         ' Removing the old rows node lets a repeated call replace the data instead of duplicating
         ' it.
-        If Not b.SelectSingleNode("rows") Is Nothing Then
-            b.RemoveChild(b.SelectSingleNode("rows"))
+        If Not parent.SelectSingleNode("rows") Is Nothing Then
+            parent.RemoveChild(parent.SelectSingleNode("rows"))
         End If
         '单元格的范围
-        Dim f As Excel.Range
-        f = c.UsedRange
-        Dim g As Integer
-        g = f.Rows.Count
-        If g = 0 Then Exit Sub
+        Dim rowRange As Excel.Range
+        rowRange = sheet.UsedRange
+        Dim usedCount As Integer
+        usedCount = rowRange.Rows.Count
+        If usedCount = 0 Then Exit Sub
         ' The range always starts at row 1, so rows above UsedRange are included and i equals the
         ' sheet row number.
-        f = c.Range(c.Rows(1), c.Rows(CType(f.Rows(g), Excel.Range).EntireRow.Row))
+        rowRange = sheet.Range(sheet.Rows(1), sheet.Rows(CType(rowRange.Rows(usedCount), Excel.Range).EntireRow.Row))
         Dim blAttr As Boolean
         Dim i As Integer
-        Dim j As Double
-        Dim k, l As Integer
-        k = f.Rows.Count
+        Dim height As Double
+        Dim rowCount, rowNo As Integer
+        rowCount = rowRange.Rows.Count
         '行的信息
-        Dim m, n, o As XmlElement
-        m = e.CreateElement("rows")
-        b.AppendChild(m)
+        Dim rowsNode, rowNode, heightNode As XmlElement
+        rowsNode = xmlDoc.CreateElement("rows")
+        parent.AppendChild(rowsNode)
         Dim lstAttr As New List(Of String)
-        For i = 1 To k
+        For i = 1 To rowCount
             blAttr = False
-            l = CType(f.Rows(i), Excel.Range).EntireRow.Row
+            rowNo = CType(rowRange.Rows(i), Excel.Range).EntireRow.Row
             ' Hidden rows are recorded as height 0, and a height of 0 is always written, even when
-            ' it matches d.
-            If CBool(CType(f.Rows(i), Excel.Range).EntireRow.Hidden) Then
-                j = 0.0
+            ' it matches defaultHeight.
+            If CBool(CType(rowRange.Rows(i), Excel.Range).EntireRow.Hidden) Then
+                height = 0.0
             Else
-                j = CType(f.Rows(i), Excel.Range).Height
+                height = CType(rowRange.Rows(i), Excel.Range).Height
             End If
             '获得行高
-            If j > 0.0 AndAlso CBool(CType(f.Rows(i), Excel.Range).EntireRow.UseStandardHeight) Then
+            If height > 0.0 AndAlso CBool(CType(rowRange.Rows(i), Excel.Range).EntireRow.UseStandardHeight) Then
                 ' Visible rows using the standard height are listed by number in
                 ' useStandardHeight.
                 lstAttr.Add(CStr(i))
             End If
 
-            If (j <> d) Or j = 0.0 Then
+            If (height <> defaultHeight) Or height = 0.0 Then
                 '如果不是标准行高
-                o = m.SelectSingleNode("rowheight[@height=" & Format(j, "#####0.####") & "]")
-                If o Is Nothing Then
+                heightNode = rowsNode.SelectSingleNode("rowheight[@height=" & Format(height, "#####0.####") & "]")
+                If heightNode Is Nothing Then
                     '代表没有此高度的对象
-                    o = e.CreateElement("rowheight")
-                    m.AppendChild(o)
-                    o.SetAttribute("height", j)
-                    n = e.CreateElement("row")
-                    o.AppendChild(n)
-                    n.SetAttribute("r1", l)
-                    n.SetAttribute("r2", l)
+                    heightNode = xmlDoc.CreateElement("rowheight")
+                    rowsNode.AppendChild(heightNode)
+                    heightNode.SetAttribute("height", height)
+                    rowNode = xmlDoc.CreateElement("row")
+                    heightNode.AppendChild(rowNode)
+                    rowNode.SetAttribute("r1", rowNo)
+                    rowNode.SetAttribute("r2", rowNo)
                     blAttr = True
                 End If
                 If Not blAttr Then
                     ' A row that follows a run of the same height extends that run. For example,
                     ' rows 3 to 5 and row 8 at 20 give a rowheight of 20 with row r1=3 r2=5 and
                     ' row r1=8 r2=8.
-                    n = o.SelectSingleNode("row[@r2=" & l - 1 & "]")
-                    If Not n Is Nothing Then
+                    rowNode = heightNode.SelectSingleNode("row[@r2=" & rowNo - 1 & "]")
+                    If Not rowNode Is Nothing Then
                         '和上一行的行高是一样并且两行相同等于标准行高则不再记录将行高的结束行置为当前行
-                        n.SetAttribute("r2", l)
+                        rowNode.SetAttribute("r2", rowNo)
                     Else
                         '和上一行的行高不一样或两行相同不等于标准行高则记录一行新的行高
                         '同时添加行
-                        n = e.CreateElement("row")
-                        o.AppendChild(n)
-                        n.SetAttribute("r1", l)
-                        n.SetAttribute("r2", l)
+                        rowNode = xmlDoc.CreateElement("row")
+                        heightNode.AppendChild(rowNode)
+                        rowNode.SetAttribute("r1", rowNo)
+                        rowNode.SetAttribute("r2", rowNo)
                     End If
                 End If
 
@@ -527,7 +527,7 @@ err:
 
         '使用标准高度的行信息只在页内的自定义框和打印预览中
         '需要使用全部的行高信息的情况只有在转成excel时，可能会用在其他地方，但是至少在浏览和编录时用不上
-        m.SetAttribute("useStandardHeight", String.Join(",", lstAttr))
+        rowsNode.SetAttribute("useStandardHeight", String.Join(",", lstAttr))
     End Sub
 
 End Module
