@@ -594,13 +594,7 @@ l1:
         Dim root As XmlElement = _xmlDocument.DocumentElement
         ' The sheet is matched by its n attribute and its i attribute is returned. The result is
         ' "" when the name is missing or on error.
-        sheetNode = Nothing
-        For Each candidate As XmlNode In root.SelectNodes("sh")
-            If CType(candidate, XmlElement).GetAttribute("n") = sheetName Then
-                sheetNode = CType(candidate, XmlElement)
-                Exit For
-            End If
-        Next
+        sheetNode = CType(root.SelectSingleNode("sh[@n=" & ToXPathLiteral(sheetName) & "]"), XmlElement)
         If sheetNode Is Nothing Then
         Else
             FindSheetIndex = sheetNode.GetAttribute("i")
