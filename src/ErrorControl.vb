@@ -184,17 +184,7 @@ Public Class ErrorControl
     End Function
 
     Public Shared Sub RaiseError(ByVal errNumber As Integer, ByVal errSource As String, ByVal ParamArray params() As Object)
-        Dim i, intUpper, intPos, intStart As Integer
-        Dim strMsg As String = LocalizedText.GetText(CStr(errNumber))
-        If IsArray(params) Then
-            intUpper = UBound(params, 1)
-            For i = 0 To intUpper
-                intPos = InStr(intStart + 1, strMsg, "@")
-                If intPos <= 0 Then Exit For
-                strMsg = Mid(strMsg, 1, intPos - 1) & "[" & params(i) & "]" & Mid(strMsg, intPos + 1)
-                intStart = intPos + Len("[" & params(i) & "]") - 1
-            Next
-        End If
+        Dim strMsg As String = GetErrMsg(LocalizedText.GetText(CStr(errNumber)), params)
         ' Adding vbObjectError lets EchoError subtract it again and recover errNumber.
         Err.Raise(vbObjectError + errNumber, errSource, strMsg)
     End Sub
