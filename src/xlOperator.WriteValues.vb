@@ -274,7 +274,7 @@ Partial Public Class xlOperator
         If TypeOf fv Is Object(,) Then
             v = CType(fv, Object(,))
         Else
-            v = CType(System.Array.CreateInstance(GetType(Object), New Integer() {1, 1}, New Integer() {1, 1}), Object(,))
+            v = CType(ArrayInstance.CreateWithBounds(1, 1, 1, 1), Object(,))
             v(1, 1) = fv
         End If
 
