@@ -131,6 +131,7 @@ Partial Public Class xlOperator
 
     Public Function openBook(ByVal workDir As String, ByRef fileName As String, ByVal bkType As CESEnum_BookType) As Boolean Implements IOperator.openBook
         Dim eventEnabled As Boolean = False
+        Dim alertsOff As Boolean = False
         Dim newFile As String
         Dim newWorkBook As Microsoft.Office.Interop.Excel.Workbook = Nothing
 
@@ -145,17 +146,16 @@ Partial Public Class xlOperator
                 ' runs with events on.
                 eventEnabled = EnableEvent(False)            '禁止事件
                 ExcelHost.ExcelApplication.DisplayAlerts = False                   '禁止警告信息
+                alertsOff = True
                 newWorkBook = ExcelHost.ExcelApplication.Workbooks.Add
                 newFile = workDir & "\" & newWorkBook.Name
                 newWorkBook.SaveAs(newFile, AddToMru:=False)                '新文档有工作文件名的默认值
 
-                ExcelHost.ExcelApplication.DisplayAlerts = True                   '恢复警告信息
                 fileName = newWorkBook.FullName
             Else '打开原有文档
                 ' 0 is UpdateLinks: external links are not refreshed on open.
                 ExcelHost.ExcelApplication.Workbooks.Open(fileName, 0, AddToMru:=False)
             End If     'NewFileName = ""
-            ExcelHost.FileOpening = False
 
             If ExcelHost.IsWordMaxState = True Then    '最大化显示
                 If ExcelHost.ExcelApplication.Windows.Count = 1 Then ExcelHost.ExcelApplication.ActiveWindow.WindowState = -4137 'xlMaximized
@@ -170,6 +170,8 @@ Partial Public Class xlOperator
                 ExcelHost.HandleError(ex, "ESClient10 AddIn")
             End If
         Finally
+            ExcelHost.FileOpening = False
+            If alertsOff Then ExcelHost.ExcelApplication.DisplayAlerts = True                   '恢复警告信息
             If eventEnabled Then EnableEvent(True)
         End Try
     End Function
@@ -191,26 +193,29 @@ Partial Public Class xlOperator
                 ' The first pass finds references that point through a file ("!ESF_"). The second
                 ' pass, looking for ".ESF_", runs on a sheet only when the first pass found
                 ' nothing there.
+                ' A cell the strip leaves matching is found again on the wrap-around, so each pass
+                ' ends at the first cell it has already seen.
+                Dim seen As New HashSet(Of String)
                 sRange = oSht.Cells.Find("!ESF_", , Excel.XlFindLookIn.xlFormulas, Excel.XlLookAt.xlPart, Excel.XlSearchOrder.xlByRows, Excel.XlSearchDirection.xlNext)
-                Do Until sRange Is Nothing
+                Do Until sRange Is Nothing OrElse Not seen.Add(sRange.Address)
                     isFound = True
                     StripEsfFunctionRef(sRange, "ESFUNC")
                     StripEsfFunctionRef(sRange, "ESFUNC10")
-                    ' FindNext with no argument continues the search started by the last Find on
-                    ' this sheet.
-                    sRange = oSht.Cells.FindNext()
+                    ' FindNext continues the search started by the last Find on this sheet, after
+                    ' the cell just handled.
+                    sRange = oSht.Cells.FindNext(sRange)
                 Loop
 
                 If Not isFound Then
                     sRange = oSht.Cells.Find(".ESF_", , Excel.XlFindLookIn.xlFormulas, Excel.XlLookAt.xlPart, Excel.XlSearchOrder.xlByRows, Excel.XlSearchDirection.xlNext)
-                    Do Until sRange Is Nothing
+                    Do Until sRange Is Nothing OrElse Not seen.Add(sRange.Address)
                         tmpStr = CType(sRange.Formula, String)
                         If tmpStr.IndexOf("EsXlFunc.MyFunctions.") >= 0 Then
                             tmpStr = tmpStr.Replace("EsXlFunc.MyFunctions.", "")
                             If Not tmpStr.StartsWith("=") Then tmpStr = "=" + tmpStr
                             sRange.Cells(1, 1).Formula = tmpStr
                         End If
-                        sRange = oSht.Cells.FindNext()
+                        sRange = oSht.Cells.FindNext(sRange)
                     Loop
                 End If
             Next
