@@ -138,8 +138,9 @@ Partial Friend Class CaseBook
                 p.SetText(1, "no", "")
                 p.SetInt(2, "state", 0)
                 p.SetText(3, "name", picName)
-                ' Type is the extension with its dot, e.g. "C:\img\a.jpg" gives ".jpg".
-                p.SetText(4, "type", Mid(srcFile, InStrRev(srcFile, ".")))
+                ' Type is the extension with its dot, e.g. "C:\img\a.jpg" gives ".jpg"; a name with no
+                ' dot gives "".
+                p.SetText(4, "type", System.IO.Path.GetExtension(srcFile))
                 p.SetText(5, "path", srcFile)
                 p.SetInt(6, "rtfId", fi.fldId)
                 p.SetInt(7, "sh", onPageIndex)
@@ -156,7 +157,7 @@ Partial Friend Class CaseBook
                 p = New cESParams
                 p.SetText(0, "name", picName)
                 p.SetText(1, "path", srcFile)
-                p.SetText(2, "type", Mid(srcFile, InStrRev(srcFile, ".")))
+                p.SetText(2, "type", System.IO.Path.GetExtension(srcFile))
                 p.SetInt(3, "rtfId", fi.fldId)
                 p.SetInt(4, "sh", onPageIndex)
                 p.SetInt(5, "r", onFormRowIndex)
@@ -185,7 +186,7 @@ Partial Friend Class CaseBook
         m_table = Nothing
         ' This lookup with the simple style is what yields m_table for the trigger collection.
         If Not Me.FindField(fi.sheetId, onFormRowIndex, onFormColIndex, onFormRowIndex, onFormColIndex, fi, CESEnum_TabStyle.simple, m_table) Then
-            Exit Sub
+            GoTo Last
         End If
         Me.CollectTriggers(m_table.LocalName, fi, fieldTriggers, fieldTriggerKeys, rangeTriggers, rangeTriggerKeys, "")
         Me.FlushPending(fieldTriggers, fieldTriggerKeys, rangeTriggers, rangeTriggerKeys, True, m_Rng, True)
@@ -573,6 +574,7 @@ hErr:
             ms.Position = 0
             hash = md5Hasher.ComputeHash(ms)
             ms.Close()
+            zip.Close()
         Else
             Using fs As New FileStream(fileName, FileMode.Open, FileAccess.Read, FileShare.Read)
                 ' An empty file returns "" rather than the MD5 of empty input. An archive with no
