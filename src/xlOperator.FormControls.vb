@@ -418,10 +418,11 @@ Partial Public Class xlOperator
 
         tmpControlType = value.Split(",")
 
-        ' Three numbers are read as line style, border color and fill color. Any other text is
-        ' parsed as cellstyles XML.
+        ' Three numbers are read as line style, border color and fill color; three zeros are no
+        ' style at all. Any other text is parsed as cellstyles XML.
         If tmpControlType.Length = 3 AndAlso IsNumeric(tmpControlType(0)) AndAlso IsNumeric(tmpControlType(1)) AndAlso IsNumeric(tmpControlType(2)) Then
             If tmpControlType(0) = "0" AndAlso tmpControlType(1) = "0" AndAlso tmpControlType(2) = "0" Then
+                value = "<cellstyles/>"
                 GoTo onlyXml
             End If
 
