@@ -51,7 +51,7 @@ Partial Public Class xlOperator
                                 If rcFlag = CESEnum_TabStyle.byRow Then
                                     shp.IncrementTop(CInt((DirectCast(c.Rows(fr & ":" & toR + step1), Range).Height)) * step1)
                                 Else
-                                    shp.IncrementLeft(CInt((DirectCast(c.Columns(fr & ":" & toR + step1), Range).Width)) * step1)
+                                    shp.IncrementLeft(CInt(c.Range(c.Columns(fr), c.Columns(toR + step1)).Width) * step1)
                                 End If
                                 If rng.MergeCells Then
                                     rng.MergeArea.ClearContents()
@@ -343,14 +343,12 @@ Partial Public Class xlOperator
                 For Each sheet In ExcelHost.ExcelApplication.ActiveWorkbook.Worksheets
                     DirectCast(sheet, _Worksheet).Activate()
                     With ExcelHost.ExcelApplication.ActiveWindow
-                        ' Not hideHead And the current value can only switch headings off, never
-                        ' back on. Gridlines at the next step follow the same rule.
-                        If .DisplayHeadings <> (Not hideHead And .DisplayHeadings) Then
-                            .DisplayHeadings = Not hideHead And .DisplayHeadings
+                        If .DisplayHeadings <> (Not hideHead) Then
+                            .DisplayHeadings = Not hideHead
                             changed = True
                         End If
-                        If .DisplayGridlines <> (Not hideGrid And .DisplayGridlines) Then
-                            .DisplayGridlines = Not hideGrid And .DisplayGridlines
+                        If .DisplayGridlines <> (Not hideGrid) Then
+                            .DisplayGridlines = Not hideGrid
                             changed = True
                         End If
                     End With
