@@ -51,7 +51,9 @@ Partial Module ChartXmlExporter
                     sheetNode.SetAttribute("hide", 1)
                 Else
                     ' Only visible sheets are activated, and only when they are not already the
-                    ' active one; hidden sheets are just marked with hide=1.
+                    ' active one; hidden sheets are just marked with hide=1, and a visible sheet
+                    ' loses a mark left by an earlier save.
+                    sheetNode.RemoveAttribute("hide")
                     If sheet.Index <> activeIndex Then sheet.Activate()
                 End If
                 newAttNode = BuildSheetAttributes(sheet, errorLog, True) '产生样式xml
