@@ -114,6 +114,7 @@ Partial Friend Class CaseBook
             tmpStrContent As String = String.Empty
         BuildTableXml = True
         If sheets.Count = 0 Then Exit Function
+        BuildTableXml = False
         root = Document.CreateElement("d")
         For Each No As XmlElement In sheets
             sheet = CType(No.GetAttribute("i"), Integer)
@@ -230,6 +231,7 @@ err:
         doc.LoadXml(xml)
         counter = 0
         For Each node In doc.DocumentElement.ChildNodes
+            handle = 0
             handleText = node.GetAttribute("HANDLE")
             shape = [Operator].GetShapeObject(handleText)
             If shape Is Nothing Then Return
