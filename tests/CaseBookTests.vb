@@ -143,6 +143,18 @@ Public Class CaseBookTests
     End Sub
 
     <Fact>
+    Public Sub APictureFileWithoutExtensionIsRecordedWithNoType()
+        Dim c As New OpenedCase("insert into T1(kk) values('K1')")
+        ' The folder's name has a dot, the file's has none.
+        Dim file = Path.Combine(Path.GetDirectoryName(DBHelper.StorePath), "scan")
+        Using bmp As New Drawing.Bitmap(4, 4)
+            bmp.Save(file)
+        End Using
+        DialogAnswer.Run(Sub() c.Book.AddPic(file, 1, 1, 3), Sub(f) Return)
+        Assert.Equal("3|", c.Query("select rtfId||'|'||type from case_pic where kk='K1'"))
+    End Sub
+
+    <Fact>
     Public Sub APictureMovedToAnotherCellKeepsItsRecordOnSave()
         Dim c As New OpenedCase("insert into T1(kk) values('K1')")
         Dim file = Path.Combine(Path.GetDirectoryName(DBHelper.StorePath), "p.png")

@@ -48,6 +48,21 @@ Public Class OperatorTests
     End Sub
 
     <Fact>
+    Public Sub DeletingTheFirstColumnOfATableMovesThePictureOfTheNextOneColumnLeft()
+        Dim file = IO.Path.GetTempFileName()
+        Using bmp As New Drawing.Bitmap(4, 4)
+            bmp.Save(file)
+        End Using
+        Dim g = _sheet.Range("G2")
+        Dim pic = _sheet.Shapes.AddPicture(file, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoTrue, g.Left, g.Top, 4, 4)
+        pic.Name = "P1"
+        g.Value2 = "P1"
+        ' The table's columns are F to H; F is deleted by taking G's contents into it.
+        Assert.True(_op.DeleteRC(CESEnum_TabStyle.byCol, 1, 6, 1, 6, 8, 2))
+        Assert.Equal(CSng(_sheet.Range("F2").Left), pic.Left)
+    End Sub
+
+    <Fact>
     Public Sub ProtectedBookRefusesUnprotectedBookAccepts()
         _op.SetRngLocked(1, 2, 2, 2, 2, False, True)
         Assert.True(_op.ProtectBook("*", "pw", True, False))
@@ -106,12 +121,52 @@ Public Class OperatorTests
         _sheet.Range("A1").Value2 = 5
         _sheet.Range("A1").NumberFormat = "0.00;[Red]-0.00"
         Dim cs As String = ""
-        Assert.True(_op.tmp_createWebContent(cs, "<ops><sh n=""Bob's""/></ops>", "<cls><cl sh=""1"" s=""1""><c r1=""1"" c1=""1"" i=""3""/></cl></cls>"))
+        Assert.True(_op.tmp_createWebContent(cs, "<ops><sh n=""Bob's"" hide=""1""/></ops>", "<cls><cl sh=""1"" s=""1""><c r1=""1"" c1=""1"" i=""3""/></cl></cls>"))
         Dim doc As New System.Xml.XmlDocument
         doc.LoadXml(cs)
         ' A quote in the sheet name still finds its settings; a colour tag is no era year.
         Assert.NotNull(doc.SelectSingleNode("WebContent/ops/sh/att"))
+        ' The sheet was hidden at an earlier save and is shown now.
+        Assert.Null(doc.SelectSingleNode("WebContent/ops/sh/@hide"))
         Assert.Equal("0.00;[Red]-0.00", doc.SelectSingleNode("WebContent/sts/st/@nf").Value)
+    End Sub
+
+    <Fact>
+    Public Sub ABookOpensPastAFormulaItCannotRewriteAndAFailedNewBookTurnsAlertsBackOn()
+        ExcelHost.Excel2007OrLater = True
+        Dim dir = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
+        IO.Directory.CreateDirectory(dir)
+        Dim book = ExcelHost.ExcelApplication.Workbooks.Add()
+        book.Worksheets(1).Range("A1").Formula = "=Sheet1!ESF_X+1"
+        book.Worksheets(1).Range("A2").Formula = "=Sheet1!ESF_Y+1"
+        Dim file = IO.Path.Combine(dir, "f.xlsx")
+        book.SaveAs(file)
+        book.Close()
+        Assert.True(Threading.Tasks.Task.Run(Sub() _op.openBook(dir, file, CESEnum_BookType.BkCase)).Wait(10000))
+        Assert.Equal("=Sheet1!ESF_Y+1", ExcelHost.ExcelApplication.ActiveSheet.Range("A2").Formula)
+
+        DialogAnswer.Run(Sub() _op.openBook(IO.Path.Combine(dir, "missing"), "", CESEnum_BookType.BkCase), Sub(f) Return)
+        Assert.True(ExcelHost.ExcelApplication.DisplayAlerts)
+    End Sub
+
+    <Fact>
+    Public Sub APromptStyleOfThreeZerosTakesTheStyleAway()
+        SharedState.Home = New ESIntefaces.ESHome With {.WorkSectionPromptStyle = "1,255,65535"}
+        _op.LoadCellStyles()
+        SharedState.Home.WorkSectionPromptStyle = "0,0,0"
+        _op.LoadCellStyles()
+        _op.SetWorkSectionPromptStyle(_sheet.Range("B2"), True)
+        Assert.NotEqual(65535.0, CDbl(_sheet.Range("B2").Interior.Color))
+    End Sub
+
+    <Fact>
+    Public Sub HeadingsAndGridlinesOfACaseComeBackWhenAskedFor()
+        CustomUIState.SetBookProp(CESEnum_BookType.BkCase, True, False, False)
+        ExcelHost.ExcelApplication.ActiveWindow.DisplayHeadings = False
+        ExcelHost.ExcelApplication.ActiveWindow.DisplayGridlines = False
+        _op.AdjustUi_(False, False)
+        Assert.True(ExcelHost.ExcelApplication.ActiveWindow.DisplayHeadings)
+        Assert.True(ExcelHost.ExcelApplication.ActiveWindow.DisplayGridlines)
     End Sub
 
 End Class
